@@ -17,35 +17,6 @@ Partial Public Class CLECGPRIN
 	Inherits CLE__BASN
 
 #Region "Dichiarazione Variabili"
-	Public oCldPrin As CLDCGPRIN
-	Public dsShared As DataSet
-	Public strDatreg As String
-	Public bUsaDtDocPerCambioSuRegA As Boolean
-	Public strPnint As String
-
-
-	Public bAutoDoubleIva As Boolean
-	Public bRegistrazIva As Boolean
-	Public dttTabcauc As DataTable
-
-
-	Public strTregiva1 As String
-	Public strTregiva2 As String
-	Public lCurContiva2 As Integer
-	Public strSegnoContiva2 As String
-	Public nRegiva2 As Integer
-	Public strAlfpro2 As String
-	Public nNumpro2 As Integer
-	Public strDatdoc As String
-	Public lContoCF As Integer
-	Public dTotImponib As Decimal
-	Public dIvaDetr As Decimal
-	Public dIvaNoDetr As Decimal
-	Public strIdPVR As String
-
-
-
-
 #End Region
 
 	Public Overridable Function AddIvaIndedControp(ByRef dtrIn As DataRow) As Boolean

@@ -19,7 +19,7 @@ Partial Public Class CLECGPRIN
         'Dal 4.02.160
         Dim w_Errore As Boolean = False
 
-        Dim RetEvent As SOLNONEXEventArgs = Nothing
+        Dim RetEvent As NTSEventArgs = Nothing
         Dim w_Appo As Integer = 0
         Dim w_codperc As Integer = 0
 
@@ -77,7 +77,7 @@ Partial Public Class CLECGPRIN
             ' A zero code means no payee record matches the account. Only a message is shown and
             ' PAGCOMP is left unchanged.
             If w_codperc = 0 Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128153300786634289, "Gestione ritenute/percipienti: Non è stato trovato nessun percipiente nella rispettiva anagrafica con codice uguale a quello impostato! Impossibile aprire la schermata per l'inserimento dei dati relativi al pagamento della ritenuta.")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128153300786634289, "Gestione ritenute/percipienti: Non è stato trovato nessun percipiente nella rispettiva anagrafica con codice uguale a quello impostato! Impossibile aprire la schermata per l'inserimento dei dati relativi al pagamento della ritenuta.")))
             Else
                 w_Salvato = True
                 'Cerco le ritenute in base alla prog. di allocazione
@@ -191,10 +191,10 @@ Partial Public Class CLECGPRIN
                             ' where the flag is -1 when w_RitReg is set, else 0. It returns
                             ' "datreg|numreg|rigareg|progr", and an empty reply means nothing was
                             ' chosen.
-                            RetEvent = New SOLNONEXEventArgs("VISSERITF:", dImporto.ToString & "|" & lConto.ToString & "|" & strDesconto & "|" & IIf(w_RitReg, "-1", "0").ToString)
+                            RetEvent = New NTSEventArgs("VISSERITF:", dImporto.ToString & "|" & lConto.ToString & "|" & strDesconto & "|" & IIf(w_RitReg, "-1", "0").ToString)
                             ThrowRemoteEvent(RetEvent)
                             If RetEvent.RetValue = "" Then
-                                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128153371091638339, "Gestione ritenute/percipienti: ATTENZIONE: la causale prevede la selezione di una ritenuta." & vbCrLf & "Riaprire la schermata e selezionare un documento.")))
+                                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128153371091638339, "Gestione ritenute/percipienti: ATTENZIONE: la causale prevede la selezione di una ritenuta." & vbCrLf & "Riaprire la schermata e selezionare un documento.")))
                                 'Modifica 4.02.165
                                 'Uscita senza dati di legame (Automatici)
                                 w_Salvato = False
@@ -261,7 +261,7 @@ Partial Public Class CLECGPRIN
                         ' the database totals from being added a second time.
                         dtmpTotCompens.Clear()
                         grpTotComp = New CLEGROUPBY()
-                        If grpTotComp.SOLNONEXGroupBy(dsShared.Tables("PAGCOMP"), dtmpTotCompens, "sum(rtp_imppag) as PAGATO, sum(rtp_compens) as compens, sum(rtp_nonsogg) as nonsogg, sum(rtp_iva) as iva, sum(rtp_impritenut) as ritenut, sum(rtp_prritendit) as prritenutdit, sum(rtp_prritenper) as prritenutper, sum(rtp_altriprev) as altriprev, sum(rtp_nonsoggiva) as nonsoggiva, sum(rtp_7noncon) as noncon, sum(rtp_7quopro) as quopro, sum(rtp_7ritsos) as ritsos, sum(rtp_7impenp) as impenp, sum(rtp_7altsom) as altsom, sum(rtp_7regtra) as regtra, sum(rtp_7regsos) as regsos, sum(rtp_7impopr) as impopr, sum(rtp_7ritpre) as ritpre, sum(rtp_7imppre) as imppre, sum(rtp_7totfat) as totfat ", "rtp_progr = " & lLegProgr.ToString & " AND NOT (rtp_datreg = " & CDataSQL(strDatreg) & " AND rtp_numreg = " & lNumeroReg.ToString & " AND rtp_rigareg = " & nRiga.ToString & ") ", "") = False Then Exit Sub
+                        If grpTotComp.NTSGroupBy(dsShared.Tables("PAGCOMP"), dtmpTotCompens, "sum(rtp_imppag) as PAGATO, sum(rtp_compens) as compens, sum(rtp_nonsogg) as nonsogg, sum(rtp_iva) as iva, sum(rtp_impritenut) as ritenut, sum(rtp_prritendit) as prritenutdit, sum(rtp_prritenper) as prritenutper, sum(rtp_altriprev) as altriprev, sum(rtp_nonsoggiva) as nonsoggiva, sum(rtp_7noncon) as noncon, sum(rtp_7quopro) as quopro, sum(rtp_7ritsos) as ritsos, sum(rtp_7impenp) as impenp, sum(rtp_7altsom) as altsom, sum(rtp_7regtra) as regtra, sum(rtp_7regsos) as regsos, sum(rtp_7impopr) as impopr, sum(rtp_7ritpre) as ritpre, sum(rtp_7imppre) as imppre, sum(rtp_7totfat) as totfat ", "rtp_progr = " & lLegProgr.ToString & " AND NOT (rtp_datreg = " & CDataSQL(strDatreg) & " AND rtp_numreg = " & lNumeroReg.ToString & " AND rtp_rigareg = " & nRiga.ToString & ") ", "") = False Then Exit Sub
                         If dtmpTotCompens.Rows.Count > 0 Then
                             With dtmpTotCompens.Rows(0)
                                 dTotPagato += NTSCDec(!Pagato)
@@ -481,7 +481,7 @@ Partial Public Class CLECGPRIN
                     ' VISRITPAG screen supplies three values separated by "|". They are read into
                     ' dTotRitenuta770, dTotRitenutaProf and dTotContrpercip, and a reply with
                     ' fewer parts throws.
-                    RetEvent = New SOLNONEXEventArgs("VISRITPAG:", nRiga.ToString & "|" & strDesconto)
+                    RetEvent = New NTSEventArgs("VISRITPAG:", nRiga.ToString & "|" & strDesconto)
                     ThrowRemoteEvent(RetEvent)
                     dTotRitenuta770 = NTSCDec(RetEvent.RetValue.Split("|"c)(0))
                     dTotRitenutaProf = NTSCDec(RetEvent.RetValue.Split("|"c)(1))
@@ -490,11 +490,11 @@ Partial Public Class CLECGPRIN
             End If
         Catch ex As Exception
             ' GestErrorCallThrow decides whether the error is shown through an event or rethrown
-            ' as SOLNONEXException.
+            ' as NTSException.
             If Not GestErrorCallThrow() Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
             Else
-                Throw New SOLNONEXException(GestError(ex, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
             End If
         End Try
 

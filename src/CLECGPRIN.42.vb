@@ -24,9 +24,9 @@ Partial Public Class CLECGPRIN
             dttIn.Columns("codditt").DefaultValue = ".."
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -109,9 +109,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         Finally
             bNonValidare = False
@@ -166,7 +166,7 @@ Partial Public Class CLECGPRIN
                 Exit Sub
             End If
 
-            If Not CheckCellaShort(e, strMsg) Then Throw New SOLNONEXException(strMsg)
+            If Not CheckCellaShort(e, strMsg) Then Throw New NTSException(strMsg)
 
             '
             '------------------BEFORECOLUPDATE --------------------------------
@@ -185,9 +185,9 @@ Partial Public Class CLECGPRIN
             '
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
 
@@ -202,7 +202,7 @@ Partial Public Class CLECGPRIN
                 If Not oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "TABCAMC", "N", "", dttTemp, "", "", "") Then
                     ' An unknown cause is reported through an event rather than an exception, and
                     ' the code is then reset to 0.
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128759032328784000, "Causale movimentazione cespiti |" & e.ProposedValue.ToString & "| inesistente")))
+                    ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032328784000, "Causale movimentazione cespiti |" & e.ProposedValue.ToString & "| inesistente")))
                     e.Row.Item("me_codcamc") = 0
                     e.Row.Item("xx_codcamc") = ""
                     dttTemp.Clear()
@@ -218,9 +218,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -238,7 +238,7 @@ Partial Public Class CLECGPRIN
             End If
 
             If Not oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "ANACESP", "N", "", dttAnacesp, "", "", "") Then
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128455509221642000, "Codice cespite |" & e.ProposedValue.ToString & "| inesistente")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128455509221642000, "Codice cespite |" & e.ProposedValue.ToString & "| inesistente")))
                 ' An unknown asset code is replaced by 0 in both the proposed value and the row,
                 ' so the bad code is not stored.
                 e.ProposedValue = 0
@@ -279,23 +279,23 @@ Partial Public Class CLECGPRIN
 
             If strCemoTipmov = "P" Or strCemoTipmov = "T" Then
                 If oCldPrin.MovcespHasCespitiCollegati(strDittaCorrente, NTSCInt(e.ProposedValue)) Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("MSG_INFO", oApp.Tr(Me, 128457282081840000, "Attenzione! Esistono cespiti secondari collegati a questo cespite.")))
+                    ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 128457282081840000, "Attenzione! Esistono cespiti secondari collegati a questo cespite.")))
                 End If
 
 
                 'ESISTE IL CESPITE COLLEGATO...????????????
 
                 If oCldPrin.MovcespIsCespiteCollegato(strDittaCorrente, NTSCInt(e.ProposedValue)) Then
-                    ThrowRemoteEvent(New SOLNONEXEventArgs("MSG_INFO", oApp.Tr(Me, 128457282562476000, "Attenzione! Questo cespite è collegato ad un cespite principale.")))
+                    ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 128457282562476000, "Attenzione! Questo cespite è collegato ad un cespite principale.")))
                 End If
             End If
 
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -312,7 +312,7 @@ Partial Public Class CLECGPRIN
             If NTSCDate(e.ProposedValue) < NTSCDate(dttDitta.Rows(0)("tb_dtulcalamm")) Or NTSCDate(e.ProposedValue) <= NTSCDate(dttDitta.Rows(0)("tb_dtulcontce")) _
                         Or NTSCDate(e.ProposedValue) <= NTSCDate(dttDitta.Rows(0)("tb_dtulregce")) Then
 
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 128455821982778000, "Data registrazione non ammessa : anteriore ad una delle ultime elaborazioni definitive  cespiti (vedi anagrafica ditta) ")))
+                ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128455821982778000, "Data registrazione non ammessa : anteriore ad una delle ultime elaborazioni definitive  cespiti (vedi anagrafica ditta) ")))
                 ' The edit is not cancelled; the proposed value is replaced with 31/12/2099
                 ' instead.
                 e.ProposedValue = IntSetDate("31/12/2099")
@@ -321,9 +321,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -351,7 +351,7 @@ Partial Public Class CLECGPRIN
             '
             'E’ stata modificata la griglia quindi lancio l’evento
             '
-            ThrowRemoteEvent(New SOLNONEXEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName))
+            ThrowRemoteEvent(New NTSEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName))
 
             'Do Loop interruttore analitico forzare il ciclo del before col update intero
             If bNonValidare Then Exit Sub
@@ -376,9 +376,9 @@ Partial Public Class CLECGPRIN
             '
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -394,9 +394,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -408,9 +408,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -422,9 +422,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -437,9 +437,9 @@ Partial Public Class CLECGPRIN
             e.Row.Item("me_civfoamant") = NTSCDec(e.ProposedValue)
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -449,9 +449,9 @@ Partial Public Class CLECGPRIN
             e.Row.Item("me_civfoamac") = NTSCDec(e.ProposedValue)
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -462,9 +462,9 @@ Partial Public Class CLECGPRIN
 
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
@@ -474,9 +474,9 @@ Partial Public Class CLECGPRIN
             e.Row.Item("me_civminusval") = NTSCDec(e.ProposedValue)
         Catch Err As Exception
             If GestErrorCallThrow() Then
-                Throw New SOLNONEXException(GestError(Err, Me, "", oApp.InfoError, "", False))
+                Throw New NTSException(GestError(Err, Me, "", oApp.InfoError, "", False))
             Else
-                ThrowRemoteEvent(New SOLNONEXEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(Err, Me, "", oApp.InfoError, "", False)))
             End If
         End Try
     End Sub
