@@ -34,7 +34,12 @@ Public Class CLD__BASE
 
   ''' <summary>The rows of a query, with the string columns' lengths of the database.</summary>
   Public Function OpenRecordset(ByVal strSQL As String, ByVal ParamArray aParams() As Object) As DataTable
-    Dim dtt As New DataTable
+    Return OpenRecordsetIn(New DataTable, strSQL, aParams)
+  End Function
+
+  ''' <summary>As OpenRecordset, into the table given (its rows emptied first).</summary>
+  Public Function OpenRecordsetIn(ByVal dtt As DataTable, ByVal strSQL As String, ByVal ParamArray aParams() As Object) As DataTable
+    dtt.Clear()
     Using da As New NpgsqlDataAdapter(CreaComando(strSQL, aParams))
       da.Fill(dtt)
     End Using
@@ -226,35 +231,33 @@ Public Class CLD__BASE
       Case "TABESCO" : strTabella = "tabesco" : strChiave = "tb_codesco" : strDescrCol = "tb_desesco"
       Case "TABPECG" : strTabella = "tabpecg" : strChiave = "tb_codpecg" : strDescrCol = ""
       Case "TABPECE" : strTabella = "tabpece" : strChiave = "tb_codpece" : strDescrCol = ""
-      Case "TABANAZ" : strTabella = "tabanaz" : strChiave = "codditt" : strDescrCol = "tb_azrags"
+      Case "TABANAZ" : strTabella = "tabanaz" : strChiave = "codditt" : strDescrCol = "tb_azragsoc"
       Case "ANADITAC" : strTabella = "anaditac" : strChiave = "codditt" : strDescrCol = ""
       Case "ANADITACS" : strTabella = "anaditacs" : strChiave = "codditt" : strDescrCol = ""
-      Case "ANADITACE" : strTabella = "anaditace" : strChiave = "ae_escomp" : strDescrCol = ""
-      Case "ANADITASD" : strTabella = "anaditasd" : strChiave = "asd_codstsa" : strDescrCol = "asd_descr"
+      Case "ANADITACE" : strTabella = "anaditace" : strChiave = "ae_escomp" : strDescrCol = "" : strTipoCod = "N"
+      Case "ANADITASD" : strTabella = "anaditasd" : strChiave = "asd_codstsa" : strDescrCol = "asd_descr" : strFiltro = " AND asd_escomp = @p2"
       Case "ANAZIVA" : strTabella = "anaziva" : strChiave = "ai_anno" : strDescrCol = ""
       Case "TABVALU" : strTabella = "tabvalu" : strChiave = "tb_codvalu" : strDescrCol = "tb_desvalu"
       Case "TABCAMC" : strTabella = "tabcamc" : strChiave = "tb_codcamc" : strDescrCol = "tb_descamc"
       Case "TABUSAT" : strTabella = "tabusat" : strChiave = "tb_codusat" : strDescrCol = "tb_desusat"
       Case "TABRTAC" : strTabella = "tabrtac" : strChiave = "tb_codrtac" : strDescrCol = "tb_desrtac"
       Case "TABTRIB" : strTabella = "tabtrib" : strChiave = "tb_codtrib" : strDescrCol = "tb_destrib"
-      Case "TABCAUS" : strTabella = "tabcaus" : strChiave = "tb_codcaus" : strDescrCol = "tb_descaus"
+      Case "TABCAUS" : strTabella = "tabcaus" : strChiave = "tb_codcaus" : strDescrCol = "tb_descaus" : strFiltro = " AND tb_anno = @p2"
       Case "TABPAGA" : strTabella = "tabpaga" : strChiave = "tb_codpaga" : strDescrCol = "tb_despaga"
-      Case "ANACESP" : strTabella = "anacesp" : strChiave = "ac_codcesp" : strDescrCol = "ac_descr"
+      Case "ANACESP" : strTabella = "anacesp" : strChiave = "ae_codcesp" : strDescrCol = "ae_descr1"
       Case Else
         Throw New NTSException("ValCodiceDb: tipo di codice sconosciuto " & strTipo)
     End Select
 
-    If strChiave = "codditt" Then
-      strFiltro = strFiltro
-    ElseIf strTipoCod = "N" Then
+    If strTipoCod = "N" Then
       If Not Integer.TryParse(strCodice.Trim, nCodice) Then Return False
-      strFiltro = " AND " & strChiave & " = @p1" & strFiltro
       lstPar.Add(nCodice)
     Else
-      strFiltro = " AND " & strChiave & " = @p1" & strFiltro
       lstPar.Add(strCodice)
     End If
-    dttOut = OpenRecordset("SELECT * FROM " & strTabella & " WHERE codditt = @p0" & strFiltro, lstPar.ToArray)
+    If strFiltro.Contains("@p2") Then lstPar.Add(NTSCInt(strP1))
+    dttOut = OpenRecordsetIn(If(dttOut, New DataTable), "SELECT * FROM " & strTabella & " WHERE " & _
+                             If(strTabella = "tabvalu", "@p0 = @p0", "codditt = @p0") & " AND " & strChiave & " = @p1" & strFiltro, lstPar.ToArray)
     If dttOut.Rows.Count = 0 Then
       strDescr = ""
       Return False
