@@ -9,7 +9,35 @@ Partial Public Class CLDCGPRIN
 
 #Region " Registrations "
 
-  ''' <summary>Loads a registration (or prepares a new one) into dsPrin and returns, ByRef, its causal row, VAT registers/protocols and flags; False with strImpBollo set to a message on failure.</summary>
+  ''' <summary>The company of the registration last opened (CaricaArrayCaucset gets none).</summary>
+  Protected strDittaReg As String = ""
+
+  ''' <summary>PRINOT rows with their xx_ helper columns: account descriptions and flags, causal and template fields.</summary>
+  Protected Const SQL_PRINOT As String = _
+    "SELECT p.*, COALESCE(a.an_descr1, '')::varchar AS xx_conto, COALESCE(c.an_descr1, '')::varchar AS xx_descontrop, " & _
+    "COALESCE(a.an_flci, ' ')::varchar AS xx_flci, COALESCE(a.an_accperi, 'N')::varchar AS xx_accperi, " & _
+    "COALESCE(a.an_cksegno, '0')::varchar AS xx_cksegno, COALESCE(a.an_tipo, ' ')::varchar AS xx_tipo, " & _
+    "COALESCE(a.an_tpsogiva, ' ')::varchar AS xx_tpsogiva, COALESCE(a.an_sosppr, 'N')::varchar AS xx_sosppr, " & _
+    "COALESCE(v.tb_desvalu, '')::varchar AS xx_desvalu, COALESCE(d.asd_descr, '')::varchar AS xx_descss, " & _
+    "COALESCE(t.tb_tipmov, ' ')::varchar AS xx_tipmov, " & _
+    "CASE WHEN p.pn_dare <> 0 THEN p.pn_dare ELSE p.pn_avere END AS xx_importoda, " & _
+    "CASE WHEN p.pn_dareval <> 0 THEN p.pn_dareval ELSE p.pn_avereval END AS xx_impvalda, " & _
+    "COALESCE(s.cs_darave, ' ')::varchar AS xx_daraved, COALESCE(s.cs_tcd, ' ')::varchar AS xx_tcd, COALESCE(s.cs_cd, 0) AS xx_cd, " & _
+    "COALESCE(s.cs_ccd, 0) AS xx_ccd, COALESCE(s.cs_mastrod, 0) AS xx_mastrod, COALESCE(s.cs_propobb, 'P')::varchar AS xx_propobb, " & _
+    "COALESCE(s.cs_desriga, '')::varchar AS xx_desriga, COALESCE(s.cs_helpriga, '')::varchar AS xx_helpriga, " & _
+    "COALESCE(s.cs_tipoop, 0) AS xx_tipoop, COALESCE(s.cs_autdescau, 0) AS xx_autdescau, COALESCE(s.cs_autimp, 0) AS xx_autimp, " & _
+    "COALESCE(s.cs_incrtot1, 0) AS xx_incrtot1, COALESCE(s.cs_incrtot2, 0) AS xx_incrtot2, COALESCE(s.cs_autcontr, 0) AS xx_autcontr, " & _
+    "COALESCE(s.cs_order, 0) AS xx_order, COALESCE(s.cs_autimpss, 'N')::varchar AS xx_autimpss, " & _
+    "COALESCE(s.cs_impnonm, 'N')::varchar AS xx_impnonm, COALESCE(s.cs_autconto, 0) AS xx_autconto, " & _
+    "COALESCE(s.cs_codcacad, 0) AS xx_codcacad, COALESCE(s.cs_codcacaa, 0) AS xx_codcacaa " & _
+    "FROM prinot p LEFT JOIN anagra a ON a.codditt = p.codditt AND a.an_conto = p.pn_conto " & _
+    "LEFT JOIN anagra c ON c.codditt = p.codditt AND c.an_conto = p.pn_controp " & _
+    "LEFT JOIN tabvalu v ON v.tb_codvalu = p.pn_codvalu AND p.pn_codvalu <> 0 " & _
+    "LEFT JOIN anaditasd d ON d.codditt = p.codditt AND d.asd_escomp = p.pn_escomp AND d.asd_codstsa = p.pn_codstsa " & _
+    "LEFT JOIN tabcauc t ON t.codditt = p.codditt AND t.tb_codcauc = p.pn_causale " & _
+    "LEFT JOIN caucset s ON s.codditt = p.codditt AND s.cs_codcauc = p.pn_causale AND s.cs_riga = p.pn_csriga AND p.pn_csriga <> 0 "
+
+  ''' <summary>Loads a registration (or prepares a new one, lNumreg = 0) into dsPrin with every table the entity reads and their helper columns; returns ByRef its causal row, VAT registers/protocols, fiscal year and flags.</summary>
   Public Overridable Function Apri(ByVal strDitta As String, ByVal strDatreg As String, ByVal lNumreg As Integer, ByRef strPnint As String, _
                                    ByVal bTestaPnInt As Boolean, ByRef dsPrin As DataSet, ByVal lModuliAbilitatiDitta As Integer, _
                                    ByVal bGestRatei As Boolean, ByVal bProfessionista As Boolean, ByVal bRitenute As Boolean, ByVal bCespiti As Boolean, _
@@ -20,8 +48,132 @@ Partial Public Class CLDCGPRIN
                                    ByRef strAlfpro2 As String, ByRef nNumpro2 As Integer, ByRef bCausale99 As Boolean, _
                                    ByRef strImpBollo As String, ByRef bCa2 As Boolean, ByRef lIIttproesebappo As Integer, _
                                    ByRef lIItttasks As Integer) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtData As Date = NTSCDate(strDatreg)
+    Dim lstPar As New List(Of Object) From {strDitta, dtData, lNumreg}
+    Dim dttPrinot As DataTable
+    Dim dttMoviva As DataTable
+    Dim nCausale As Integer = 0
+
+    strDittaReg = strDitta
+    strImpBollo = ""
+    bRegistrazIva = False
+    bGiroAutom = True
+    bAutoDoubleIvaSTD = True
+    bCausaleSpecifica = False
+    bRegNonModifCanc = False
+    bCausale99 = False
+    lIIttproesebappo = 0
+    lIItttasks = 0
+    strTregiva1 = " " : nRegiva1 = 0 : strAlfpro1 = "§" : nNumpro1 = 0
+    strTregiva2 = " " : nRegiva2 = 0 : strAlfpro2 = "§" : nNumpro2 = 0
+
+    dsPrin = New DataSet
+    If bTestaPnInt Then lstPar.Add(strPnint)
+    dttPrinot = OpenRecordsetIn(New DataTable("PRINOT"), SQL_PRINOT & "WHERE p.codditt = @p0 AND p.pn_datreg = @p1 AND p.pn_numreg = @p2" & _
+                                If(bTestaPnInt, " AND p.pn_integr = @p3", "") & " ORDER BY p.pn_riga", lstPar.ToArray)
+    For Each dtr As DataRow In dttPrinot.Rows
+      If Not bGestRatei AndAlso (dtr("xx_accperi").ToString = "D" OrElse dtr("xx_accperi").ToString = "S") Then dtr("xx_accperi") = "N"
+      If Not bProfessionista Then dtr("xx_sosppr") = "N"
+    Next
+    dsPrin.Tables.Add(dttPrinot)
+    If dttPrinot.Rows.Count > 0 Then
+      nCausale = NTSCInt(dttPrinot.Rows(0)("pn_causale"))
+      nEscomp = NTSCInt(dttPrinot.Rows(0)("pn_escomp"))
+      strPnint = dttPrinot.Rows(0)("pn_integr").ToString
+    End If
+
+    dttMoviva = OpenRecordsetIn(New DataTable("MOVIVA"), "SELECT m.*, COALESCE(a.an_descr1, '')::varchar AS xx_descr1, " & _
+                                "COALESCE(i.tb_desciva, '')::varchar AS xx_desciva, COALESCE(i.tb_revcharge, 'N')::varchar AS xx_revcharge, " & _
+                                "'N'::varchar AS xx_rsmvidim FROM moviva m " & _
+                                "LEFT JOIN anagra a ON a.codditt = m.codditt AND a.an_conto = m.mi_conto " & _
+                                "LEFT JOIN tabciva i ON i.codditt = m.codditt AND i.tb_codciva = m.mi_codiva " & _
+                                "WHERE m.codditt = @p0 AND m.mi_datreg = @p1 AND m.mi_numreg = @p2 ORDER BY m.mi_riga", strDitta, dtData, lNumreg)
+    dsPrin.Tables.Add(dttMoviva)
+
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("SCADEN"), "SELECT s.*, 0::numeric AS xx_importoda, 0::numeric AS xx_impvalda, " & _
+                      "COALESCE(a.an_descr1, '')::varchar AS xx_conto, 'N'::varchar AS xx_abbuono FROM scaden s " & _
+                      "LEFT JOIN anagra a ON a.codditt = s.codditt AND a.an_conto = s.sc_conto WHERE s.codditt = @p0 AND " & _
+                      "((s.sc_datreg = @p1 AND s.sc_numreg = @p2) OR (s.sc_dtsaldato = @p1 AND s.sc_rgsaldato = @p2) OR " & _
+                      "EXISTS (SELECT 1 FROM prinot p WHERE p.codditt = s.codditt AND p.pn_datreg = @p1 AND p.pn_numreg = @p2 AND " & _
+                      "p.pn_scadenz = 'S' AND p.pn_numpar <> 0 AND p.pn_conto = s.sc_conto AND p.pn_annpar = s.sc_annpar AND " & _
+                      "p.pn_alfpar = s.sc_alfpar AND p.pn_numpar = s.sc_numpar)) " & _
+                      "ORDER BY s.sc_conto, s.sc_annpar, s.sc_alfpar, s.sc_numpar, s.sc_numrata", strDitta, dtData, lNumreg))
+
+    dsPrin.Tables.Add(New DataTable("CAUCSET"))
+    CaricaCaucset(strDitta, nCausale, dsPrin)
+
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("PRIANA"), "SELECT * FROM priana WHERE codditt = @p0 AND pa_datreg = @p1 AND pa_numreg = @p2 " & _
+                      "ORDER BY pa_riga, pa_rigaa", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("PRIANA2"), "SELECT * FROM priana2 WHERE codditt = @p0 AND pa2_datreg = @p1 AND pa2_numreg = @p2 " & _
+                      "ORDER BY pa2_riga, pa2_rigarg, pa2_rigaa", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("MOVUSAT"), "SELECT u.*, COALESCE(t.tb_desusat, '')::varchar AS xx_codusat, " & _
+                      "COALESCE(t.tb_ceduto, 'N')::varchar AS xx_ceduto FROM movusat u " & _
+                      "LEFT JOIN tabusat t ON t.codditt = u.codditt AND t.tb_codusat = u.mu_codusat " & _
+                      "WHERE u.codditt = @p0 AND u.mu_datregr = @p1 AND u.mu_numregr = @p2 ORDER BY u.mu_progr", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("PRFATT"), "SELECT f.*, COALESCE(r.tb_desrtac, '')::varchar AS xx_codrtac, " & _
+                      "round(f.rx_compens * f.rx_percomp / 100, 2) AS xx_imponrit FROM prfatt f " & _
+                      "LEFT JOIN tabrtac r ON r.codditt = f.codditt AND r.tb_codrtac = f.rx_codrtac " & _
+                      "WHERE f.codditt = @p0 AND f.rx_datreg = @p1 AND f.rx_numreg = @p2 ORDER BY f.rx_rigareg", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("PRINCPAG"), "SELECT p.*, COALESCE(f.rx_codrtac, 0) AS xxx_codrtac, " & _
+                      "COALESCE(r.tb_desrtac, '')::varchar AS xx_codrtac, COALESCE(f.rx_netto, 0) AS xx_netto, COALESCE(f.rx_totdoc, 0) AS xx_totdoc, " & _
+                      "COALESCE(f.rx_compens, 0) AS xx_compens, COALESCE(f.rx_nonsogg, 0) AS xx_nonsogg, COALESCE(f.rx_iva, 0) AS xx_iva, " & _
+                      "COALESCE(f.rx_ritenut, 0) AS xx_ritenut, COALESCE(round(f.rx_compens * f.rx_percomp / 100, 2), 0) AS xx_imponrit FROM princpag p " & _
+                      "LEFT JOIN prfatt f ON f.codditt = p.codditt AND f.rx_datreg = p.rxp_datregr AND f.rx_numreg = p.rxp_numregr AND f.rx_rigareg = p.rxp_rigaregr " & _
+                      "LEFT JOIN tabrtac r ON r.codditt = f.codditt AND r.tb_codrtac = f.rx_codrtac " & _
+                      "WHERE p.codditt = @p0 AND p.rxp_datreg = @p1 AND p.rxp_numreg = @p2 ORDER BY p.rxp_rigareg, p.rxp_rigaregr", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("RITENUT"), "SELECT r.*, COALESCE((SELECT c.tb_descaus FROM tabcaus c WHERE c.codditt = r.codditt " & _
+                      "AND c.tb_codcaus = r.rt_codtpco AND c.tb_anno = r.rt_7annoc), '')::varchar AS xx_codtpco, COALESCE((SELECT t.tb_destrib FROM tabtrib t " & _
+                      "WHERE t.codditt = r.codditt AND t.tb_codtrib = r.rt_7cdtri), '')::varchar AS xx_7cdtri, r.rt_compens - r.rt_7quopro AS xx_nettoimp " & _
+                      "FROM ritenut r WHERE r.codditt = @p0 AND r.rt_datreg = @p1 AND r.rt_numreg = @p2 ORDER BY r.rt_progr", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("PAGCOMP"), "SELECT * FROM pagcomp WHERE codditt = @p0 AND rtp_datreg = @p1 AND rtp_numreg = @p2 " & _
+                      "ORDER BY rtp_rigareg, rtp_progr, rtp_numrata", strDitta, dtData, lNumreg))
+    dsPrin.Tables.Add(OpenRecordsetIn(New DataTable("MOVCESP"), "SELECT m.*, COALESCE(a.an_descr1, '')::varchar AS xx_conto, " & _
+                      "COALESCE(t.tb_descamc, '')::varchar AS xx_codcamc, COALESCE(c.ae_descr1, '')::varchar AS xx_codcesp FROM movcesp m " & _
+                      "LEFT JOIN anagra a ON a.codditt = m.codditt AND a.an_conto = m.me_conto " & _
+                      "LEFT JOIN tabcamc t ON t.codditt = m.codditt AND t.tb_codcamc = m.me_codcamc " & _
+                      "LEFT JOIN anacesp c ON c.codditt = m.codditt AND c.ae_codcesp = m.me_codcesp " & _
+                      "WHERE m.codditt = @p0 AND m.me_datregpn = @p1 AND m.me_numregpn = @p2 ORDER BY m.me_rigaregpn, m.me_codcesp, m.me_riga", _
+                      strDitta, dtData, lNumreg))
+
+    ' The causal: its row (for a new registration an empty table with the columns) and its VAT registers.
+    If dttTabcauc Is Nothing Then dttTabcauc = New DataTable
+    ValCodiceDb(nCausale.ToString, strDitta, "TABCAUC", "N", "", dttTabcauc)
+    If dttTabcauc.Rows.Count > 0 Then
+      With dttTabcauc.Rows(0)
+        bCausaleSpecifica = .Item("tb_codpcon").ToString.Trim <> ""
+        If .Item("tb_tipreg").ToString.Trim <> "" Then
+          bRegistrazIva = True
+          strTregiva1 = .Item("tb_tipreg").ToString
+          nRegiva1 = NTSCInt(.Item("tb_numregi"))
+          strTregiva2 = .Item("tb_tipreg2").ToString
+          nRegiva2 = NTSCInt(.Item("tb_numregi2"))
+        End If
+      End With
+      ' The protocols are those of the VAT rows of each register.
+      For Each dtr As DataRow In dttMoviva.Rows
+        If strAlfpro1 = "§" AndAlso dtr("mi_tregiva").ToString = strTregiva1 AndAlso NTSCInt(dtr("mi_nregiva")) = nRegiva1 Then
+          strAlfpro1 = dtr("mi_alfpro").ToString : nNumpro1 = NTSCInt(dtr("mi_numpro"))
+        ElseIf strAlfpro2 = "§" AndAlso strTregiva2.Trim <> "" AndAlso dtr("mi_tregiva").ToString = strTregiva2 AndAlso NTSCInt(dtr("mi_nregiva")) = nRegiva2 Then
+          strAlfpro2 = dtr("mi_alfpro").ToString : nNumpro2 = NTSCInt(dtr("mi_numpro"))
+        End If
+      Next
+    End If
+    Return True
   End Function
+
+  ''' <summary>Fills ds.Tables("CAUCSET") with the template rows of causal nCausale (cs_deleted "N") padded to 200 (MAXARRAYITEM) rows with blank ones (cs_riga 0, cs_deleted "S").</summary>
+  Protected Sub CaricaCaucset(ByVal strDitta As String, ByVal nCausale As Integer, ByRef ds As DataSet)
+    Dim dtt As DataTable = ds.Tables("CAUCSET")
+    OpenRecordsetIn(dtt, "SELECT c.*, 'N'::varchar AS cs_deleted FROM caucset c WHERE c.codditt = @p0 AND c.cs_codcauc = @p1 ORDER BY c.cs_riga", _
+                    strDitta, nCausale)
+    SetTableDefaultValueFromDB("CAUCSET", ds)
+    dtt.Columns("cs_deleted").DefaultValue = "S"
+    dtt.Columns("codditt").DefaultValue = strDitta
+    Do While dtt.Rows.Count < 200
+      dtt.Rows.Add(dtt.NewRow)
+    Loop
+    dtt.AcceptChanges()
+  End Sub
 
   ''' <summary>Saves (new/update) or deletes ("D") the registration in dsShared in one transaction; returns ByRef the protocol/document numbers used and szErr ("", "NUMPRO1_N:", "NUMPRO2_N:", "NUMDOCNEW:" or a message).</summary>
   Public Overridable Function Salva(ByVal strDitta As String, ByRef dsShared As DataSet, ByVal strState As String, ByVal strDatreg As String, _
@@ -53,9 +205,10 @@ Partial Public Class CLDCGPRIN
     Throw New NotImplementedException("registrations")
   End Function
 
-  ''' <summary>Loads the counter-entry lines (CAUCSET) of causal nCausale into dsShared.</summary>
+  ''' <summary>Loads the template lines (CAUCSET, padded to 200 rows) of causal nCausale, for the company of the open registration, into dsShared.</summary>
   Public Overridable Function CaricaArrayCaucset(ByVal nCausale As Integer, ByVal bRicarica As Boolean, ByRef dsShared As DataSet) As Boolean
-    Throw New NotImplementedException("registrations")
+    CaricaCaucset(strDittaReg, nCausale, dsShared)
+    Return True
   End Function
 
   ''' <summary>Checks that the document number/series is not already used for the account; returns False with the message in strMsg when it is.</summary>
@@ -101,29 +254,43 @@ Partial Public Class CLDCGPRIN
     Return Not TypeOf oData Is DBNull
   End Function
 
-  ''' <summary>Tells whether the registration is already printed on the stamped (definitive) VAT registers.</summary>
+  ''' <summary>Tells whether the registration is already printed on the stamped VAT registers: one of its VAT rows' registers (tabregb, year of the date) is printed up to a later date, or up to the same date and a number not lower.</summary>
   Public Overridable Function IsRegivaSuBollati(ByVal strDitta As String, ByVal dttDitta As DataTable, ByVal strDatreg As String, _
                                                 ByVal lNumreg As Integer) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtData As Date = NTSCDate(strDatreg)
+    Return NTSCInt(GetValue("SELECT count(*) FROM moviva m JOIN tabregb b ON b.codditt = m.codditt AND b.tb_tiporeg = m.mi_tregiva AND " & _
+                            "b.tb_nreg = m.mi_nregiva AND b.tb_anno = @p3 WHERE m.codditt = @p0 AND m.mi_datreg = @p1 AND m.mi_numreg = @p2 AND " & _
+                            "(b.tb_dtulst > @p1 OR (b.tb_dtulst = @p1 AND b.tb_rgulst >= @p2))", strDitta, dtData, lNumreg, dtData.Year)) > 0
   End Function
 
-  ''' <summary>Takes and returns the next registration number for the company at date strDatreg.</summary>
+  ''' <summary>Takes and returns the next registration number for the company (numbering kind "PN", series " ", year of strDatreg).</summary>
   Public Overridable Function LegAggRegcDitt(ByVal strDitta As String, ByVal strDatreg As String) As Integer
-    Throw New NotImplementedException("registrations")
+    Return NTSCInt(GetValue("INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) VALUES (@p0, 'PN', ' ', @p1, 1) " & _
+                            "ON CONFLICT (codditt, tb_numtipo, tb_numserie, tb_numanno) DO UPDATE SET tb_numprog = tabnuma.tb_numprog + 1 " & _
+                            "RETURNING tb_numprog", strDitta, NTSCDate(strDatreg).Year))
   End Function
 
-  ''' <summary>Reads a numbering counter (type "A" document, "P" protocol, "Q" partita, "RT", "MU" …) for series and year; returns the number to use.</summary>
+  ''' <summary>Reads a numbering counter (kind "A" document, "P" protocol, "Q" partita, "RT", "MU" …) for series and year and returns the next number; when the counter is not set up, 1 if bIncrementa, else 0.</summary>
   Public Overridable Function LegNuma(ByVal strDitta As String, ByVal strTipoNum As String, ByVal strSerie As String, _
                                       ByVal nAnno As Integer, ByVal bIncrementa As Boolean) As Integer
-    Throw New NotImplementedException("registrations")
+    Dim oProg As Object = GetValue("SELECT tb_numprog FROM tabnuma WHERE codditt = @p0 AND tb_numtipo = @p1 AND tb_numserie = @p2 AND tb_numanno = @p3", _
+                                   strDitta, strTipoNum, strSerie, nAnno)
+    If TypeOf oProg Is DBNull Then Return If(bIncrementa, 1, 0)
+    Return NTSCInt(oProg) + 1
   End Function
 
-  ''' <summary>Updates a numbering counter (type, series, year) with lNumero and returns the number actually assigned.</summary>
+  ''' <summary>Records lNumero as used on a numbering counter (kind, series, year), creating the counter when missing; the counter keeps its highest number. Returns lNumero.</summary>
   Public Overridable Function AggNuma(ByVal strDitta As String, ByVal strTipoNum As String, ByVal strSerie As String, _
                                       ByVal nAnno As Integer, ByVal lNumero As Integer, ByVal bFlag1 As Boolean, _
                                       ByVal bFlag2 As Boolean, ByVal strParam As String, ByVal oParam As Object) As Integer
-    Throw New NotImplementedException("registrations")
+    Execute("INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) VALUES (@p0, @p1, @p2, @p3, @p4) " & _
+            "ON CONFLICT (codditt, tb_numtipo, tb_numserie, tb_numanno) DO UPDATE SET tb_numprog = GREATEST(tabnuma.tb_numprog, @p4)", _
+            strDitta, strTipoNum, strSerie, nAnno, lNumero)
+    Return lNumero
   End Function
+
+
+
 
   ''' <summary>Returns the last counter account used with this causal and customer/supplier (0 if none).</summary>
   Public Overridable Function RegIvaGetLastContropUsata(ByVal strDitta As String, ByVal lContoCF As Integer, ByVal nCausale As Integer) As Integer

@@ -16,8 +16,27 @@ insert into tabcontr (codditt, tb_codcontr, tb_descontr, tb_conto) values ('PROV
 -- == Accounts ==
 insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
   ('PROVA', 2702, 'Erario c/IVA split payment', 'S');
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_pariva, an_codfis, an_partite, an_scaden) values
+  ('PROVA', 1000, 'Cassa', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1010, 'Banca c/c', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1020, 'Spese generali', 'S', '', '', 'N', 'N'),
+  ('PROVA', 11001, 'Rossi S.p.A.', 'C', '01234567890', '01234567890', 'N', 'N'),
+  ('PROVA', 11501, 'Bianchi S.r.l.', 'F', '09876543210', 'BNCMRA80A01H501U', 'N', 'N');
 
 -- == Registrations ==
+insert into tabcauc (codditt, tb_codcauc, tb_descauc) values
+  ('PROVA', 1, 'Giroconto'),
+  ('PROVA', 2, 'Versamento in banca');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),
+  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca');
+insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
+                    pn_darave, pn_dare, pn_avere, pn_importo, pn_csriga, pn_dtvaluta, pn_datini, pn_datfin) values
+  ('PROVA', '2026-01-15', 1, 1, 2026, 2, 'Versamento in banca', 'Versamento contanti', 1010, 1000, 'D', 500, 0, 500, 1,
+   '2026-01-15', '2026-01-15', '2026-01-15'),
+  ('PROVA', '2026-01-15', 1, 2, 2026, 2, 'Versamento in banca', 'Versamento contanti', 1000, 1010, 'A', 0, 500, -500, 2,
+   '2026-01-15', '2026-01-15', '2026-01-15');
+insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'PN', ' ', 2026, 1);
 
 -- == VAT ==
 
