@@ -325,7 +325,7 @@ Partial Public Class CLECGPRIN
 
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032637772000, "Causale compenso |" & _
                                    e.ProposedValue.ToString & "| inesistente per l'anno indicato (|" & e.Row("rt_7annoc").ToString & "|).")))
-                    e.Row("rt_codtpco") = 0
+                    e.ProposedValue = 0
                     e.Row("xx_codtpco") = ""
                     dttTab.Clear()
                 Else
@@ -358,7 +358,7 @@ Partial Public Class CLECGPRIN
                 If oCldPrin.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABTRIB", _
                     "S", "", dttTemp, "", "", "") = False Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032651032000, "Codice tributo |" & e.ProposedValue.ToString & "| inesistente")))
-                    e.Row("rt_7cdtri") = ""
+                    e.ProposedValue = ""
                     dttTemp.Clear()
                     Exit Sub
                 Else

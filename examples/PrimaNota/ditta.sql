@@ -26,5 +26,62 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 -- == Open items ==
 
 -- == Withholding and professionals ==
+-- PROVA: a professional supplier who is a withholding payee (percipiente), his fee-note and payment causals.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_totcron) values
+  ('PROVA', 4001, 'Compensi professionali', 'S', 0),
+  ('PROVA', 4002, 'Erario c/ritenute da versare', 'S', 0),
+  ('PROVA', 4003, 'Banca Popolare c/c', 'S', 16),
+  ('PROVA', 14001, 'Avv. Mario Rossi', 'F', 0),
+  ('PROVA', 14002, 'Geom. Carlo Neri', 'F', 0);
+insert into percip (codditt, pe_codper, pe_conto, pe_descr, pe_7tipo, pe_7cdcau, pe_7perimp, pe_7perrit, pe_7percom, pe_7perpre)
+values ('PROVA', 1, 14001, 'Avv. Mario Rossi', 1, 1, 100, 20, 0, 0);
+insert into tabtrib (codditt, tb_codtrib, tb_destrib) values ('PROVA', '1040', 'Ritenute su redditi di lavoro autonomo');
+insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
+  ('PROVA', 1, 2025, 'A - Prestazioni di lavoro autonomo', '1040'),
+  ('PROVA', 1, 2026, 'A - Prestazioni di lavoro autonomo', '1040');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
+  ('PROVA', 300, 'Notula professionista', '1'),
+  ('PROVA', 301, 'Pagamento compenso professionista', '1');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
+  ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
+  ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
+  ('PROVA', 301, 1, 1, 'F', 0, 'D', 'Pagamento compenso', 2),
+  ('PROVA', 301, 2, 2, ' ', 4003, 'A', 'Pagamento compenso', 0),
+  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0);
+
+-- STUDIO: a second, professional company (tb_azprofes 'S', cash basis) with its suspended revenue/cost accounts.
+insert into tabanaz (codditt, tb_azragsoc, tb_azcodpcon, tb_azprofes, tb_azstato, tb_azcodrtac, tb_escomp, tb_escompp)
+values ('STUDIO', 'Studio Bianchi Associati', 'PCON', 'S', 'ITA', 1, 2026, 2025);
+insert into anaditac (codditt, ac_percint, ac_gesived, ac_flrifboi, ac_cespint, ac_flgiobol)
+values ('STUDIO', 'N', 'N', 'N', 'N', 'S');
+insert into anaditacs (codditt, acs_cespint, acs_tipoamcont) values ('STUDIO', 'N', 'F');
+insert into tabesco (codditt, tb_codesco, tb_desesco, tb_dtineser, tb_dtfieser, tb_azcoprof)
+values ('STUDIO', 2025, 'Esercizio 2025', '2025-01-01', '2025-12-31', 'C'),
+       ('STUDIO', 2026, 'Esercizio 2026', '2026-01-01', '2026-12-31', 'C');
+insert into tabcontr (codditt, tb_codcontr, tb_descontr, tb_conto) values ('STUDIO', 40, 'Ricavi sospesi', 4501);
+-- Suspended revenue through its counter-account code 40, suspended costs by account.
+insert into tabpecg (codditt, tb_codpecg, tb_contrricsosp, tb_concossosp) values ('STUDIO', 1, 40, 4502);
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_totcron) values
+  ('STUDIO', 4501, 'Ricavi sospesi', 'S', 0),
+  ('STUDIO', 4502, 'Costi sospesi', 'S', 0),
+  ('STUDIO', 4503, 'Banca Intesa c/c', 'S', 16),
+  ('STUDIO', 4504, 'Cassa', 'S', 16),
+  ('STUDIO', 4505, 'Onorari', 'S', 0),
+  ('STUDIO', 4506, 'IVA su vendite', 'S', 0),
+  ('STUDIO', 14501, 'Verdi S.p.A.', 'C', 0);
+insert into tabrtac (codditt, tb_codrtac, tb_desrtac, tb_percomp, tb_perrite)
+values ('STUDIO', 1, 'Soggetto a ritenuta 20%', 100, 20);
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('STUDIO', 60, 'IVA 22%', 22);
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('STUDIO', 1, 'Attività professionale');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
+values ('STUDIO', 'V', 1, 2026, 'Registro fatture emesse', 1);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva) values
+  ('STUDIO', 310, 'Parcella emessa', 'V', 1, 4506, 'A', '1'),
+  ('STUDIO', 311, 'Incasso parcella', ' ', 0, 0, 'D', ' ');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_movcron) values
+  ('STUDIO', 310, 1, 1, 'C', 0, 'D', 'Parcella emessa', '0'),
+  ('STUDIO', 310, 2, 2, ' ', 4505, 'A', 'Parcella emessa', '0'),
+  ('STUDIO', 311, 1, 1, ' ', 4503, 'D', 'Incasso parcella', '0'),
+  ('STUDIO', 311, 2, 2, 'C', 0, 'A', 'Incasso parcella', '1');
 
 -- == Fixed assets, used goods, analytic ==

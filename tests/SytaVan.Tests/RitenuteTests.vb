@@ -1,0 +1,115 @@
+''' <summary>J15 withholding taxes and J16 professionals.</summary>
+<Collection("db")>
+Public Class RitenuteTests
+  Private ReadOnly fx As DbFixture
+
+  Public Sub New(ByVal fixture As DbFixture)
+    fx = fixture
+  End Sub
+
+  ''' <summary>A window's table as the host builds it: the columns of strTabella plus the helper columns.</summary>
+  Private Shared Function TabellaFinestra(ByVal h As Host, ByVal strTabella As String, ByVal ParamArray aHelper() As String) As DataTable
+    Dim dtt As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM " & strTabella & " WHERE false")
+    For Each strCol As String In aHelper
+      dtt.Columns.Add(strCol, If(strCol.StartsWith("xx_codrtac") OrElse strCol = "xx_codtpco" OrElse strCol = "xx_7cdtri", GetType(String), GetType(Decimal)))
+    Next
+    dtt.TableName = strTabella
+    Dim ds As New DataSet
+    ds.Tables.Add(dtt)
+    h.oPrin.oCldPrin.SetTableDefaultValueFromDB(strTabella, ds)
+    dtt.Rows.Add(dtt.NewRow())
+    Return dtt
+  End Function
+
+  <Fact>
+  Public Sub J15FinestraRitenutaCalcolaLaRitenutaEChiedeCausaleETributo()
+    Dim h As New Host(fx)
+    Assert.Equal(1, h.oPrin.GetCodPercipiente("PROVA", 14001, False))
+    Assert.Equal(0, h.oPrin.GetCodPercipiente("PROVA", 14002, False))
+
+    Dim dtt As DataTable = TabellaFinestra(h, "ritenut", "xx_codtpco", "xx_7cdtri", "xx_nettoimp")
+    Assert.True(h.oPrin.SetDataTableRITENUT("PROVA", True, dtt))
+    Dim dtr As DataRow = dtt.Rows(0)
+    dtr("rt_7annoc") = 2026
+    dtr("rt_7totfat") = 1000D
+    dtr("rt_percomp") = 100D
+    dtr("rt_perrite") = 20D
+    Assert.Equal(1000D, CDec(dtr("rt_compens")))
+    Assert.Equal(200D, CDec(dtr("rt_ritenut")))
+    Assert.Equal(800D, CDec(dtr("rt_totdoc")))
+
+    ' Without causal and tribute the window cannot be left.
+    Assert.False(h.oPrin.frmPeftTestPreUnload(dtr))
+    Assert.Contains("La causale è un campo obbligatorio", h.Messaggi())
+    dtr("rt_codtpco") = 1
+    Assert.Equal("1040", CStr(dtr("rt_7cdtri")))
+    Assert.Equal("A - Prestazioni di lavoro autonomo", CStr(dtr("xx_codtpco")))
+    Assert.Equal("Ritenute su redditi di lavoro autonomo", CStr(dtr("xx_7cdtri")))
+    Assert.True(h.oPrin.frmPeftTestPreUnload(dtr))
+    Assert.Equal(DataRowState.Unchanged, dtr.RowState)
+  End Sub
+
+  <Fact>
+  Public Sub FinestraRitenutaRifiutaCausaleDiAltroAnnoETributoIgnoto()
+    Dim h As New Host(fx)
+    Dim dtt As DataTable = TabellaFinestra(h, "ritenut", "xx_codtpco", "xx_7cdtri", "xx_nettoimp")
+    h.oPrin.SetDataTableRITENUT("PROVA", True, dtt)
+    Dim dtr As DataRow = dtt.Rows(0)
+    dtr("rt_7annoc") = 2024
+    dtr("rt_codtpco") = 1
+    Assert.Contains("Causale compenso 1 inesistente per l'anno indicato (2024)", h.Messaggi())
+    Assert.Equal(0, CInt(dtr("rt_codtpco")))
+    dtr("rt_7cdtri") = "9999"
+    Assert.Contains("Codice tributo 9999 inesistente", h.Messaggi())
+    Assert.Equal("", CStr(dtr("rt_7cdtri")))
+    Assert.False(h.oPrin.frmPeftTestPreUnload(dtr))
+  End Sub
+
+  <Fact>
+  Public Sub J16DittaProfessionistaLeggeIContiSospesi()
+    Dim h As New Host(fx, "STUDIO")
+    Assert.True(h.oPrin.bProfessionista)
+    Assert.False(h.oPrin.bRitenute)
+    ' Suspended revenue through its counter-account code, suspended costs by account.
+    Assert.Equal(4501, h.oPrin.lContoRicSosp)
+    Assert.Equal(4502, h.oPrin.lContoCostSosp)
+
+    fx.Esegui("UPDATE tabpecg SET tb_concossosp = 0 WHERE codditt = 'STUDIO'")
+    Try
+      Dim h2 As New Host(fx)
+      h2.oPrin.strDittaCorrente = "STUDIO"
+      Assert.False(h2.oPrin.LeggiDatiDitta("STUDIO", Nothing))
+      Assert.Contains("costi/ricavi sospesi", h2.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabpecg SET tb_concossosp = 4502 WHERE codditt = 'STUDIO'")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub J16FinestraParcellaCalcolaRitenutaENetto()
+    Dim h As New Host(fx, "STUDIO")
+    Dim dtt As DataTable = TabellaFinestra(h, "prfatt", "xx_codrtac", "xx_imponrit")
+    Dim dtr As DataRow = dtt.Rows(0)
+    dtr("rx_totdoc") = 1220D
+    Assert.True(h.oPrin.SetDataTablePROFESS("STUDIO", True, dtt))
+    dtr("rx_codrtac") = 1
+    Assert.Equal("Soggetto a ritenuta 20%", CStr(dtr("xx_codrtac")))
+    dtr("rx_iva") = 220D
+    Assert.Equal(1000D, CDec(dtr("rx_compens")))
+    Assert.Equal(1000D, CDec(dtr("xx_imponrit")))
+    Assert.Equal(200D, CDec(dtr("rx_ritenut")))
+    Assert.Equal(1020D, CDec(dtr("rx_netto")))
+    Assert.True(h.oPrin.frmPrftTestPreUnload(True, "1", dtr))
+
+    ' A withholding above the total is put back to the computed one.
+    dtr("rx_ritenut") = 5000D
+    Assert.Contains("non può essere superiore al Totale documento", h.Messaggi())
+    Assert.Equal(200D, CDec(dtr("rx_ritenut")))
+    ' An issued invoice needs its subjection type; a received one with a withholding asks.
+    dtr("rx_codrtac") = 0
+    Assert.False(h.oPrin.frmPrftTestPreUnload(True, "1", dtr))
+    dtr("rx_ritenut") = 100D
+    h.strRisposta = "NO"
+    Assert.False(h.oPrin.frmPrftTestPreUnload(True, "3", dtr))
+  End Sub
+End Class
