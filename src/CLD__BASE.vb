@@ -266,15 +266,47 @@ Public Class CLD__BASE
     Return True
   End Function
 
-  ''' <summary>The intent declaration nAnnDic/lNumDic with the documents that use its ceiling (DICHINT, PRINOT, TESTMAG).</summary>
+  ''' <summary>
+  ''' The intent declaration nAnnDic/lNumDic with the documents that use its ceiling: DICHINT its
+  ''' row, PRINOT the customer/supplier line (pn_riga 1) of each registration linked to it with
+  ''' pn_imponib the signed taxable amount (debit +, credit -) of its VAT rows whose code is of
+  ''' type 3 (exempt, art. 8), TESTMAG (when bCollegaMG) the warehouse documents linked to it.
+  ''' bErr is set when the declaration does not exist.
+  ''' </summary>
   Public Overridable Function LeggiDatiPlafondDich(ByVal strDitta As String, ByVal strTipoAnagr As String, ByVal nAnnDic As Integer, ByVal lNumDic As Integer, _
                                                    ByVal bCollegaMG As Boolean, ByRef bErr As Boolean, ByRef dsOut As DataSet) As Boolean
-    Throw New NotImplementedException("VAT")
+    Dim dtt As DataTable
+    If dsOut Is Nothing Then dsOut = New DataSet
+    For Each strTab As String In New String() {"DICHINT", "PRINOT", "TESTMAG"}
+      If dsOut.Tables.Contains(strTab) Then dsOut.Tables.Remove(strTab)
+    Next
+    dtt = OpenRecordset("SELECT * FROM dichint WHERE codditt = @p0 AND di_tipo = @p1 AND di_anno = @p2 AND di_numero = @p3", _
+                        strDitta, strTipoAnagr, nAnnDic, lNumDic)
+    dtt.TableName = "DICHINT"
+    dsOut.Tables.Add(dtt)
+    bErr = dtt.Rows.Count = 0
+    If bErr Then Return True
+    dtt = OpenRecordset("SELECT p.pn_datreg, p.pn_numreg, p.pn_conto, coalesce((SELECT sum(CASE WHEN m.mi_darave = 'D' THEN m.mi_imponib " & _
+                        "ELSE -m.mi_imponib END) FROM moviva m JOIN tabciva c ON c.codditt = m.codditt AND c.tb_codciva = m.mi_codiva " & _
+                        "WHERE m.codditt = p.codditt AND m.mi_datreg = p.pn_datreg AND m.mi_numreg = p.pn_numreg AND c.tb_tipiva = 3), 0) AS pn_imponib " & _
+                        "FROM prinot p JOIN anagra a ON a.codditt = p.codditt AND a.an_conto = p.pn_conto " & _
+                        "WHERE p.codditt = @p0 AND p.pn_riga = 1 AND p.pn_dianno = @p1 AND p.pn_dinumero = @p2 AND a.an_tipo = @p3 " & _
+                        "ORDER BY p.pn_datreg, p.pn_numreg", strDitta, nAnnDic, lNumDic, strTipoAnagr)
+    dtt.TableName = "PRINOT"
+    dsOut.Tables.Add(dtt)
+    If bCollegaMG Then
+      dtt = OpenRecordset("SELECT t.* FROM testmag t JOIN anagra a ON a.codditt = t.codditt AND a.an_conto = t.tm_conto " & _
+                          "WHERE t.codditt = @p0 AND t.tm_dianno = @p1 AND t.tm_dinumero = @p2 AND a.an_tipo = @p3 " & _
+                          "ORDER BY t.tm_anno, t.tm_serie, t.tm_numdoc", strDitta, nAnnDic, lNumDic, strTipoAnagr)
+      dtt.TableName = "TESTMAG"
+      dsOut.Tables.Add(dtt)
+    End If
+    Return True
   End Function
 
-  ''' <summary>Whether the warehouse documents count on the intent declarations' ceilings.</summary>
+  ''' <summary>Whether the warehouse documents count on the intent declarations' ceilings (anaditac.ac_collmgdi = 'S').</summary>
   Public Overridable Function CollegaMGDI(ByVal strDitta As String) As Boolean
-    Throw New NotImplementedException("VAT")
+    Return NTSCStr(GetValue("SELECT ac_collmgdi FROM anaditac WHERE codditt = @p0", strDitta)) = "S"
   End Function
 
 End Class
