@@ -175,7 +175,15 @@ Partial Public Class CLDCGPRIN
     dtt.AcceptChanges()
   End Sub
 
-  ''' <summary>Saves (new/update) or deletes ("D") the registration in dsShared in one transaction; returns ByRef the protocol/document numbers used and szErr ("", "NUMPRO1_N:", "NUMPRO2_N:", "NUMDOCNEW:" or a message).</summary>
+  ''' <summary>The tables of a registration: DataSet table, database table, date and number columns that link a row to the registration.</summary>
+  Protected Shared ReadOnly aTabelleReg(,) As String = { _
+    {"PRINOT", "prinot", "pn_datreg", "pn_numreg"}, {"MOVIVA", "moviva", "mi_datreg", "mi_numreg"}, _
+    {"PRIANA", "priana", "pa_datreg", "pa_numreg"}, {"PRIANA2", "priana2", "pa2_datreg", "pa2_numreg"}, _
+    {"MOVUSAT", "movusat", "mu_datregr", "mu_numregr"}, {"PRFATT", "prfatt", "rx_datreg", "rx_numreg"}, _
+    {"PRINCPAG", "princpag", "rxp_datreg", "rxp_numreg"}, {"RITENUT", "ritenut", "rt_datreg", "rt_numreg"}, _
+    {"PAGCOMP", "pagcomp", "rtp_datreg", "rtp_numreg"}, {"MOVCESP", "movcesp", "me_datregpn", "me_numregpn"}}
+
+  ''' <summary>Saves (new/update) or deletes ("D") the registration in dsShared in one transaction: the rows of every table are written anew (the entity accepts the DataSet's changes before saving, so row states do not tell what changed); a VAT registration takes row 1 from dttPrinot and, when new, its protocol numbers and sales document number. Returns ByRef the numbers used and szErr ("" or "NUMPRO1_N:"/"NUMPRO2_N:" when a protocol is already used).</summary>
   Public Overridable Function Salva(ByVal strDitta As String, ByRef dsShared As DataSet, ByVal strState As String, ByVal strDatreg As String, _
                                     ByVal lNumeroReg As Integer, ByVal nIvaDiff As Integer, ByVal bRegistrazIva As Boolean, ByVal strPnint As String, _
                                     ByVal lContoCF As Integer, ByVal nAnnpar As Integer, ByVal strAlfpar As String, ByVal lNumpar As Integer, _
@@ -191,7 +199,124 @@ Partial Public Class CLDCGPRIN
                                     ByVal strDescauc As String, ByVal nCodCcos As Integer, ByRef szErr As String, ByVal bCa2 As Boolean, _
                                     ByVal bGestPrincomp As Boolean, ByVal lContoClientiCRB As Integer, ByVal bNoControp As Boolean, _
                                     ByVal bModDII As Boolean) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtData As Date = NTSCDate(strDatreg)
+    Dim dicTab As New Dictionary(Of String, DataTable)
+    szErr = ""
+
+    ' Copies of the rows to write, keys filled in.
+    If strState <> "D" Then
+      For i As Integer = 0 To aTabelleReg.GetUpperBound(0)
+        If Not dsShared.Tables.Contains(aTabelleReg(i, 0)) Then Continue For
+        Dim dtt As DataTable = dsShared.Tables(aTabelleReg(i, 0)).Copy
+        dtt.AcceptChanges()
+        If aTabelleReg(i, 0) = "PRINOT" Then
+          For Each dtr As DataRow In dtt.Select("pn_riga = 0" & If(bRegistrazIva, " OR pn_riga = 1", ""))
+            dtt.Rows.Remove(dtr)
+          Next
+          If bRegistrazIva AndAlso dttPrinot.Rows.Count > 0 Then dtt.ImportRow(dttPrinot.Rows(0))
+        End If
+        For Each dtr As DataRow In dtt.Rows
+          dtr("codditt") = strDitta
+          dtr(aTabelleReg(i, 2)) = dtData
+          dtr(aTabelleReg(i, 3)) = lNumeroReg
+        Next
+        dicTab(aTabelleReg(i, 0)) = dtt
+      Next
+      If bRegistrazIva Then
+        Dim dtrCF() As DataRow = dicTab("PRINOT").Select("pn_riga = 1")
+        For Each dtr As DataRow In dicTab("MOVIVA").Rows
+          dtr("mi_integr") = strPnint
+          dtr("mi_contocf") = lContoCF
+          If dtrCF.Length > 0 Then
+            dtr("mi_controp") = dtrCF(0)("pn_controp")
+            dtr("mi_datdoc") = NTSCDate(dtrCF(0)("pn_datdoc"))
+            dtr("mi_numdoc") = dtrCF(0)("pn_numdoc")
+            dtr("mi_alfdoc") = dtrCF(0)("pn_alfdoc")
+          End If
+        Next
+      End If
+    End If
+
+    BeginTrans()
+    Try
+      ' Numbers of a new VAT registration: protocols of both registers and the sales document number.
+      If strState = "N" AndAlso bRegistrazIva Then
+        If Not NumeraProtocollo(strDitta, dicTab, dtData, lNumeroReg, strTregiva1, nRegiva1, strAlfpro1, nNumpro1, True) Then
+          szErr = "NUMPRO1_N:"
+        ElseIf strTregiva2.Trim <> "" AndAlso nRegiva2 <> 0 AndAlso _
+               Not NumeraProtocollo(strDitta, dicTab, dtData, lNumeroReg, strTregiva2, nRegiva2, strAlfpro2, nNumpro2, False) Then
+          szErr = "NUMPRO2_N:"
+        End If
+        If szErr <> "" Then
+          RollbackTrans()
+          Return False
+        End If
+        If (strTregiva1 = "V" OrElse strTregiva1 = "S") AndAlso lNumdoc <> 0 Then AggNuma(strDitta, "A", strAlfDoc, dtData.Year, lNumdoc, False, False, "", Nothing)
+      End If
+
+      ' Open items: those settled by the registration are reopened, those it created removed; then the current ones are written.
+      Execute("UPDATE scaden SET sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0 WHERE codditt = @p0 AND sc_dtsaldato = @p1 AND sc_rgsaldato = @p2", _
+              strDitta, dtData, lNumeroReg)
+      Execute("DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2", strDitta, dtData, lNumeroReg)
+      For i As Integer = 0 To aTabelleReg.GetUpperBound(0)
+        Execute("DELETE FROM " & aTabelleReg(i, 1) & " WHERE codditt = @p0 AND " & aTabelleReg(i, 2) & " = @p1 AND " & aTabelleReg(i, 3) & " = @p2", _
+                strDitta, dtData, lNumeroReg)
+      Next
+      If strState <> "D" Then
+        For i As Integer = 0 To aTabelleReg.GetUpperBound(0)
+          If Not dicTab.ContainsKey(aTabelleReg(i, 0)) Then Continue For
+          dicTab(aTabelleReg(i, 0)).AcceptChanges()
+          For Each dtr As DataRow In dicTab(aTabelleReg(i, 0)).Rows
+            dtr.SetAdded()
+          Next
+          ScriviTabella(dicTab(aTabelleReg(i, 0)), aTabelleReg(i, 1))
+        Next
+        Dim dttScad As DataTable = dsShared.Tables("SCADEN").Copy
+        dttScad.AcceptChanges()
+        For Each dtr As DataRow In dttScad.Rows
+          Execute("DELETE FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_numrata = @p5", _
+                  strDitta, dtr("sc_conto"), dtr("sc_annpar"), dtr("sc_alfpar"), dtr("sc_numpar"), dtr("sc_numrata"))
+        Next
+        For Each dtr As DataRow In dttScad.Rows
+          dtr("codditt") = strDitta
+          dtr.AcceptChanges()
+          dtr.SetAdded()
+        Next
+        ScriviTabella(dttScad, "scaden")
+      End If
+      CommitTrans()
+    Catch
+      RollbackTrans()
+      Throw
+    End Try
+    dsShared.AcceptChanges()
+    Return True
+  End Function
+
+  ''' <summary>Gives the VAT rows of register strTregiva/nRegiva (and the journal lines when bPrimo, register 1) protocol nNumpro of series strAlfpro ("§" = blank), taking the next number of kind "P" when it is 0; False when the number is already used in the year by another registration.</summary>
+  Protected Function NumeraProtocollo(ByVal strDitta As String, ByVal dicTab As Dictionary(Of String, DataTable), ByVal dtData As Date, _
+                                      ByVal lNumreg As Integer, ByVal strTregiva As String, ByVal nRegiva As Integer, _
+                                      ByVal strAlfpro As String, ByRef nNumpro As Integer, ByVal bPrimo As Boolean) As Boolean
+    Dim strSerie As String = If(strAlfpro = "§" OrElse strAlfpro = "", " ", strAlfpro)
+    Dim strSerieNum As String = strTregiva & strSerie & Right("000" & nRegiva, 3)
+    If nNumpro = 0 Then nNumpro = LegNuma(strDitta, "P", strSerieNum, dtData.Year, True)
+    If NTSCInt(GetValue("SELECT count(*) FROM moviva WHERE codditt = @p0 AND mi_tregiva = @p1 AND mi_nregiva = @p2 AND mi_alfpro = @p3 AND " & _
+                        "mi_numpro = @p4 AND extract(year FROM mi_datreg) = @p5 AND NOT (mi_datreg = @p6 AND mi_numreg = @p7)", _
+                        strDitta, strTregiva, nRegiva, strSerie, nNumpro, dtData.Year, dtData, lNumreg)) > 0 Then Return False
+    AggNuma(strDitta, "P", strSerieNum, dtData.Year, nNumpro, False, False, "", Nothing)
+    For Each dtr As DataRow In dicTab("MOVIVA").Rows
+      If dtr("mi_tregiva").ToString = strTregiva AndAlso NTSCInt(dtr("mi_nregiva")) = nRegiva Then
+        dtr("mi_numpro") = nNumpro
+        dtr("mi_alfpro") = strSerie
+      End If
+    Next
+    If bPrimo Then
+      For Each dtr As DataRow In dicTab("PRINOT").Rows
+        dtr("pn_numpro") = nNumpro
+        dtr("pn_alfpro") = strSerie
+      Next
+    End If
+    Return True
   End Function
 
   ''' <summary>Cancels the register-table entry (TABREGB) of the registration strDatreg/lNumreg.</summary>
@@ -297,10 +422,6 @@ Partial Public Class CLDCGPRIN
     Throw New NotImplementedException("registrations")
   End Function
 
-  ''' <summary>Returns the type of account lConto ("K" cost, "R" revenue, …); note the account comes before the company.</summary>
-  Public Overridable Function RitornaTipoConto(ByVal lConto As Integer, ByVal strDitta As String) As String
-    Throw New NotImplementedException("registrations")
-  End Function
 
   ''' <summary>Returns the account linked to counter code lContr (0 if none).</summary>
   Public Overridable Function TrovaContoDaCodcontr(ByVal strDitta As String, ByVal lContr As Integer) As Integer
@@ -321,11 +442,39 @@ Partial Public Class CLDCGPRIN
     Throw New NotImplementedException("registrations")
   End Function
 
-  ''' <summary>Validates a general-ledger account against ledger, mandatory-proposal, account type and currency; False with the error in strMsg, or True with a question in strMsg.</summary>
+  ''' <summary>Validates a general-ledger account: it must exist, not be blocked, be of type strTipoConto (when not blank) and of ledger nMastro (when strPropobb is "M"); False with the error in strMsg, or True with, in strMsg, a question when its currency differs from nValuta.</summary>
   Public Overridable Function ValContoCG(ByVal strDitta As String, ByVal strConto As String, ByVal nMastro As Integer, _
                                          ByVal strPropobb As String, ByVal strTipoConto As String, ByVal nValuta As Integer, _
                                          ByRef strMsg As String) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtt As New DataTable
+    strMsg = ""
+    If Not ValCodiceDb(strConto, strDitta, "ANAGRA", "N", "", dtt) Then
+      strMsg = "Conto |" & strConto & "| inesistente"
+      Return False
+    End If
+    With dtt.Rows(0)
+      If .Item("an_blocco").ToString = "S" Then
+        strMsg = "Conto |" & strConto & "| bloccato"
+        Return False
+      End If
+      If strTipoConto.Trim <> "" AndAlso .Item("an_tipo").ToString <> strTipoConto Then
+        strMsg = "Il conto |" & strConto & "| non è del tipo richiesto dalla causale (|" & strTipoConto & "|)"
+        Return False
+      End If
+      If strPropobb = "M" AndAlso nMastro <> 0 AndAlso NTSCInt(.Item("an_mastro")) <> nMastro Then
+        strMsg = "Il conto |" & strConto & "| non appartiene al mastro |" & nMastro.ToString & "| richiesto dalla causale"
+        Return False
+      End If
+      If NTSCInt(.Item("an_valuta")) <> 0 AndAlso NTSCInt(.Item("an_valuta")) <> nValuta Then
+        strMsg = "Il conto |" & strConto & "| ha codice valuta |" & .Item("an_valuta").ToString & "| diverso da quello della registrazione: confermi ugualmente?"
+      End If
+    End With
+    Return True
+  End Function
+
+  ''' <summary>Returns the type of account lConto (an_tipo: "S" account, "C" customer, "F" supplier; "" when it does not exist); note the account comes before the company.</summary>
+  Public Overridable Function RitornaTipoConto(ByVal lConto As Integer, ByVal strDitta As String) As String
+    Return NTSCStr(GetValue("SELECT an_tipo FROM anagra WHERE codditt = @p0 AND an_conto = @p1", strDitta, lConto))
   End Function
 
 #End Region

@@ -56,4 +56,50 @@ Public Class RegistrazioniTests
     Assert.Null(Apri(h, "15/01/2026", lNumreg))
     Assert.Contains("Registrazione inesistente", h.Messaggi())
   End Sub
+
+  <Fact>
+  Public Sub SalvaModificaEConRiaperturaRestituisceIlSalvato()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 1
+    Dim ds As DataSet = Apri(h, "15/01/2026", lNumreg)
+    ds.Tables("PRINOT").Rows(0)("pn_dare") = 650D
+    ds.Tables("PRINOT").Rows(1)("pn_avere") = 650D
+    Assert.True(h.oPrin.PrinIsChanged())
+    Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
+    Assert.True(h.oPrin.Salva("M"), h.Messaggi())
+    ds = Apri(h, "15/01/2026", lNumreg)
+    Assert.Equal(650D, CDec(ds.Tables("PRINOT").Rows(0)("pn_importo")))
+    Assert.Equal(-650D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
+  End Sub
+
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub SalvaNuovaDopoIlRifiutoDellaLicenzaERiapre()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "21/01/2026", lNumreg)
+    Dim strDes As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(2, strDes), h.Messaggi())
+    Assert.Equal("Versamento in banca", strDes)
+    AggiungiRiga(ds, 1010, 80D, 0)
+    AggiungiRiga(ds, 1000, 0, 80D)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNuovo As Integer = lNumreg
+    ds = Apri(h, "21/01/2026", lNumreg)
+    Assert.Equal(lNuovo, lNumreg)
+    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
+    Assert.Equal("Cassa", CStr(ds.Tables("PRINOT").Rows(1)("xx_conto")))
+    Assert.Equal(-80D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
+  End Sub
 End Class
