@@ -319,15 +319,20 @@ Partial Public Class CLDCGPRIN
     Return True
   End Function
 
-  ''' <summary>Cancels the register-table entry (TABREGB) of the registration strDatreg/lNumreg.</summary>
+  ''' <summary>Moves the print status (tabregb) of the VAT registers used by the registration back to just before it, when they are printed up to it or later.</summary>
   Public Overridable Function AnnullaTabregb(ByVal strDitta As String, ByVal strDatreg As String, ByVal lNumreg As Integer) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtData As Date = NTSCDate(strDatreg)
+    Execute("UPDATE tabregb b SET tb_dtulst = @p1, tb_rgulst = @p2 - 1 WHERE b.codditt = @p0 AND b.tb_anno = @p3 AND " & _
+            "(b.tb_dtulst > @p1 OR (b.tb_dtulst = @p1 AND b.tb_rgulst >= @p2)) AND EXISTS (SELECT 1 FROM moviva m WHERE m.codditt = b.codditt AND " & _
+            "m.mi_datreg = @p1 AND m.mi_numreg = @p2 AND m.mi_tregiva = b.tb_tiporeg AND m.mi_nregiva = b.tb_nreg)", strDitta, dtData, lNumreg, dtData.Year)
+    Return True
   End Function
 
-  ''' <summary>Returns the current balance of account lConto for the fiscal year (and the previous one when the company keeps two open years).</summary>
+  ''' <summary>Returns the current balance (debit positive) of account lConto in fiscal year nEscomp, plus the previous year nEscompPrec when the company keeps two open years.</summary>
   Public Overridable Function CalcolaSaldoAttuale(ByVal strDitta As String, ByVal lConto As Integer, ByVal nEscomp As Integer, _
                                                   ByVal nEscompPrec As Integer, ByVal bDoppioEsercizio As Boolean) As Decimal
-    Throw New NotImplementedException("registrations")
+    Return NTSCDec(GetValue("SELECT COALESCE(sum(pn_importo), 0) FROM prinot WHERE codditt = @p0 AND pn_conto = @p1 AND " & _
+                            "(pn_escomp = @p2 OR (@p3 AND pn_escomp = @p4))", strDitta, lConto, nEscomp, bDoppioEsercizio, nEscompPrec))
   End Function
 
   ''' <summary>Loads the template lines (CAUCSET, padded to 200 rows) of causal nCausale, for the company of the open registration, into dsShared.</summary>
@@ -336,40 +341,65 @@ Partial Public Class CLDCGPRIN
     Return True
   End Function
 
-  ''' <summary>Checks that the document number/series is not already used for the account; returns False with the message in strMsg when it is.</summary>
+  ''' <summary>Checks that the document (number, series, year of the document date) is not already registered for account lConto by another registration; False with the message in strMsg when it is.</summary>
   Public Overridable Function ControllaNumdoc(ByVal strDitta As String, ByVal strDatreg As String, ByVal lNumreg As Integer, _
                                               ByVal bControllaNumdoc As Boolean, ByVal lConto As Integer, ByVal lNumdoc As Integer, _
                                               ByVal strAlfdoc As String, ByVal strDatdoc As String, ByVal strAlfpro As String, _
                                               ByVal nNumpro As Integer, ByVal nVerDocIva As Integer, ByRef strMsg As String) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim nAnno As Integer = NTSCDate(If(strDatdoc.Trim = "", strDatreg, strDatdoc)).Year
+    Dim dtt As DataTable = OpenRecordset("SELECT pn_datreg, pn_numreg FROM prinot WHERE codditt = @p0 AND pn_conto = @p1 AND pn_numdoc = @p2 AND " & _
+                                         "pn_alfdoc = @p3 AND extract(year FROM COALESCE(pn_datdoc, pn_datreg)) = @p4 AND " & _
+                                         "NOT (pn_datreg = @p5 AND pn_numreg = @p6) ORDER BY pn_datreg, pn_numreg LIMIT 1", _
+                                         strDitta, lConto, lNumdoc, If(strAlfdoc = "", " ", strAlfdoc), nAnno, NTSCDate(strDatreg), lNumreg)
+    strMsg = ""
+    If dtt.Rows.Count = 0 Then Return True
+    strMsg = "Il documento numero |" & lNumdoc.ToString & "/" & strAlfdoc.Trim & "| del conto |" & lConto.ToString & "| è già stato registrato " & _
+             "con la registrazione del |" & NTSCDate(dtt.Rows(0)("pn_datreg")).ToShortDateString & "| numero |" & dtt.Rows(0)("pn_numreg").ToString & "|"
+    Return False
   End Function
 
-  ''' <summary>Fills dttOut with the document-number series valid at strData (tb_numserie, tb_numprog, tb_numval).</summary>
+  ''' <summary>Fills dttOut with the document-number series (numbering kind "A") of the year of strData: tb_numserie, tb_numprog, tb_numval (VAT register).</summary>
   Public Overridable Function ControllaSeriedoc(ByVal strDitta As String, ByVal strData As String, ByRef dttOut As DataTable) As Boolean
-    Throw New NotImplementedException("registrations")
+    OpenRecordsetIn(If(dttOut, New DataTable), "SELECT tb_numserie, tb_numprog, tb_numval FROM tabnuma WHERE codditt = @p0 AND tb_numtipo = 'A' AND " & _
+                    "tb_numanno = @p1 ORDER BY tb_numserie", strDitta, NTSCDate(strData).Year)
+    Return True
   End Function
 
-  ''' <summary>Finds the customer/supplier account with the given VAT number or tax code; returns it (0 if none) and the number of matches in nNumconti.</summary>
+  ''' <summary>Finds the customer/supplier account (an_tipo strTipoConto) with the given VAT number or tax code; returns the lowest one (0 if none) and the number of matches in nNumconti.</summary>
   Public Overridable Function GetContoFromPiCf(ByVal strDitta As String, ByVal strTipoConto As String, ByVal strPariva As String, _
                                                ByVal strCodfis As String, ByRef nNumconti As Integer) As Integer
-    Throw New NotImplementedException("registrations")
+    Dim dtt As DataTable = OpenRecordset("SELECT count(*) AS n, COALESCE(min(an_conto), 0) AS conto FROM anagra WHERE codditt = @p0 AND an_tipo = @p1 AND " & _
+                                         "((@p2 <> '' AND an_pariva = @p2) OR (@p3 <> '' AND upper(an_codfis) = upper(@p3)))", _
+                                         strDitta, strTipoConto, strPariva.Trim, strCodfis.Trim)
+    nNumconti = NTSCInt(dtt.Rows(0)("n"))
+    Return NTSCInt(dtt.Rows(0)("conto"))
   End Function
 
-  ''' <summary>Fills dsOut with the registrations matching the filter (type, causal, account, date range), at most nMaxRow rows.</summary>
+  ''' <summary>Fills dsOut (table "PRINOT") with the first line of each registration matching the filter: strTipo "N" normal, "S" integrative, otherwise both; causal, account of any line and date range when given; at most nMaxRow, latest first.</summary>
   Public Overridable Function GetDataGriFilt(ByVal strDitta As String, ByVal strTipo As String, ByVal nCausale As Integer, _
                                              ByVal lConto As Integer, ByVal strDatIni As String, ByVal strDatFin As String, _
                                              ByVal nMaxRow As Integer, ByRef dsOut As DataSet) As Boolean
-    Throw New NotImplementedException("registrations")
+    If dsOut Is Nothing Then dsOut = New DataSet
+    If Not dsOut.Tables.Contains("PRINOT") Then dsOut.Tables.Add("PRINOT")
+    OpenRecordsetIn(dsOut.Tables("PRINOT"), "SELECT p.pn_datreg, p.pn_numreg, p.pn_integr, p.pn_causale, p.pn_descauc, p.pn_descr, p.pn_conto, " & _
+                    "COALESCE(a.an_descr1, '')::varchar AS xx_conto, p.pn_importo, p.pn_numdoc, p.pn_alfdoc, p.pn_datdoc FROM prinot p " & _
+                    "LEFT JOIN anagra a ON a.codditt = p.codditt AND a.an_conto = p.pn_conto WHERE p.codditt = @p0 AND " & _
+                    "p.pn_riga = (SELECT min(r.pn_riga) FROM prinot r WHERE r.codditt = p.codditt AND r.pn_datreg = p.pn_datreg AND r.pn_numreg = p.pn_numreg) AND " & _
+                    "(@p1 NOT IN ('N', 'S') OR p.pn_integr = @p1) AND (@p2 = 0 OR p.pn_causale = @p2) AND (@p3 = 0 OR EXISTS (SELECT 1 FROM prinot c " & _
+                    "WHERE c.codditt = p.codditt AND c.pn_datreg = p.pn_datreg AND c.pn_numreg = p.pn_numreg AND c.pn_conto = @p3)) AND " & _
+                    "(@p4 = '' OR p.pn_datreg >= @p5) AND (@p6 = '' OR p.pn_datreg <= @p7) ORDER BY p.pn_datreg DESC, p.pn_numreg DESC LIMIT @p8", _
+                    strDitta, strTipo, nCausale, lConto, strDatIni.Trim, NTSCDate(strDatIni), strDatFin.Trim, NTSCDate(strDatFin), nMaxRow)
+    Return True
   End Function
 
-  ''' <summary>Returns the last registration date used in fiscal year nEscomp.</summary>
+  ''' <summary>Returns the last registration date used in fiscal year nEscomp (01/01/1900 when none).</summary>
   Public Overridable Function GetLastDatReg(ByVal strDitta As String, ByVal nEscomp As Integer) As Date
-    Throw New NotImplementedException("registrations")
+    Return NTSCDate(GetValue("SELECT max(pn_datreg) FROM prinot WHERE codditt = @p0 AND pn_escomp = @p1", strDitta, nEscomp))
   End Function
 
   ''' <summary>Returns the number of journal records (PRINOT) in the database.</summary>
   Public Overridable Function GetPrinotNRecord() As Integer
-    Throw New NotImplementedException("registrations")
+    Return NTSCInt(GetValue("SELECT count(*) FROM prinot"))
   End Function
 
   ''' <summary>Returns in strDtLiquidef the date of the last VAT settlement already paid by F24.</summary>
@@ -417,9 +447,11 @@ Partial Public Class CLDCGPRIN
 
 
 
-  ''' <summary>Returns the last counter account used with this causal and customer/supplier (0 if none).</summary>
+  ''' <summary>Returns the counter account last used with this causal and customer/supplier: the first line after row 1 of the latest such registration (0 if none).</summary>
   Public Overridable Function RegIvaGetLastContropUsata(ByVal strDitta As String, ByVal lContoCF As Integer, ByVal nCausale As Integer) As Integer
-    Throw New NotImplementedException("registrations")
+    Return NTSCInt(GetValue("SELECT c.pn_conto FROM prinot p JOIN prinot c ON c.codditt = p.codditt AND c.pn_datreg = p.pn_datreg AND " & _
+                            "c.pn_numreg = p.pn_numreg AND c.pn_riga > 1 AND c.pn_conto <> 0 WHERE p.codditt = @p0 AND p.pn_riga = 1 AND p.pn_conto = @p1 AND " & _
+                            "p.pn_causale = @p2 ORDER BY p.pn_datreg DESC, p.pn_numreg DESC, c.pn_riga LIMIT 1", strDitta, lContoCF, nCausale))
   End Function
 
 
@@ -435,11 +467,17 @@ Partial Public Class CLDCGPRIN
     Return TrovaContoDaCodcontr(strDitta, lContr)
   End Function
 
-  ''' <summary>Finds the registration holding a VAT protocol; returns True and its date and number in strDatregOut/lNumregOut.</summary>
+  ''' <summary>Finds the registration holding a VAT protocol (register type and number, year, series, number); returns True and its date and number in strDatregOut/lNumregOut.</summary>
   Public Overridable Function TrovaNumregFromNumprot(ByVal strDitta As String, ByVal strTregiva As String, ByVal nRegiva As Integer, _
                                                      ByVal nAnnoIva As Integer, ByVal strAlfprot As String, ByVal lNumprot As Integer, _
                                                      ByRef strDatregOut As String, ByRef lNumregOut As Integer) As Boolean
-    Throw New NotImplementedException("registrations")
+    Dim dtt As DataTable = OpenRecordset("SELECT mi_datreg, mi_numreg FROM moviva WHERE codditt = @p0 AND mi_tregiva = @p1 AND mi_nregiva = @p2 AND " & _
+                                         "extract(year FROM mi_datreg) = @p3 AND mi_alfpro = @p4 AND mi_numpro = @p5 ORDER BY mi_datreg, mi_numreg LIMIT 1", _
+                                         strDitta, strTregiva, nRegiva, nAnnoIva, If(strAlfprot = "", " ", strAlfprot), lNumprot)
+    If dtt.Rows.Count = 0 Then Return False
+    strDatregOut = NTSCDate(dtt.Rows(0)("mi_datreg")).ToShortDateString
+    lNumregOut = NTSCInt(dtt.Rows(0)("mi_numreg"))
+    Return True
   End Function
 
   ''' <summary>Validates a general-ledger account: it must exist, not be blocked, be of type strTipoConto (when not blank) and of ledger nMastro (when strPropobb is "M"); False with the error in strMsg, or True with, in strMsg, a question when its currency differs from nValuta.</summary>

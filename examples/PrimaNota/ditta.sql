@@ -20,16 +20,23 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_pariva, an_codfis,
   ('PROVA', 1000, 'Cassa', 'S', '', '', 'N', 'N'),
   ('PROVA', 1010, 'Banca c/c', 'S', '', '', 'N', 'N'),
   ('PROVA', 1020, 'Spese generali', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1300, 'Erario c/IVA a debito', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1400, 'Ricavi vendite', 'S', '', '', 'N', 'N'),
   ('PROVA', 11001, 'Rossi S.p.A.', 'C', '01234567890', '01234567890', 'N', 'N'),
   ('PROVA', 11501, 'Bianchi S.r.l.', 'F', '09876543210', 'BNCMRA80A01H501U', 'N', 'N');
 
 -- == Registrations ==
-insert into tabcauc (codditt, tb_codcauc, tb_descauc) values
-  ('PROVA', 1, 'Giroconto'),
-  ('PROVA', 2, 'Versamento in banca');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon) values
+  ('PROVA', 1, 'Giroconto', ''),
+  ('PROVA', 2, 'Versamento in banca', 'PCON');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbddoc, tb_obbndoc)
+values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 1, 1300, 'A', 'S', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 1, 'Aliquota 22%', 22);
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),
-  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca');
+  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca'),
+  ('PROVA', 10, 1, 1, 'C', 0, 'D', 'Fattura di vendita'),
+  ('PROVA', 10, 2, 2, 'S', 1400, 'A', 'Fattura di vendita');
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_csriga, pn_dtvaluta, pn_datini, pn_datfin) values
   ('PROVA', '2026-01-15', 1, 1, 2026, 2, 'Versamento in banca', 'Versamento contanti', 1010, 1000, 'D', 500, 0, 500, 1,

@@ -102,4 +102,133 @@ Public Class RegistrazioniTests
     Assert.Equal("Cassa", CStr(ds.Tables("PRINOT").Rows(1)("xx_conto")))
     Assert.Equal(-80D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
   End Sub
+
+  ''' <summary>Saves a new registration of causal 2 (debit 1010, credit 1000) on strDatreg, as after the licence's refusal; its number.</summary>
+  Private Shared Function NuovaSalvata(ByVal h As Host, ByVal strDatreg As String, ByVal dImporto As Decimal) As Integer
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, strDatreg, lNumreg)
+    Assert.True(h.oPrin.edCausale_Validated(2, ""), h.Messaggi())
+    AggiungiRiga(ds, 1010, dImporto, 0)
+    AggiungiRiga(ds, 1000, 0, dImporto)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Return lNumreg
+  End Function
+
+  <Fact>
+  Public Sub CausaleCaricaIlModelloEProponeLeRigheSconosciutaRifiutata()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "20/01/2026", 0)
+    Assert.False(h.oPrin.edCausale_Validated(77, ""))
+    Assert.Contains("Causale obbligatoria", h.Messaggi())
+    Assert.True(h.oPrin.edCausale_Validated(2, ""), h.Messaggi())
+    Assert.Equal(200, ds.Tables("CAUCSET").Rows.Count)
+    For Each lConto As Integer In {1010, 1000}
+      Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+      ds.Tables("PRINOT").Rows.Add(dtr)
+      h.oPrin.CompilaRigaDaCaucset(False, dtr)
+      Assert.Equal(lConto, CInt(dtr("pn_conto")))
+    Next
+    Assert.Equal("A", CStr(ds.Tables("PRINOT").Rows(1)("xx_daraved")))
+  End Sub
+
+  <Fact>
+  Public Sub RigheContoInesistenteRifiutatoTotaliCancellazioneERipristino()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = NuovaSalvata(h, "23/01/2026", 40D)
+    Dim ds As DataSet = Apri(h, "23/01/2026", lNumreg)
+    Dim dtr As DataRow = ds.Tables("PRINOT").Rows(0)
+    dtr("pn_conto") = 1999
+    Assert.Contains("inesistente", h.Messaggi())
+    Assert.Equal(1010, CInt(dtr("pn_conto")))
+    dtr("pn_conto") = 1020
+    Assert.Equal("Spese generali", CStr(dtr("xx_conto")))
+    ' Undo of one line's edit.
+    Assert.True(h.oPrin.PrinRecordRipristina(0, "pn_riga = 1"))
+    Assert.Equal(1010, CInt(dtr("pn_conto")))
+    Dim nRiga As Integer = CInt(AggiungiRiga(ds, 1000, 0, 5D)("pn_riga"))
+    Assert.Equal(3, nRiga)
+    Dim dDare, dAvere As Decimal
+    h.oPrin.TotDarave(0, 0, 0, dDare, dAvere, 0, 0, True)
+    Assert.Equal({40D, 45D}, {dDare, dAvere})
+    Dim dtrTerza As DataRow = ds.Tables("PRINOT").Rows(2)
+    Assert.True(h.oPrin.TestPreGrvContrCancellaRigheCollegate(dtrTerza))
+    dtrTerza.Delete()
+    h.oPrin.grvContrCancellaRigheCollegate(nRiga)
+    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
+    Assert.True(h.oPrin.PrinIsChanged())
+    Assert.True(h.oPrin.Ripristina())
+    Assert.False(h.oPrin.PrinIsChanged())
+  End Sub
+
+  <Fact>
+  Public Sub TestataClienteDaPartitaIvaEDocumentoGiaRegistrato()
+    fx.Esegui("insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_conto, pn_numdoc, pn_alfdoc, pn_datdoc) " & _
+              "values ('PROVA', '2026-01-05', 90, 1, 2026, 10, 11001, 7, ' ', '2026-01-05') on conflict do nothing")
+    Dim h As New Host(fx)
+    h.oPrin.bControllaNumdoc = True
+    Dim ds As DataSet = Apri(h, "22/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(10, ""), h.Messaggi())
+    Assert.True(h.oPrin.bRegistrazIva)
+    Assert.True(h.oPrin.edConto_Leave("01234567890"))
+    Assert.Equal("CONTO__CF:11001", h.lstEventi.Last.strTipo)
+    Dim strDes As String = "", strNote As String = ""
+    Assert.False(h.oPrin.edConto_Validated("11999", strDes, strNote, 0, 0))
+    Assert.True(h.oPrin.edConto_Validated("11001", strDes, strNote, 0, 0), h.Messaggi())
+    Assert.StartsWith("Rossi S.p.A.", strDes)
+    Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True))
+    Assert.True(h.oPrin.edNumdoc_Validated(7, True))
+    Assert.Contains("già stato registrato", h.Messaggi())
+  End Sub
+
+  <Fact>
+  Public Sub SalvaRifiutaUnaRegistrazioneNonQuadrata()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = NuovaSalvata(h, "26/01/2026", 30D)
+    Dim ds As DataSet = Apri(h, "26/01/2026", lNumreg)
+    ds.Tables("PRINOT").Rows(0)("pn_dare") = 31D
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("Manca quadratura Dare/Avere", h.Messaggi())
+  End Sub
+
+  <Fact>
+  Public Sub CancellaTogliLaRegistrazioneOppureRifiutaPerIncassiDifferiti()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = NuovaSalvata(h, "27/01/2026", 20D)
+    Apri(h, "27/01/2026", lNumreg)
+    Assert.True(h.oPrin.Salva("D"), h.Messaggi())
+    Assert.Null(Apri(h, "27/01/2026", lNumreg))
+    ' Open items created by the registration and linked to deferred collections stop the delete.
+    lNumreg = NuovaSalvata(h, "28/01/2026", 20D)
+    fx.Esegui("insert into scaden (codditt, sc_conto, sc_annpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_codincdiff) " & _
+              "values ('PROVA', 1010, 2026, " & lNumreg & ", 1, '2026-01-28', " & lNumreg & ", 3)")
+    Apri(h, "28/01/2026", lNumreg)
+    Assert.False(h.oPrin.Salva("D"))
+    Assert.Contains("Incassi/pagamenti differiti", h.Messaggi())
+    Assert.NotNull(Apri(h, "28/01/2026", lNumreg))
+  End Sub
+
+  <Fact>
+  Public Sub RicercheUltimaDataProtocolloFiltroSaldo()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = NuovaSalvata(h, "30/06/2026", 70D)
+    Assert.Equal(New Date(2026, 6, 30), h.oPrin.GetLastDatReg("PROVA", 2026))
+    Dim ds As DataSet = Nothing
+    Assert.True(h.oPrin.GetDataGriFilt("B", 2, 1000, "30/06/2026", "30/06/2026", 10, ds))
+    Assert.Equal(lNumreg, CInt(ds.Tables("PRINOT").Rows.Cast(Of DataRow).Single()("pn_numreg")))
+    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 1, 41)")
+    Dim strDatreg As String = "", lTrovato As Integer
+    Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 41, strDatreg, lTrovato))
+    Assert.Equal({"30/06/2026", lNumreg.ToString}, {strDatreg, lTrovato.ToString})
+    Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 42, strDatreg, lTrovato))
+    Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
+    Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
+  End Sub
+
+  Private Function Valore(ByVal strSQL As String) As Object
+    Using conn As New Npgsql.NpgsqlConnection(fx.strConnection), cmd As New Npgsql.NpgsqlCommand(strSQL, conn)
+      conn.Open()
+      Return cmd.ExecuteScalar()
+    End Using
+  End Function
 End Class
