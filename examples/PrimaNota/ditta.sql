@@ -24,6 +24,52 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 -- == Currency ==
 
 -- == Open items ==
+-- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off accounts.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden, an_codpag, an_codnost) values
+  ('PROVA', 13001, 'Rossi Mario S.p.A.', 'C', 'S', 'S', 201, '000123'),
+  ('PROVA', 13002, 'Bianchi Forniture S.r.l.', 'F', 'S', 'S', 201, '010123456'),
+  ('PROVA', 3001, 'Banca c/c', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3002, 'Cassa contanti', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3010, 'Ricavi vendite', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3020, 'Erario c/IVA vendite', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3030, 'Abbuoni attivi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, '');
+update tabpecg set tb_conabat = 3030, tb_conabpa = 3031 where codditt = 'PROVA' and tb_codpecg = 1;
+insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) values
+  ('PROVA', 201, 'Rimessa diretta', 3, 1),
+  ('PROVA', 202, 'Ri.Ba. 30/60 gg', 1, 2);
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 50, 'IVA 22%', 22);
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
+values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50);
+-- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items.
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
+  ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),
+  ('PROVA', 202, 'Incasso da cliente', 'X', ' ', 0, 0, 'D'),
+  ('PROVA', 203, 'Pagamento a fornitore', 'X', ' ', 0, 0, 'D');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
+  ('PROVA', 201, 1, 1, 'C', 0, 'D', 'Fattura di vendita', 0),
+  ('PROVA', 201, 2, 2, 'S', 3010, 'A', 'Fattura di vendita', 0),
+  ('PROVA', 202, 1, 1, 'C', 0, 'A', 'Incasso da cliente', 2),
+  ('PROVA', 202, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
+  ('PROVA', 202, 3, 3, 'S', 3001, 'D', 'Incasso da cliente', 0),
+  ('PROVA', 203, 1, 1, 'F', 0, 'D', 'Pagamento a fornitore', 2),
+  ('PROVA', 203, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
+  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0);
+-- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201): 1000 + VAT 220, partita 2026/ /1 in two instalments.
+insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
+                    pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz,
+                    pn_tregiva, pn_nregiva, pn_contocf) values
+  ('PROVA', '2026-01-20', 201, 1, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 13001, 3010, 'D', 1220, 0, 1220, '2026-01-20', 1, 2026, 1, 'S', 'S', 'V', 5, 13001),
+  ('PROVA', '2026-01-20', 201, 2, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3010, 13001, 'A', 0, 1000, -1000, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001),
+  ('PROVA', '2026-01-20', 201, 3, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3020, 13001, 'A', 0, 220, -220, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001);
+insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_conto, mi_contocf, mi_controp, mi_darave, mi_codiva, mi_aliqiva,
+                    mi_imponib, mi_importo, mi_tregiva, mi_nregiva, mi_numpro, mi_datdoc, mi_numdoc) values
+  ('PROVA', '2026-01-20', 201, 1, 3020, 13001, 3010, 'A', 50, 22, 1000, 220, 'V', 5, 1, '2026-01-20', 1);
+insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_datsca, sc_causale,
+                    sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg) values
+  ('PROVA', 13001, 2026, ' ', 1, 1, '2026-01-20', 201, '2026-02-28', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1),
+  ('PROVA', 13001, 2026, ' ', 1, 2, '2026-01-20', 201, '2026-03-31', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1);
 
 -- == Withholding and professionals ==
 
