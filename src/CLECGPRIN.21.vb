@@ -84,7 +84,7 @@ Partial Public Class CLECGPRIN
                 sNumPartita = NTSCInt(Mid(strRiga, 62, 6))
                 IntAnnoPartita = NTSCInt(Mid(strRiga, 68, 4))
 
-                If gBancoPostaAddAnnoNumdoc = True Then
+                If gBancoPostaAddAnnoNumdoc <> 0 Then
                     ' The year prefix applies only when the receivable year is within the
                     ' configured range, which defaults to 2099 through 2099. For example, year
                     ' 2010 and number 123 become 201000123. The largest result, 2099 × 100000 +

@@ -99,7 +99,7 @@ Partial Public Class CLECGPRIN
                                 nRigaDiSelezione = NTSCInt(strCurrLine.Substring(41, 2))
                                 ' Amounts in the file are in hundredths, so "000000019500" gives
                                 ' 195.00.
-                                dImportoIncassato = NTSCDec(strCurrLine.Substring(45, 12)) / 100
+                                dImportoIncassato = NTSCDec(strCurrLine.Substring(47, 12)) / 100
                                 strValutaAtt = strCurrLine.Substring(44, 3)
                             Case 2
                                 lNumPar = NTSCInt(strCurrLine.Substring(24, 9))
