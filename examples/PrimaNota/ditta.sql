@@ -61,6 +61,7 @@ insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
 values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50);
+insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'P', 'V 005', 2026, 1);
 -- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items.
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
   ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),

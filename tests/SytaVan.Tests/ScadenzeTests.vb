@@ -86,4 +86,61 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    If lConto <> 0 Then dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  ''' <summary>Writes instalment nRata of partita 2026/ /nNumpar of Rossi as the host's instalment grid does.</summary>
+  Private Shared Function Rata(ByVal h As Host, ByVal nNumpar As Integer, ByVal nRata As Integer, ByVal dImporto As Decimal) As DataRow
+    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SCADEN").NewRow
+    h.oPrin.dsShared.Tables("SCADEN").Rows.Add(dtr)
+    dtr("sc_conto") = 13001 : dtr("sc_annpar") = 2026 : dtr("sc_alfpar") = " " : dtr("sc_numpar") = nNumpar
+    dtr("sc_numrata") = nRata : dtr("sc_datsca") = New Date(2026, 2 + nRata, 28) : dtr("sc_darave") = "D"
+    dtr("sc_importo") = dImporto : dtr("sc_importoda") = dImporto : dtr("sc_integr") = "N"
+    dtr("sc_datreg") = CDate(h.oPrin.strDatreg) : dtr("sc_numreg") = h.oPrin.lNumeroReg
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub FatturaConDueRateScritteDalHostSalvaERiapreUnaSommaDiversaERifiutata()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "10/02/2026", lNumreg)
+    Dim strDes As String = "", strNote As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(201, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("13001", strDes, strNote), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated("10/02/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edAnnpar_Validated(2026) And h.oPrin.edAlfapar_Validated(" ") And h.oPrin.edNumpar_Validated(2), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 50
+    dtrIva("mi_imponib") = 1000D
+    AggiungiRiga(ds, 3010, 0, 1000D)
+    ' A new document without instalments asks the host to compute them; it writes two, wrongly.
+    Dim dtrRata1 As DataRow = Nothing
+    h.dicRisposte("CALC_SCAD:") = Function(e)
+                                    dtrRata1 = Rata(h, 2, 1, 600D)
+                                    Rata(h, 2, 2, 610D)
+                                    Return ""
+                                  End Function
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("(1220) e somma scadenze aperte (1210) diverse su conto di testata: 13001", h.Messaggi())
+    dtrRata1("sc_importo") = 610D : dtrRata1("sc_importoda") = 610D
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "10/02/2026", lNumreg)
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.Equal(1220D, ds.Tables("SCADEN").AsEnumerable.Sum(Function(r) CDec(r("sc_importo"))))
+  End Sub
+
 End Class
