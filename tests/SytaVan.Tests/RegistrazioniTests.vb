@@ -12,7 +12,6 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Nothing
     Dim bCausale99 As Boolean
     Dim nEscomp As Integer = 2026
-    h.oPrin.nCodpagAcconti = 0 ' GetCodpagAcconti belongs to the open-items area (not merged yet)
     If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, bCausale99, nEscomp) Then Return Nothing
     Return ds
   End Function
