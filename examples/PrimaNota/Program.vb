@@ -2,7 +2,8 @@ Imports System.Globalization
 
 ''' <summary>
 ''' Plays the host's part: opens the demo company with the journal-entry entity, prints every
-''' event it raises (answering questions with YES) and what it loaded.
+''' event it raises (answering questions with YES), changes and saves the saved registration,
+''' then enters a new one and shows what TestPresalva says of it.
 ''' </summary>
 Module Program
   Private WithEvents oPrin As CLECGPRIN
@@ -20,6 +21,47 @@ Module Program
     Console.WriteLine("Ditta " & oPrin.strDittaCorrente & ": " & oPrin.dttDitta.Rows(0)("tb_azragsoc").ToString)
     Console.WriteLine("  ritenute " & oPrin.bRitenute & ", IVA differita " & oPrin.nIvaDiff & ", ratei " & oPrin.bGestRatei &
                       ", chiusure " & oPrin.strTipoChiusure & ", conto IVA split payment " & oPrin.lContoIVASplitPayment)
+
+    ' The saved registration: a line changed (both sides, so that it stays balanced), saved, reopened.
+    Dim ds As DataSet = Nothing
+    Dim lNumreg As Integer = 1
+    If Not Apri("15/01/2026", lNumreg, ds) Then Return
+    Stampa(ds, "Registrazione 15/01/2026 n. 1 aperta")
+    Dim dImporto As Decimal = CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")) + 100D
+    ds.Tables("PRINOT").Rows(0)("pn_dare") = dImporto
+    ds.Tables("PRINOT").Rows(1)("pn_avere") = dImporto
+    Console.WriteLine("TestPresalva: " & oPrin.TestPresalva("M"))
+    Console.WriteLine("Salva: " & oPrin.Salva("M"))
+    If Not Apri("15/01/2026", lNumreg, ds) Then Return
+    Stampa(ds, "Registrazione riaperta")
+
+    ' A new registration with causal 2 and two lines: the licence refuses its save.
+    lNumreg = 0
+    If Not Apri("20/01/2026", lNumreg, ds) Then Return
+    Dim strDescauc As String = ""
+    Console.WriteLine("Nuova registrazione n. " & lNumreg & ", causale 2: " & oPrin.edCausale_Validated(2, strDescauc) & " " & strDescauc)
+    For Each aRiga As Object() In {New Object() {1010, "pn_dare"}, New Object() {1000, "pn_avere"}}
+      Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+      ds.Tables("PRINOT").Rows.Add(dtr)
+      dtr("pn_conto") = aRiga(0)
+      dtr(CStr(aRiga(1))) = 250D
+    Next
+    Stampa(ds, "Nuova registrazione")
+    Console.WriteLine("TestPresalva: " & oPrin.TestPresalva("N"))
+  End Sub
+
+  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg; no module is granted (masks 0).</summary>
+  Private Function Apri(ByVal strDatreg As String, ByRef lNumreg As Integer, ByRef ds As DataSet) As Boolean
+    Dim bCausale99 As Boolean
+    Return oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, bCausale99, 2026)
+  End Function
+
+  Private Sub Stampa(ByVal ds As DataSet, ByVal strTitolo As String)
+    Console.WriteLine(strTitolo & ":")
+    For Each dtr As DataRow In ds.Tables("PRINOT").Rows
+      Console.WriteLine(String.Format("  {0,2} {1,6} {2,-20} {3,10:N2} {4,10:N2}", dtr("pn_riga"), dtr("pn_conto"), dtr("xx_conto"),
+                                      dtr("pn_dare"), dtr("pn_avere")))
+    Next
   End Sub
 
   Private Sub oPrin_RemoteEvent(ByVal sender As Object, ByRef e As NTSEventArgs) Handles oPrin.RemoteEvent
