@@ -87,7 +87,7 @@ Partial Public Class CLECGPRIN
                         If NTSCInt(e.Row.Item("pn_codvalu")) <> NTSCInt(dttAna.Rows(0).Item("an_valuta")) Then
                             ' The user may accept a currency that differs from the registration.
                             ' "NO" keeps the old account.
-                            ev = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127994205557553750, "conto |" & e.ProposedValue.ToString & "| con codice valuta |" & e.Row.Item("pn_codvalu").ToString & "| diverso da cod. valuta registrazione : confermi ugualmente ?"))
+                            ev = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127994205557553750, "conto |" & e.ProposedValue.ToString & "| con codice valuta |" & dttAna.Rows(0).Item("an_valuta").ToString & "| diverso da cod. valuta registrazione : confermi ugualmente ?"))
                             ThrowRemoteEvent(ev)
                             If ev.RetValue = "NO" Then
                                 e.ProposedValue = e.Row.Item("pn_conto")

@@ -145,6 +145,13 @@ Public Class RegistrazioniTests
     ' Undo of one line's edit.
     Assert.True(h.oPrin.PrinRecordRipristina(0, "pn_riga = 1"))
     Assert.Equal(1010, CInt(dtr("pn_conto")))
+    ' An account in another currency is asked about (its currency shown); "NO" keeps the old one.
+    fx.Esegui("insert into anagra (codditt, an_conto, an_descr1, an_valuta) values ('PROVA', 1500, 'Banca USD', 2) on conflict do nothing")
+    h.strRisposta = "NO"
+    dtr("pn_conto") = 1500
+    Assert.Contains("con codice valuta 2 diverso", h.lstEventi.Last(Function(e) e.strTipo = "MSG_YESNO").strMessage)
+    Assert.Equal(1010, CInt(dtr("pn_conto")))
+    h.strRisposta = "YES"
     Dim nRiga As Integer = CInt(AggiungiRiga(ds, 1000, 0, 5D)("pn_riga"))
     Assert.Equal(3, nRiga)
     Dim dDare, dAvere As Decimal
@@ -222,6 +229,24 @@ Public Class RegistrazioniTests
     Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 42, strDatreg, lTrovato))
     Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
     Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
+  End Sub
+
+  <Fact>
+  Public Sub FatturaPropongoLUltimaContropartitaDelCliente()
+    fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) " & _
+              "values ('PROVA', 11, 'Fattura senza ricavo', 'PCON', 'V', 1, 1300, 'A') on conflict do nothing; " & _
+              "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 11, 1, 1, 'C', 0, 'D'), " & _
+              "('PROVA', 11, 2, 2, 'S', 0, 'A') on conflict do nothing; " & _
+              "insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_conto) values " & _
+              "('PROVA', '2026-01-02', 91, 1, 2026, 11, 11001), ('PROVA', '2026-01-02', 91, 2, 2026, 11, 1400) on conflict do nothing")
+    Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "22/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(11, ""), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("11001", "", "", 0, 0), h.Messaggi())
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtr)
+    Assert.Equal(1400, CInt(dtr("pn_conto")))
   End Sub
 
   Private Function Valore(ByVal strSQL As String) As Object
