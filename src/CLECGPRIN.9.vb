@@ -128,7 +128,7 @@ Partial Public Class CLECGPRIN
                     ThrowRemoteEvent(New NTSEventArgs("NUMPRO1_N:" & nNumpro1.ToString, ""))
                 ElseIf szErr = "NUMPRO2_N:" Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759030939872000, "Non è stato possibile aggiornare il numero del protocollo per il secondo registro IVA (Oppure il numero di protocollo risulta essere già stato utilizzato). " & vbNewLine & _
-                                    "Verificate che nella tabella delle numerazioni per ditta/protocollo acquisti/vendite la serie indicata per il primo protocollo sia stata attivata per l'anno in fase di registrazione!")))
+                                    "Verificate che nella tabella delle numerazioni per ditta/protocollo acquisti/vendite la serie indicata per il secondo protocollo sia stata attivata per l'anno in fase di registrazione!")))
                     nNumpro2 = 0
                     ThrowRemoteEvent(New NTSEventArgs("NUMPRO2_N:" & nNumpro2.ToString, ""))
                 ElseIf szErr = "NUMDOCNEW:" Then

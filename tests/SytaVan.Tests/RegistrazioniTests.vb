@@ -249,6 +249,31 @@ Public Class RegistrazioniTests
     Assert.Equal(1400, CInt(dtr("pn_conto")))
   End Sub
 
+  <Fact>
+  Public Sub SalvaNuovaRifiutaUnProtocolloGiaUsatoSulSecondoRegistro()
+    fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tipreg2, " & _
+              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A'); " & _
+              "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 12, 1, 1, 'F', 0, 'A'), " & _
+              "('PROVA', 12, 2, 2, 'S', 1020, 'D'); insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
+              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50); insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
+              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5)")
+    Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "24/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(12, ""), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("11501", "", "", 0, 0), h.Messaggi())
+    h.oPrin.bNonValidare = True
+    Dim dtr As DataRow = ds.Tables("MOVIVA").NewRow
+    dtr("mi_riga") = 1 : dtr("mi_conto") = 1300 : dtr("mi_darave") = "D" : dtr("mi_tregiva") = "A" : dtr("mi_nregiva") = 1
+    dtr("mi_codiva") = 1 : dtr("mi_imponib") = 100D : dtr("mi_importo") = 22D
+    ds.Tables("MOVIVA").Rows.Add(dtr)
+    h.oPrin.bNonValidare = False
+    h.oPrin.nNumpro2 = 5
+    Assert.False(h.oPrin.Salva("N"))
+    Assert.Contains("secondo registro IVA", h.Messaggi())
+    Assert.DoesNotContain("primo", h.Messaggi())
+    Assert.Equal("NUMPRO2_N:0", h.lstEventi.Last.strTipo)
+  End Sub
+
   Private Function Valore(ByVal strSQL As String) As Object
     Using conn As New Npgsql.NpgsqlConnection(fx.strConnection), cmd As New Npgsql.NpgsqlCommand(strSQL, conn)
       conn.Open()
