@@ -480,7 +480,7 @@ Partial Public Class CLDCGPRIN
     Return True
   End Function
 
-  ''' <summary>Validates a general-ledger account: it must exist, not be blocked, be of type strTipoConto (when not blank) and of ledger nMastro (when strPropobb is "M"); False with the error in strMsg, or True with, in strMsg, a question when its currency differs from nValuta.</summary>
+  ''' <summary>Validates a general-ledger account: it must exist, be of type strTipoConto (when not blank) and of ledger nMastro (when strPropobb is "M"); False with the error in strMsg, or True with, in strMsg, a question when its currency differs from nValuta.</summary>
   Public Overridable Function ValContoCG(ByVal strDitta As String, ByVal strConto As String, ByVal nMastro As Integer, _
                                          ByVal strPropobb As String, ByVal strTipoConto As String, ByVal nValuta As Integer, _
                                          ByRef strMsg As String) As Boolean
@@ -491,10 +491,6 @@ Partial Public Class CLDCGPRIN
       Return False
     End If
     With dtt.Rows(0)
-      If .Item("an_blocco").ToString = "S" Then
-        strMsg = "Conto |" & strConto & "| bloccato"
-        Return False
-      End If
       If strTipoConto.Trim <> "" AndAlso .Item("an_tipo").ToString <> strTipoConto Then
         strMsg = "Il conto |" & strConto & "| non è del tipo richiesto dalla causale (|" & strTipoConto & "|)"
         Return False

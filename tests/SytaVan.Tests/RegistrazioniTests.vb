@@ -34,6 +34,16 @@ Public Class RegistrazioniTests
     lNumreg = 0
     Assert.Null(Apri(h, "10/10/2024", lNumreg))
     Assert.Contains("esercizio", h.Messaggi())
+    ' A date on the printed journal asks for the password: a wrong one refuses the new registration.
+    fx.Esegui("UPDATE tabanaz SET tb_dtullg = '2026-01-31' WHERE codditt = 'PROVA'")
+    Try
+      Dim h2 As New Host(fx)
+      h2.dicRisposte("INPUTPWD") = Function(e) "sbagliata"
+      Assert.Null(Apri(h2, "20/01/2026", 0))
+      Assert.Contains("inserimento non consentito", h2.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabanaz SET tb_dtullg = '1900-01-01' WHERE codditt = 'PROVA'")
+    End Try
   End Sub
 
   <Fact>
