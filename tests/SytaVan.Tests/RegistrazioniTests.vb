@@ -192,6 +192,18 @@ Public Class RegistrazioniTests
     Assert.False(h.oPrin.edConto_Validated("11999", strDes, strNote, 0, 0))
     Assert.True(h.oPrin.edConto_Validated("11001", strDes, strNote, 0, 0), h.Messaggi())
     Assert.StartsWith("Rossi S.p.A.", strDes)
+    ' The sales document number is proposed from the "A" counter of the series, the partita number from the "Q" one.
+    fx.Esegui("insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'A', 'B', 2026, 14), " & _
+              "('PROVA', 'Q', 'B', 2026, 4) on conflict do nothing")
+    Dim nProt As Integer
+    Assert.True(h.oPrin.edAlfdoc_Validated("B", False, nProt))
+    Assert.Equal(15, nProt)
+    Assert.Equal({5, 6}, {h.oPrin.GetNumPart("B", "2026"), h.oPrin.GetNumPart("B", "2026")})
+    Assert.Equal(0, h.oPrin.GetNumPart("C", "2026"))
+    Assert.False(h.oPrin.edAnnpar_Validated(1800))
+    Assert.False(h.oPrin.edNumpar_Validated(-1))
+    Assert.True(h.oPrin.edTotdoc_Validated(122D) And h.oPrin.edAnnpar_Validated(2026) And h.oPrin.edAlfapar_Validated("B"))
+    Assert.True(h.oPrin.edAlfdoc_Validated(" ", False, nProt))
     Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True))
     Assert.True(h.oPrin.edNumdoc_Validated(7, True))
     Assert.Contains("già stato registrato", h.Messaggi())
