@@ -265,24 +265,14 @@ Partial Public Class CLDCGPRIN
       If strState <> "D" Then
         For i As Integer = 0 To aTabelleReg.GetUpperBound(0)
           If Not dicTab.ContainsKey(aTabelleReg(i, 0)) Then Continue For
-          dicTab(aTabelleReg(i, 0)).AcceptChanges()
-          For Each dtr As DataRow In dicTab(aTabelleReg(i, 0)).Rows
-            dtr.SetAdded()
-          Next
-          ScriviTabella(dicTab(aTabelleReg(i, 0)), aTabelleReg(i, 1))
+          RiscriviRighe(dicTab(aTabelleReg(i, 0)), aTabelleReg(i, 1))
         Next
         Dim dttScad As DataTable = dsShared.Tables("SCADEN").Copy
         dttScad.AcceptChanges()
         For Each dtr As DataRow In dttScad.Rows
-          Execute("DELETE FROM scaden WHERE codditt = @p0 AND sc_conto = @p1 AND sc_annpar = @p2 AND sc_alfpar = @p3 AND sc_numpar = @p4 AND sc_numrata = @p5", _
-                  strDitta, dtr("sc_conto"), dtr("sc_annpar"), dtr("sc_alfpar"), dtr("sc_numpar"), dtr("sc_numrata"))
-        Next
-        For Each dtr As DataRow In dttScad.Rows
           dtr("codditt") = strDitta
-          dtr.AcceptChanges()
-          dtr.SetAdded()
         Next
-        ScriviTabella(dttScad, "scaden")
+        RiscriviRighe(dttScad, "scaden")
       End If
       CommitTrans()
     Catch
@@ -292,6 +282,21 @@ Partial Public Class CLDCGPRIN
     dsShared.AcceptChanges()
     Return True
   End Function
+
+  ''' <summary>Writes every row of dtt into strTabella, replacing the rows with the same primary key (a withholding note, used good or asset movement of another registration taken over by this one, an open item of another registration's partita).</summary>
+  Protected Sub RiscriviRighe(ByVal dtt As DataTable, ByVal strTabella As String)
+    Dim lstKey As New List(Of String)
+    For Each dtrCol As DataRow In ColonneTabella(strTabella).Select("is_key = true")
+      lstKey.Add(dtrCol("column_name").ToString)
+    Next
+    dtt.AcceptChanges()
+    For Each dtr As DataRow In dtt.Rows
+      Execute("DELETE FROM " & strTabella & " WHERE " & String.Join(" AND ", lstKey.Select(Function(c, i) c & " = @p" & i)), _
+              lstKey.Select(Function(c) dtr(c)).ToArray)
+      dtr.SetAdded()
+    Next
+    ScriviTabella(dtt, strTabella)
+  End Sub
 
   ''' <summary>Gives the VAT rows of register strTregiva/nRegiva (and the journal lines when bPrimo, register 1) protocol nNumpro of series strAlfpro ("§" = blank), taking the next number of kind "P" when it is 0; False when the number is already used in the year by another registration.</summary>
   Protected Function NumeraProtocollo(ByVal strDitta As String, ByVal dicTab As Dictionary(Of String, DataTable), ByVal dtData As Date, _
