@@ -46,7 +46,7 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
   ('PROVA', 2200, 'Ricavi di vendita', 'S'),
   ('PROVA', 2210, 'Acquisti di merci', 'S');
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_codese) values
-  ('PROVA', 12001, 'Rossi S.p.A.', 'C', 22),
+  ('PROVA', 12001, 'Neri Distribuzione S.p.A.', 'C', 22),
   ('PROVA', 12002, 'Bianchi Export S.r.l.', 'C', 8),
   ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 0);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipiva, tb_revcharge) values

@@ -1,0 +1,65 @@
+''' <summary>J9, J10, J14, J19: VAT rows, registers and protocols, deferred VAT, intent declarations.</summary>
+<Collection("db")>
+Public Class IvaTests
+  Private ReadOnly fx As DbFixture
+
+  Public Sub New(ByVal fixture As DbFixture)
+    fx = fixture
+  End Sub
+
+  ''' <summary>A new registration of 20/01/2026 with causal nCausale, account lConto and document total dTotdoc, as the screen fills its header.</summary>
+  Private Shared Function NuovaFattura(ByVal h As Host, ByVal nCausale As Integer, ByVal lConto As Integer, ByVal dTotdoc As Decimal) As DataSet
+    Dim ds As DataSet = Nothing
+    Dim lNumreg As Integer = 0
+    Dim nEscomp As Integer = 2026
+    Dim strDes As String = ""
+    h.oPrin.nCodpagAcconti = 0
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, nEscomp), h.Messaggi())
+    Assert.True(h.oPrin.edCausale_Validated(nCausale, strDes), h.Messaggi())
+    h.oPrin.lContoCF = lConto
+    Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(dTotdoc), h.Messaggi())
+    Return ds
+  End Function
+
+  ''' <summary>A new VAT row, its cells written as the grid does (code first, then the taxable amount when given).</summary>
+  Private Shared Function RigaIva(ByVal ds As DataSet, ByVal nCodiva As Integer, Optional ByVal dImponib As Decimal = -1) As DataRow
+    Dim dtr As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtr)
+    dtr("mi_codiva") = nCodiva
+    If dImponib >= 0 Then dtr("mi_imponib") = dImponib
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub RigheIvaCalcolanoImpostaScorporoETotali()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
+    ' The first row proposes the rest of the document total, split out at the code's rate.
+    Dim dtr As DataRow = RigaIva(ds, 22)
+    Assert.Equal(1, CInt(dtr("mi_riga")))
+    Assert.Equal(2100, CInt(dtr("mi_conto")))
+    Assert.Equal("A", CStr(dtr("mi_darave")))
+    Assert.Equal(22D, CDec(dtr("mi_aliqiva")))
+    Assert.Equal(1000D, CDec(dtr("mi_imponib")))
+    Assert.Equal(220D, CDec(dtr("mi_importo")))
+    ' A taxable amount typed by the user gets its VAT.
+    dtr("mi_imponib") = 300D
+    Assert.Equal(66D, CDec(dtr("mi_importo")))
+    ' A second row with the non-deductible code.
+    Dim dtr2 As DataRow = RigaIva(ds, 40, 700D)
+    Assert.Equal(2, CInt(dtr2("mi_riga")))
+    Assert.Equal(40D, CDec(dtr2("mi_indetr")))
+    Assert.Equal(154D, CDec(dtr2("mi_importo")))
+    h.oPrin.CalcolaTotGriIVA(ds)
+    Assert.Equal(1000D, h.oPrin.dTotImponib)
+    Assert.Equal(220D, h.oPrin.dTotIva)
+    ' An unknown code and an account that is not the causal's VAT account are refused.
+    dtr2("mi_codiva") = 49
+    Assert.Contains("Codice IVA non corretto", h.Messaggi())
+    Assert.Equal(40, CInt(dtr2("mi_codiva")))
+    dtr2("mi_conto") = 2200
+    Assert.Equal(2100, CInt(dtr2("mi_conto")))
+    Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
+  End Sub
+End Class
