@@ -228,6 +228,7 @@ Partial Public Class CLECGPRIN
                         'Aggiorno gli importi della prima nota
                         If NTSCInt(dsShared.Tables("PRINOT").Rows(i).Item("pn_riga")) > nMaxRiga Then
                             With dsShared.Tables("PRINOT").Rows(i)
+                                dImportoDa = NTSCDec(.Item("xx_importoda"))
                                 .Item("pn_cambio") = dCambio
                                 ' dare is converted first and avere second. A row with a value in
                                 ' both columns ends with pn_darave "A" and xx_importoda holding
@@ -270,7 +271,7 @@ Partial Public Class CLECGPRIN
                                 ' Any other value zeroes the foreign taxable and the VAT, after
                                 ' mi_IMPONIB has already been converted.
                                 If strMargine = "N" Then
-                                    .Item("mi_IMPVAL") = oCldPrin.CalcolaIva(NTSCDec(.Item("mi_IMPONIBVAL")), NTSCInt(.Item("mi_CODIVA")), nCodvalu)
+                                    .Item("mi_IMPVAL") = oCldPrin.CalcolaIva(NTSCDec(.Item("mi_IMPONIBVAL")), NTSCInt(.Item("mi_CODIVA")), oCldPrin.TrovaNdec(nCodvalu))
                                     If dCambio <> 0 Then
                                         .Item("mi_IMPORTO") = oCldPrin.ConvImpValuta(strDittaCorrente, False, _
                                                                 NTSCDec(.Item("mi_IMPVAL")), nCodvalu, NTSCDate(strDatDoc), _
