@@ -16,9 +16,14 @@ Public Class IvaTests
     h.oPrin.nCodpagAcconti = 0
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, nEscomp), h.Messaggi())
     Assert.True(h.oPrin.edCausale_Validated(nCausale, strDes), h.Messaggi())
-    h.oPrin.lContoCF = lConto
+    Assert.True(h.oPrin.edConto_Validated(lConto.ToString, strDes, "", 0, 0), h.Messaggi())
     Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True), h.Messaggi())
     Assert.True(h.oPrin.edTotdoc_Validated(dTotdoc), h.Messaggi())
+    If h.oPrin.bRegistrazIva Then
+      Dim strDesatti As String = ""
+      Assert.True(h.oPrin.edRegiva1_Validated(h.oPrin.nRegiva1, 2026, strDesatti, False, False), h.Messaggi())
+      Assert.True(h.oPrin.edNumpro1_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva1, h.oPrin.strAlfpro1, h.oPrin.nRegiva1, 1), 0), h.Messaggi())
+    End If
     Return ds
   End Function
 
@@ -61,5 +66,39 @@ Public Class IvaTests
     dtr2("mi_conto") = 2200
     Assert.Equal(2100, CInt(dtr2("mi_conto")))
     Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
+  End Sub
+
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub FatturaClienteSalvataERiapertaConRigheIvaEProtocollo()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
+    Assert.True(h.oPrin.edNumdoc_Validated(15, True), h.Messaggi())
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
+    With ds.Tables("MOVIVA").Rows(0)
+      Assert.Equal(1000D, CDec(.Item("mi_imponib")))
+      Assert.Equal(220D, CDec(.Item("mi_importo")))
+      Assert.Equal(12001, CInt(.Item("mi_contocf")))
+      Assert.Equal(1, CInt(.Item("mi_numpro")))
+    End With
+    Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
+    Assert.Equal(1, h.oPrin.nNumpro1)
   End Sub
 End Class
