@@ -19,6 +19,7 @@ Public Class IvaTests
     Assert.True(h.oPrin.edConto_Validated(lConto.ToString, strDes, "", 0, 0), h.Messaggi())
     Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True), h.Messaggi())
     Assert.True(h.oPrin.edTotdoc_Validated(dTotdoc), h.Messaggi())
+    Assert.True(h.oPrin.edNumdoc_Validated(15, True), h.Messaggi())
     If h.oPrin.bRegistrazIva Then
       Dim strDesatti As String = ""
       Assert.True(h.oPrin.edRegiva1_Validated(h.oPrin.nRegiva1, 2026, strDesatti, False, False), h.Messaggi())
@@ -82,7 +83,6 @@ Public Class IvaTests
   Public Sub FatturaClienteSalvataERiapertaConRigheIvaEProtocollo()
     Dim h As New Host(fx)
     Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
-    Assert.True(h.oPrin.edNumdoc_Validated(15, True), h.Messaggi())
     RigaIva(ds, 22)
     AggiungiRiga(ds, 2200, 0, 1000D)
     Assert.False(h.oPrin.TestPresalva("N"))
@@ -100,5 +100,41 @@ Public Class IvaTests
     End With
     Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
     Assert.Equal(1, h.oPrin.nNumpro1)
+  End Sub
+
+  <Fact>
+  Public Sub DichiarazioneDIntentoEPlafondSuperato()
+    Dim h As New Host(fx)
+    Dim dsDic As DataSet = Nothing
+    Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2026"))
+    Assert.Equal(5000D, CDec(dsDic.Tables("DICHINT").Rows(0)("di_impmaxplaf")))
+    Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2027"))
+    Assert.Equal(0, dsDic.Tables("DICHINT").Rows.Count)
+    Assert.False(h.oPrin.IsSoggettoconDichiarazioni(12001))
+    h.oPrin.bModDII = True
+    Dim ds As DataSet = NuovaFattura(h, 101, 12002, 6000D)
+    Assert.Equal(6000D, CDec(RigaIva(ds, 8)("mi_imponib")))
+    AggiungiRiga(ds, 2200, 0, 6000D)
+    h.oPrin.nAnnDic = 2026 : h.oPrin.lNumDic = 1
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ' Reopened (the checks run behind the licence's), its taxable amount counts on the ceiling of
+    ' 5000 and goes over it.
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(1, h.oPrin.lNumDic)
+    ' (Reopened, the header total is not validated: its question is confirmed.)
+    h.dicRisposte("MSG_YESNO") = Function(e) If(e.strMessage.Contains("Dichiarazione"), "NO", "YES")
+    h.strRisposta = "NO"
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("SFORAMENTO", h.lstEventi.Last.strMessage)
+    Assert.Contains("Plafond utilizzato:     6000", h.lstEventi.Last.strMessage)
+    ' A declaration that does not exist is refused; with none attached the user is asked.
+    h.oPrin.lNumDic = 2
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("Dichiarazione di intento inesistente", h.lstEventi.Last.strMessage)
+    h.oPrin.nAnnDic = 0 : h.oPrin.lNumDic = 0
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("non ha agganciata una Dichiarazione di intento", h.lstEventi.Last.strMessage)
   End Sub
 End Class
