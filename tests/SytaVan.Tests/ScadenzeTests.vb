@@ -143,4 +143,44 @@ Public Class ScadenzeTests
     Assert.Equal(1220D, ds.Tables("SCADEN").AsEnumerable.Sum(Function(r) CDec(r("sc_importo"))))
   End Sub
 
+  <Fact>
+  Public Sub IncassoDaScadenzarioSaldaLaPrimaRataSalvaRiapreECancellandoLaRiapre()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "28/02/2026", lNumreg)
+    Dim strDes As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(202, strDes), h.Messaggi())
+    ' From an empty line the host offers the due-date zoom; it answers with its filter, then ticks
+    ' the first instalment as the zoom does.
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+    h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 13001§sc_annpar = 2026§sc_numpar = 1"
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr & h.Messaggi())
+    Assert.Equal(2, dsTmp.Tables("SCADEN").Rows.Count)
+    Assert.Equal(3030, lAbbAtt)
+    With dsTmp.Tables("SCADEN").Rows(0)
+      .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = lNumreg
+    End With
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+    Assert.Equal(13001, CInt(dtrCurr("pn_conto")))
+    Assert.Equal(610D, CDec(dtrCurr("pn_avere")))
+    Dim dtrCassa As DataRow = ds.Tables("PRINOT").Rows(ds.Tables("PRINOT").Rows.Count - 1)
+    Assert.Equal(3001, CInt(dtrCassa("pn_conto")))
+    Assert.Equal(610D, CDec(dtrCassa("pn_dare")))
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "28/02/2026", lNumreg)
+    Dim dtrRata As DataRow = ds.Tables("SCADEN").Select("sc_numrata = 1")(0)
+    Assert.Equal("S", CStr(dtrRata("sc_flsaldato")))
+    Assert.Equal(lNumreg, CInt(dtrRata("sc_rgsaldato")))
+    ' Deleting the collection reopens the instalment.
+    Assert.True(h.oPrin.Salva("D"), h.Messaggi())
+    Dim dttDb As New DataTable
+    Assert.True(h.oPrin.oCldPrin.GetScadenOpen("PROVA", "20/01/2026", 201, "N", dttDb))
+    Assert.Equal(2, dttDb.Select("sc_flsaldato = 'N'").Length)
+  End Sub
+
 End Class
