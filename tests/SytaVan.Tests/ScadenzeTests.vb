@@ -183,4 +183,51 @@ Public Class ScadenzeTests
     Assert.Equal(2, dttDb.Select("sc_flsaldato = 'N'").Length)
   End Sub
 
+  ''' <summary>A new collection of 28/02/2026 (causal 202) with a line on partita 2026/ /nNumpar of Rossi and its bank line.</summary>
+  Private Shared Function Incasso(ByVal h As Host, ByVal nNumpar As Integer, ByVal dImporto As Decimal) As DataSet
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtr As DataRow = AggiungiRiga(ds, 13001, 0, 0)
+    dtr("pn_annpar") = 2026 : dtr("pn_alfpar") = " " : dtr("pn_numpar") = nNumpar
+    dtr("pn_avere") = dImporto
+    AggiungiRiga(ds, 3001, dImporto, 0)
+    Return ds
+  End Function
+
+  <Fact>
+  Public Sub ControllaScadenzeChiudeSpezzaOCreaLaRataEAltrimentiRifiuta()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_dare, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-01-25', 290, 1, 13001, 'D', 500, 500, 2026, 90, 'S');" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 90, 1, '2026-01-25', 290, 'D', 500, 500)")
+    Try
+      Dim h As New Host(fx)
+      ' The whole partita collected: both open instalments are closed by the registration.
+      Dim ds As DataSet = Incasso(h, 1, 1220D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+      Assert.Equal(2, ds.Tables("SCADEN").Select("sc_flsaldato = 'S' AND sc_rgsaldato = " & h.oPrin.lNumeroReg).Length)
+      ' Part of a single instalment: it is split into a settled one and the rest.
+      h.oPrin.bSaldaESpezzaAutScadenzaUnica = True
+      ds = Incasso(h, 90, 200D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Equal(300D, CDec(ds.Tables("SCADEN").Select("sc_numrata = 1")(0)("sc_importo")))
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Select("sc_numrata = 2 AND sc_importo = 200")(0)("sc_flsaldato")))
+      ' A new partita gets the default direct-remittance instalment.
+      h.oPrin.nCodpagRDDefault = 201
+      ds = Incasso(h, 91, 300D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+      Assert.Equal(-300D, CDec(ds.Tables("SCADEN").Select("sc_numpar = 91")(0)("sc_importo")))
+      Assert.Equal(1, CInt(ds.Tables("SCADEN").Select("sc_numpar = 91")(0)("sc_codstpg")))
+      ' Otherwise a balance that differs from the open instalments is refused.
+      h.oPrin.bAutoCollegaScadenze = False
+      Incasso(h, 1, 100D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("e somma scadenze aperte (1.220,00) diverse sulla partita 1/", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 290; DELETE FROM scaden WHERE sc_numpar = 90")
+    End Try
+  End Sub
+
 End Class
