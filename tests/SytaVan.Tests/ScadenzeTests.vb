@@ -230,4 +230,47 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AccontoCreaLaRataEdELaFatturaLoSegnalaELoChiude()
+    Dim h As New Host(fx)
+    Dim lAcconto As Integer = 0
+    Dim ds As DataSet = Apri(h, "05/02/2026", lAcconto)
+    Assert.True(h.oPrin.edCausale_Validated(204, ""), h.Messaggi())
+    Dim dtr As DataRow = AggiungiRiga(ds, 13001, 0, 0)
+    dtr("pn_annpar") = 1900 : dtr("pn_alfpar") = "." : dtr("pn_numpar") = 999999999
+    dtr("pn_avere") = 500D
+    AggiungiRiga(ds, 3001, 500D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Dim dtrAcc As DataRow = ds.Tables("SCADEN").Rows(0)
+    Assert.Equal(-500D, CDec(dtrAcc("sc_importo")))
+    Assert.Equal(201, CInt(dtrAcc("sc_codpaga")))
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Try
+      ' An invoice to the same customer tells of the open advance, and the advances zoom closes it.
+      Dim lNumreg As Integer = 0
+      ds = Apri(h, "12/02/2026", lNumreg)
+      Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+      Assert.True(h.oPrin.edConto_Validated("13001", "", ""), h.Messaggi())
+      Assert.Contains("1900/./999999999/1 - 500,00", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      h.oPrin.edAnnpar_Validated(2026) : h.oPrin.edNumpar_Validated(3) : h.oPrin.edTotdoc_Validated(1220D)
+      AggiungiRiga(ds, 3010, 0, 1000D)
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, True), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("12/02/2026") : .Item("sc_rgsaldato") = lNumreg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(Nothing, False, 0, 0, -1, dsTmp, strTipoCF, strErr, 0, 0, False, False, 0, 0D, True), strErr & h.Messaggi())
+      Dim aRighe() As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13001", "pn_riga")
+      Assert.Equal(2, aRighe.Length)
+      Assert.Equal({3, 500D, 0D}, {CInt(aRighe(0)("pn_numpar")), CDec(aRighe(0)("pn_avere")), CDec(aRighe(0)("pn_dare"))})
+      Assert.Equal({999999999, 500D}, {CInt(aRighe(1)("pn_numpar")), CDec(aRighe(1)("pn_dare"))})
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Select("sc_numpar = 999999999")(0)("sc_flsaldato")))
+    Finally
+      Assert.True(h.oPrin.Apri("05/02/2026", lAcconto, False, 0, 0, "A", ds, False, 2026) AndAlso h.oPrin.Salva("D"), h.Messaggi())
+    End Try
+  End Sub
+
 End Class
