@@ -137,4 +137,38 @@ Public Class IvaTests
     Assert.False(h.oPrin.TestPresalva("M"))
     Assert.Contains("non ha agganciata una Dichiarazione di intento", h.lstEventi.Last.strMessage)
   End Sub
+
+  <Fact>
+  Public Sub RegistriIvaEProtocolliControllati()
+    Dim h As New Host(fx)
+    fx.Esegui("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_alfpro, mi_numpro) " &
+              "VALUES ('PROVA', '2026-03-10', 900, 1, 'A', 1, 'X', 50)")
+    Try
+      NuovaFattura(h, 102, 12501, 122D)
+      Dim strDesatti As String = ""
+      Dim bBloccaNumpro, bBloccaNumregiva As Boolean
+      ' The only purchase register of the year is locked; a register without activity is cleared.
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      Assert.True(bBloccaNumregiva)
+      Assert.Equal("Commercio all'ingrosso", strDesatti)
+      Assert.False(h.oPrin.edRegiva1_Validated(4, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      h.oPrin.strTregiva1 = "V"
+      Assert.True(h.oPrin.edRegiva1_Validated(9, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      Assert.Contains("non è associato a nessuna attività IVA", h.lstEventi.Last.strMessage)
+      Assert.Equal(0, h.oPrin.nRegiva1)
+      h.oPrin.strTregiva1 = "A"
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      ' Series X: protocol 50 is used on 10/03/2026 (a later date), 52 is not the next one.
+      Assert.True(h.oPrin.edAlfpro1_Validated("X"))
+      h.lstEventi.Clear()
+      Assert.True(h.oPrin.edNumpro1_Validated(50, 0))
+      Assert.Contains("già stato utilizzato nella registrazione: " & vbCrLf & "Numero 900 in data 10/03/2026", h.Messaggi())
+      Assert.Contains("data precedente", h.lstEventi.Last.strMessage)
+      h.lstEventi.Clear()
+      Assert.True(h.oPrin.edNumpro1_Validated(52, 0))
+      Assert.Contains("l'ultimo numero protocollo usato è: 50", h.Messaggi())
+    Finally
+      fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 900")
+    End Try
+  End Sub
 End Class
