@@ -1,0 +1,174 @@
+''' <summary>J9, J10, J14, J19: VAT rows, registers and protocols, deferred VAT, intent declarations.</summary>
+<Collection("db")>
+Public Class IvaTests
+  Private ReadOnly fx As DbFixture
+
+  Public Sub New(ByVal fixture As DbFixture)
+    fx = fixture
+  End Sub
+
+  ''' <summary>A new registration of 20/01/2026 with causal nCausale, account lConto and document total dTotdoc, as the screen fills its header.</summary>
+  Private Shared Function NuovaFattura(ByVal h As Host, ByVal nCausale As Integer, ByVal lConto As Integer, ByVal dTotdoc As Decimal) As DataSet
+    Dim ds As DataSet = Nothing
+    Dim lNumreg As Integer = 0
+    Dim nEscomp As Integer = 2026
+    Dim strDes As String = ""
+    h.oPrin.nCodpagAcconti = 0
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, nEscomp), h.Messaggi())
+    Assert.True(h.oPrin.edCausale_Validated(nCausale, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated(lConto.ToString, strDes, "", 0, 0), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(dTotdoc), h.Messaggi())
+    Assert.True(h.oPrin.edNumdoc_Validated(15, True), h.Messaggi())
+    If h.oPrin.bRegistrazIva Then
+      Dim strDesatti As String = ""
+      Assert.True(h.oPrin.edRegiva1_Validated(h.oPrin.nRegiva1, 2026, strDesatti, False, False), h.Messaggi())
+      Assert.True(h.oPrin.edNumpro1_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva1, h.oPrin.strAlfpro1, h.oPrin.nRegiva1, 1), 0), h.Messaggi())
+    End If
+    Return ds
+  End Function
+
+  ''' <summary>A new VAT row, its cells written as the grid does (code first, then the taxable amount when given).</summary>
+  Private Shared Function RigaIva(ByVal ds As DataSet, ByVal nCodiva As Integer, Optional ByVal dImponib As Decimal = -1) As DataRow
+    Dim dtr As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtr)
+    dtr("mi_codiva") = nCodiva
+    If dImponib >= 0 Then dtr("mi_imponib") = dImponib
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub RigheIvaCalcolanoImpostaScorporoETotali()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
+    ' The first row proposes the rest of the document total, split out at the code's rate.
+    Dim dtr As DataRow = RigaIva(ds, 22)
+    Assert.Equal(1, CInt(dtr("mi_riga")))
+    Assert.Equal(2100, CInt(dtr("mi_conto")))
+    Assert.Equal("A", CStr(dtr("mi_darave")))
+    Assert.Equal(22D, CDec(dtr("mi_aliqiva")))
+    Assert.Equal(1000D, CDec(dtr("mi_imponib")))
+    Assert.Equal(220D, CDec(dtr("mi_importo")))
+    ' A taxable amount typed by the user gets its VAT.
+    dtr("mi_imponib") = 300D
+    Assert.Equal(66D, CDec(dtr("mi_importo")))
+    ' A second row with the non-deductible code.
+    Dim dtr2 As DataRow = RigaIva(ds, 40, 700D)
+    Assert.Equal(2, CInt(dtr2("mi_riga")))
+    Assert.Equal(40D, CDec(dtr2("mi_indetr")))
+    Assert.Equal(154D, CDec(dtr2("mi_importo")))
+    h.oPrin.CalcolaTotGriIVA(ds)
+    Assert.Equal(1000D, h.oPrin.dTotImponib)
+    Assert.Equal(220D, h.oPrin.dTotIva)
+    ' An unknown code and an account that is not the causal's VAT account are refused.
+    dtr2("mi_codiva") = 49
+    Assert.Contains("Codice IVA non corretto", h.Messaggi())
+    Assert.Equal(40, CInt(dtr2("mi_codiva")))
+    dtr2("mi_conto") = 2200
+    Assert.Equal(2100, CInt(dtr2("mi_conto")))
+    Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
+  End Sub
+
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub FatturaClienteSalvataERiapertaConRigheIvaEProtocollo()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
+    With ds.Tables("MOVIVA").Rows(0)
+      Assert.Equal(1000D, CDec(.Item("mi_imponib")))
+      Assert.Equal(220D, CDec(.Item("mi_importo")))
+      Assert.Equal(12001, CInt(.Item("mi_contocf")))
+      Assert.Equal(1, CInt(.Item("mi_numpro")))
+    End With
+    Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
+    Assert.Equal(1, h.oPrin.nNumpro1)
+  End Sub
+
+  <Fact>
+  Public Sub DichiarazioneDIntentoEPlafondSuperato()
+    Dim h As New Host(fx)
+    Dim dsDic As DataSet = Nothing
+    Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2026"))
+    Assert.Equal(5000D, CDec(dsDic.Tables("DICHINT").Rows(0)("di_impmaxplaf")))
+    Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2027"))
+    Assert.Equal(0, dsDic.Tables("DICHINT").Rows.Count)
+    Assert.False(h.oPrin.IsSoggettoconDichiarazioni(12001))
+    h.oPrin.bModDII = True
+    Dim ds As DataSet = NuovaFattura(h, 101, 12002, 6000D)
+    Assert.Equal(6000D, CDec(RigaIva(ds, 8)("mi_imponib")))
+    AggiungiRiga(ds, 2200, 0, 6000D)
+    h.oPrin.nAnnDic = 2026 : h.oPrin.lNumDic = 1
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ' Reopened (the checks run behind the licence's), its taxable amount counts on the ceiling of
+    ' 5000 and goes over it.
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(1, h.oPrin.lNumDic)
+    ' (Reopened, the header total is not validated: its question is confirmed.)
+    h.dicRisposte("MSG_YESNO") = Function(e) If(e.strMessage.Contains("Dichiarazione"), "NO", "YES")
+    h.strRisposta = "NO"
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("SFORAMENTO", h.lstEventi.Last.strMessage)
+    Assert.Contains("Plafond utilizzato:     6000", h.lstEventi.Last.strMessage)
+    ' A declaration that does not exist is refused; with none attached the user is asked.
+    h.oPrin.lNumDic = 2
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("Dichiarazione di intento inesistente", h.lstEventi.Last.strMessage)
+    h.oPrin.nAnnDic = 0 : h.oPrin.lNumDic = 0
+    Assert.False(h.oPrin.TestPresalva("M"))
+    Assert.Contains("non ha agganciata una Dichiarazione di intento", h.lstEventi.Last.strMessage)
+  End Sub
+
+  <Fact>
+  Public Sub RegistriIvaEProtocolliControllati()
+    Dim h As New Host(fx)
+    fx.Esegui("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_alfpro, mi_numpro) " &
+              "VALUES ('PROVA', '2026-03-10', 900, 1, 'A', 1, 'X', 50)")
+    Try
+      NuovaFattura(h, 102, 12501, 122D)
+      Dim strDesatti As String = ""
+      Dim bBloccaNumpro, bBloccaNumregiva As Boolean
+      ' The only purchase register of the year is locked; a register without activity is cleared.
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      Assert.True(bBloccaNumregiva)
+      Assert.Equal("Commercio all'ingrosso", strDesatti)
+      Assert.False(h.oPrin.edRegiva1_Validated(4, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      h.oPrin.strTregiva1 = "V"
+      Assert.True(h.oPrin.edRegiva1_Validated(9, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      Assert.Contains("non è associato a nessuna attività IVA", h.lstEventi.Last.strMessage)
+      Assert.Equal(0, h.oPrin.nRegiva1)
+      h.oPrin.strTregiva1 = "A"
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      ' Series X: protocol 50 is used on 10/03/2026 (a later date), 52 is not the next one.
+      Assert.True(h.oPrin.edAlfpro1_Validated("X"))
+      h.lstEventi.Clear()
+      Assert.True(h.oPrin.edNumpro1_Validated(50, 0))
+      Assert.Contains("già stato utilizzato nella registrazione: " & vbCrLf & "Numero 900 in data 10/03/2026", h.Messaggi())
+      Assert.Contains("data precedente", h.lstEventi.Last.strMessage)
+      h.lstEventi.Clear()
+      Assert.True(h.oPrin.edNumpro1_Validated(52, 0))
+      Assert.Contains("l'ultimo numero protocollo usato è: 50", h.Messaggi())
+    Finally
+      fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 900")
+    End Try
+  End Sub
+End Class
