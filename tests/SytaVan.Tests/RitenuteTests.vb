@@ -21,6 +21,72 @@ Public Class RitenuteTests
     Return dtt
   End Function
 
+  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg with causal nCausale (0 = none); the DataSet.</summary>
+  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer, Optional ByVal nCausale As Integer = 0, _
+                               Optional ByVal lModuliEx As Integer = 0) As DataSet
+    Dim ds As DataSet = Nothing
+    Dim nEscomp As Integer = 2026
+    h.oPrin.nCodpagAcconti = 0
+    Assert.True(h.oPrin.Apri(strDatreg, lNumreg, False, 0, lModuliEx, "A", ds, False, nEscomp), h.Messaggi())
+    If nCausale <> 0 Then Assert.True(h.oPrin.edCausale_Validated(nCausale, ""), h.Messaggi())
+    Return ds
+  End Function
+
+  ''' <summary>A journal line as the grid writes it: a new row filled from the causal's next line, then account and amount.</summary>
+  Private Shared Function Riga(ByVal h As Host, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtt As DataTable = h.oPrin.dsShared.Tables("PRINOT")
+    Dim dtr As DataRow = dtt.NewRow
+    dtt.Rows.Add(dtr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtr)
+    dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  ''' <summary>Saves the open registration behind the licence check: TestPresalva must refuse it for the licence only.</summary>
+  Private Shared Sub Salva(ByVal h As Host, ByVal strState As String)
+    Dim n As Integer = h.lstEventi.Count
+    Assert.False(h.oPrin.TestPresalva(strState))
+    Assert.Contains("chiave di attivazione", h.Messaggi())
+    Assert.Equal(1, h.lstEventi.Skip(n).Count(Function(e) e.strTipo = ""))
+    Assert.True(h.oPrin.Salva(strState), h.Messaggi())
+  End Sub
+
+  ''' <summary>J15: a fee note of 1000 from the payee supplier, its withholding window confirmed; the saved note's rt_progr.</summary>
+  Private Shared Function RegistraNotula(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As Integer
+    lNumreg = 0
+    Apri(h, strDatreg, lNumreg, 300)
+    Dim dtrF As DataRow = Riga(h, 14001, 0, 1000D)
+    h.dicRisposte("VISRITFAT:") = Function(e)
+                                    Dim dtt As DataTable = h.oPrin.dsShared.Tables("RITENUT")
+                                    Assert.True(h.oPrin.SetDataTableRITENUT("PROVA", True, dtt))
+                                    Assert.True(h.oPrin.frmPeftTestPreUnload(dtt.Rows(0)), h.Messaggi())
+                                    Return dtt.Rows(0)("rt_ritenut").ToString & "|0|0"
+                                  End Function
+    h.oPrin.RitenuteFatture(CInt(dtrF("pn_tipmovr")), 14001, "Avv. Mario Rossi", 1000D, "A", dtrF)
+    Riga(h, 4001, 1000D, 0)
+    Salva(h, "N")
+    Return CInt(h.oPrin.dsShared.Tables("RITENUT").Rows(0)("rt_progr"))
+  End Function
+
+  <Fact>
+  Public Sub J15NotulaDelPercipienteRegistraLaRitenuta()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer
+    Dim lProgr As Integer = RegistraNotula(h, "10/03/2026", lNumreg)
+    Assert.Equal(200D, h.oPrin.dTotRitenuta770)
+    Dim ds As DataSet = Apri(h, "10/03/2026", lNumreg)
+    Dim dtr As DataRow = ds.Tables("RITENUT").Rows(0)
+    Assert.Equal(lProgr, CInt(dtr("rt_progr")))
+    Assert.Equal(1, CInt(dtr("rt_conto")))
+    Assert.Equal(1000D, CDec(dtr("rt_7totfat")))
+    Assert.Equal(1000D, CDec(dtr("rt_compens")))
+    Assert.Equal(200D, CDec(dtr("rt_ritenut")))
+    Assert.Equal(800D, CDec(dtr("rt_totdoc")))
+    Assert.Equal("1040", CStr(dtr("rt_7cdtri")))
+  End Sub
+
   <Fact>
   Public Sub J15FinestraRitenutaCalcolaLaRitenutaEChiedeCausaleETributo()
     Dim h As New Host(fx)
