@@ -479,12 +479,12 @@ Partial Public Class CLECGPRIN
                 Else
                     ' In every other case, including a row kept from an earlier call, the
                     ' VISRITPAG screen supplies three values separated by "|". They are read into
-                    ' dTotRitenuta770, dTotRitenutaProf and dTotContrpercip, and a reply with
+                    ' dTotRitenuta770, dTotEnasarco and dTotContrpercip, and a reply with
                     ' fewer parts throws.
                     RetEvent = New NTSEventArgs("VISRITPAG:", nRiga.ToString & "|" & strDesconto)
                     ThrowRemoteEvent(RetEvent)
                     dTotRitenuta770 = NTSCDec(RetEvent.RetValue.Split("|"c)(0))
-                    dTotRitenutaProf = NTSCDec(RetEvent.RetValue.Split("|"c)(1))
+                    dTotEnasarco = NTSCDec(RetEvent.RetValue.Split("|"c)(1))
                     dTotContrpercip = NTSCDec(RetEvent.RetValue.Split("|"c)(2))
                 End If
             End If

@@ -88,6 +88,48 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
+  Public Sub J15PagamentoDellaNotulaScriveLaQuotaEBloccaLaCancellazione()
+    Dim h As New Host(fx)
+    Dim lNotula As Integer
+    Dim lProgr As Integer = RegistraNotula(h, "11/03/2026", lNotula)
+    Dim lNumreg As Integer = 0
+    Apri(h, "25/03/2026", lNumreg, 301)
+    Dim dtrF As DataRow = Riga(h, 14001, 800D, 0)
+    Assert.Equal(2, CInt(dtrF("pn_tipmovr")))
+    Dim dResiduo As Decimal
+    h.dicRisposte("VISSERITF:") = Function(e)
+                                    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SALDI").Select("rt_progr = " & lProgr)(0)
+                                    dResiduo = CDec(dtr("rx_residuo"))
+                                    Return CDate(dtr("rx_datreg")).ToShortDateString & "|" & dtr("rx_numreg").ToString & "|" & dtr("rx_rigareg").ToString & "|" & lProgr
+                                  End Function
+    h.dicRisposte("VISRITPAG:") = Function(e) "200|15|0"
+    h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, 800D, "D", False, dtrF, False, False)
+    Assert.Equal(800D, dResiduo)
+    Assert.Equal(200D, h.oPrin.dTotRitenuta770)
+    ' The Enasarco total answered by the payment window is the one the causal's line takes (12.vb:521).
+    Assert.Equal(15D, h.oPrin.dTotEnasarco)
+    Riga(h, 4003, 0, 800D)
+    Salva(h, "N")
+
+    Dim ds As DataSet = Apri(h, "25/03/2026", lNumreg)
+    Dim dtrP As DataRow = ds.Tables("PAGCOMP").Rows(0)
+    Assert.Equal(lProgr, CInt(dtrP("rtp_progr")))
+    Assert.Equal(1, CInt(dtrP("rtp_numrata")))
+    Assert.Equal(800D, CDec(dtrP("rtp_imppag")))
+    Assert.Equal(1000D, CDec(dtrP("rtp_compens")))
+    Assert.Equal(200D, CDec(dtrP("rtp_impritenut")))
+    Assert.Equal(CDate("16/04/2026"), CDate(dtrP("rtp_datscad")))
+    Assert.Contains("importo 800,00", h.oPrin.RitenuteGetMgsboxPagamentiAssociati(lProgr))
+
+    ' The note, paid by another registration, can be neither changed nor deleted.
+    Apri(h, "11/03/2026", lNotula)
+    Assert.False(h.oPrin.TestPreSalvaRitenute("M"))
+    Assert.Contains("già stato parzialmente incassato/saldato", h.Messaggi())
+    Assert.False(h.oPrin.TestPreSalvaRitenute("D"))
+    Assert.Contains("la fattura è stata parzialmente o totalmente pagata", h.Messaggi())
+  End Sub
+
+  <Fact>
   Public Sub J15FinestraRitenutaCalcolaLaRitenutaEChiedeCausaleETributo()
     Dim h As New Host(fx)
     Assert.Equal(1, h.oPrin.GetCodPercipiente("PROVA", 14001, False))
