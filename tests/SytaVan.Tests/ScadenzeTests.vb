@@ -1,0 +1,146 @@
+Imports System.IO
+
+''' <summary>J12-J13: open items of an invoice, their settlement, payment files (PT, MAV, PVR).</summary>
+<Collection("db")>
+Public Class ScadenzeTests
+  Private ReadOnly fx As DbFixture
+
+  Public Sub New(ByVal fixture As DbFixture)
+    fx = fixture
+  End Sub
+
+  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg as the screen does; the DataSet, or Nothing when refused.</summary>
+  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As DataSet
+    Dim ds As DataSet = Nothing
+    Dim nEscomp As Integer = 2026
+    If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, False, nEscomp) Then Return Nothing
+    Return ds
+  End Function
+
+  ''' <summary>
+  ''' Runs the selection of open items from a payment file as the screen does: SelezScadFase1 asks
+  ''' the file through strEvento, the host answers with the path of a file holding the lines given.
+  ''' </summary>
+  Private Shared Function DaFile(ByVal h As Host, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
+                                 ByVal bPvr As Boolean, ByVal ParamArray aRighe() As String) As DataSet
+    Dim strFile As String = Path.GetTempFileName()
+    File.WriteAllLines(strFile, aRighe)
+    h.dicRisposte(strEvento) = Function(e) strFile
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
+    Try
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
+                  strErr & h.Messaggi())
+    Finally
+      File.Delete(strFile)
+    End Try
+    Return dsTmp
+  End Function
+
+  <Fact>
+  Public Sub FilePvrSaldaLaRataTrovataESegnalaQuellaSenzaScadenza()
+    Dim h As New Host(fx)
+    ' Layout 1: account 13001, year 26, series 00, partita 1, instalment 1, EUR 610.00; the second
+    ' record names instalment 9, which does not exist.
+    Dim strRec As String = "01" & New String("0"c, 3) & "1" & New String("0"c, 17) & "000013001" & "26" & "00" & "00001" & "{0}" & "0" & "EUR" & "000000061000"
+    Dim ds As DataSet = DaFile(h, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
+    Dim dtt As DataTable = ds.Tables("SCADEN")
+    Assert.Equal(1, dtt.Rows.Count)
+    Assert.Equal(1, CInt(dtt.Rows(0)("sc_numrata")))
+    Assert.Equal(610D, CDec(dtt.Rows(0)("sc_importo")))
+    Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
+    Assert.Equal(77, CInt(dtt.Rows(0)("sc_rgsaldato")))
+    Assert.Equal(0, CInt(dtt.Rows(0)("xx_ritenut")))
+    Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+  End Sub
+
+  <Fact>
+  Public Sub FileBancopostaConPrefissoAnnoEFileMavTrovanoLaRata()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 202600001, 1, 'D', 250, 250);" & _
+              "INSERT INTO settings (st_prog, st_sezione, st_sottosez, st_chiave, st_valore) VALUES " & _
+              "('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdoc', '1'), ('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdocDaAnno', '2026'), " & _
+              "('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdocAAnno', '2026')")
+    Try
+      Dim h As New Host(fx)
+      h.oPrin.bGestBancoposta = True
+      h.oPrin.strNumCCBancoPosta = "000012345678"
+      h.oPrin.strSeriePartitaBancoposta = " "
+      ' Bancoposta: current account at 16, paid 27/02/26 at 28, causal 896, 250.00, partita 1 of
+      ' 2026 (202600001 with the year prefix), customer code 000123; the second line has another
+      ' amount and is discarded.
+      Dim strPt As String = New String(" "c, 15) & "000012345678" & "260227" & "896" & "{0}" & New String(" "c, 15) & "000001" & "2026" & "000123"
+      Dim ds As DataSet = DaFile(h, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
+      Assert.Equal(1, ds.Tables("SCADEN").Rows.Count)
+      Assert.Equal(202600001, CInt(ds.Tables("SCADEN").Rows(0)("sc_numpar")))
+      ' M.AV.: header, a 14 record of 610.00, its 59 record with account, partita and instalment 2.
+      Dim str14 As String = " 14" & New String(" "c, 25) & "07000" & "0000000061000"
+      Dim str59 As String = " 59" & New String(" "c, 62) & "000013001" & "2026" & " " & "000001" & "02"
+      ds = DaFile(h, "VISSELMAV:", False, True, False, " IM", str14, str59)
+      Assert.Equal(2, CInt(ds.Tables("SCADEN").Rows(0)("sc_numrata")))
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Rows(0)("sc_flsaldato")))
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 202600001; DELETE FROM settings WHERE st_chiave LIKE 'BancopostaAdd%'")
+    End Try
+  End Sub
+
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    If lConto <> 0 Then dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  ''' <summary>Writes instalment nRata of partita 2026/ /nNumpar of Rossi as the host's instalment grid does.</summary>
+  Private Shared Function Rata(ByVal h As Host, ByVal nNumpar As Integer, ByVal nRata As Integer, ByVal dImporto As Decimal) As DataRow
+    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SCADEN").NewRow
+    h.oPrin.dsShared.Tables("SCADEN").Rows.Add(dtr)
+    dtr("sc_conto") = 13001 : dtr("sc_annpar") = 2026 : dtr("sc_alfpar") = " " : dtr("sc_numpar") = nNumpar
+    dtr("sc_numrata") = nRata : dtr("sc_datsca") = New Date(2026, 2 + nRata, 28) : dtr("sc_darave") = "D"
+    dtr("sc_importo") = dImporto : dtr("sc_importoda") = dImporto : dtr("sc_integr") = "N"
+    dtr("sc_datreg") = CDate(h.oPrin.strDatreg) : dtr("sc_numreg") = h.oPrin.lNumeroReg
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub FatturaConDueRateScritteDalHostSalvaERiapreUnaSommaDiversaERifiutata()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "10/02/2026", lNumreg)
+    Dim strDes As String = "", strNote As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(201, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("13001", strDes, strNote), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated("10/02/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edAnnpar_Validated(2026) And h.oPrin.edAlfapar_Validated(" ") And h.oPrin.edNumpar_Validated(2), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 50
+    dtrIva("mi_imponib") = 1000D
+    AggiungiRiga(ds, 3010, 0, 1000D)
+    ' A new document without instalments asks the host to compute them; it writes two, wrongly.
+    Dim dtrRata1 As DataRow = Nothing
+    h.dicRisposte("CALC_SCAD:") = Function(e)
+                                    dtrRata1 = Rata(h, 2, 1, 600D)
+                                    Rata(h, 2, 2, 610D)
+                                    Return ""
+                                  End Function
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("(1220) e somma scadenze aperte (1210) diverse su conto di testata: 13001", h.Messaggi())
+    dtrRata1("sc_importo") = 610D : dtrRata1("sc_importoda") = 610D
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "10/02/2026", lNumreg)
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.Equal(1220D, ds.Tables("SCADEN").AsEnumerable.Sum(Function(r) CDec(r("sc_importo"))))
+  End Sub
+
+End Class
