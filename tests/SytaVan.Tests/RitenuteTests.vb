@@ -173,6 +173,79 @@ Public Class RitenuteTests
     Assert.False(h.oPrin.frmPeftTestPreUnload(dtr))
   End Sub
 
+  ''' <summary>J16: a fee invoice of 1000 + VAT 220 to the studio's customer, its invoice window confirmed; the registration number.</summary>
+  Private Shared Function RegistraParcella(ByVal h As Host, ByVal strDatreg As String) As Integer
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, strDatreg, lNumreg, 310, 8192)
+    Assert.True(h.oPrin.edConto_Validated("14501", "", ""), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated(strDatreg, True), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 60
+    dtrIva("mi_imponib") = 1000D
+    Riga(h, 4505, 0, 1000D)
+    h.dicRisposte("VISPROFFT:") = Function(e)
+                                    Dim dtt As DataTable = h.oPrin.dsShared.Tables("PRFATT")
+                                    Assert.True(h.oPrin.SetDataTablePROFESS("STUDIO", True, dtt))
+                                    Assert.True(h.oPrin.frmPrftTestPreUnload(True, "1", dtt.Rows(0)), h.Messaggi())
+                                    Return dtt.Rows(0)("rx_ritenut").ToString
+                                  End Function
+    h.oPrin.ProfessFatture(dtrIva)
+    Salva(h, "N")
+    Return lNumreg
+  End Function
+
+  <Fact>
+  Public Sub J16ParcellaEIncassoConBancaEFatturaScelta()
+    Dim h As New Host(fx, "STUDIO")
+    Dim lFattura As Integer = RegistraParcella(h, "12/03/2026")
+    Assert.Equal(-200D, h.oPrin.dTotRitenutaProf)
+    Dim ds As DataSet = Apri(h, "12/03/2026", lFattura, 0, 8192)
+    Dim dtrF As DataRow = ds.Tables("PRFATT").Rows(0)
+    Assert.Equal("1", CStr(dtrF("rx_tipork")))
+    Assert.Equal(1, CInt(dtrF("rx_codrtac")))
+    Assert.Equal(1220D, CDec(dtrF("rx_totdoc")))
+    Assert.Equal(1000D, CDec(dtrF("rx_compens")))
+    Assert.Equal(200D, CDec(dtrF("rx_ritenut")))
+    Assert.Equal(1020D, CDec(dtrF("rx_netto")))
+
+    ' The collection of the net: the invoice is picked among the open ones, the bank is the line before.
+    Dim lNumreg As Integer = 0
+    Apri(h, "20/03/2026", lNumreg, 311, 8192)
+    Riga(h, 4503, 1020D, 0)
+    Dim dtrC As DataRow = Riga(h, 14501, 0, 1020D)
+    Dim dResiduo As Decimal
+    h.dicRisposte("VISSELPRO:") = Function(e)
+                                    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
+                                    dResiduo = CDec(dtr("rx_residuo"))
+                                    Return CDate(dtr("rx_datreg")).ToShortDateString & "|" & lFattura & "|" & dtr("rx_rigareg").ToString
+                                  End Function
+    h.dicRisposte("VISPROFPG:") = Function(e)
+                                    Dim dtt As DataTable = h.oPrin.dsShared.Tables("PRINCPAG")
+                                    Assert.True(h.oPrin.SetDataTablePROFESS("STUDIO", False, dtt))
+                                    Assert.True(h.oPrin.frmPrftTestPreUnload(True, "1", dtt.Rows(0)), h.Messaggi())
+                                    Return ""
+                                  End Function
+    h.oPrin.ProfessIncpag(14501, "Verdi S.p.A.", CStr(dtrC("pn_movcron")), CInt(dtrC("pn_riga")), 1020D, "A", False, dtrC)
+    Assert.Equal(1020D, dResiduo)
+    Dim dtrP As DataRow = h.oPrin.dsShared.Tables("PRINCPAG").Rows(0)
+    Assert.Equal(4503, CInt(dtrP("rxp_concasban")))
+    Assert.Equal(1020D, CDec(dtrP("rxp_impcasban")))
+    Assert.Equal(1220D, CDec(dtrP("rxp_impdoc")))
+    Assert.Equal(200D, CDec(dtrP("rxp_ritenut")))
+    Assert.Equal(lFattura, CInt(dtrP("rxp_numregr")))
+    Salva(h, "N")
+
+    ' The invoice, collected by another registration, can be neither changed nor deleted.
+    Apri(h, "12/03/2026", lFattura, 0, 8192)
+    Assert.Contains("importo 1.020,00", h.oPrin.ProfessGetMgsboxIncassiAssociati(1))
+    Assert.False(h.oPrin.TestPreSalvaProfess("M"))
+    Assert.Contains("già stato parzialmente incassato/saldato", h.Messaggi())
+    Assert.False(h.oPrin.TestPreSalvaProfess("D"))
+    Assert.Contains("la fattura è stata parzialmente o totalmente incassata/pagata", h.Messaggi())
+  End Sub
+
   <Fact>
   Public Sub J16DittaProfessionistaLeggeIContiSospesi()
     Dim h As New Host(fx, "STUDIO")
