@@ -115,12 +115,22 @@ insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
   ('PROVA', 300, 'Notula professionista', '1'),
   ('PROVA', 301, 'Pagamento compenso professionista', '1');
+-- A professional's purchase invoice on VAT register A 60.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 4004, 'IVA su acquisti', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 60, 'IVA 22% acquisti', 22);
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 60, 'Servizi');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
+values ('PROVA', 'A', 60, 2026, 'Registro acquisti professionisti', 60);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva)
+values ('PROVA', 302, 'Fattura professionista', 'A', 60, 4004, 'D', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
   ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
   ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
   ('PROVA', 301, 1, 1, 'F', 0, 'D', 'Pagamento compenso', 2),
   ('PROVA', 301, 2, 2, ' ', 4003, 'A', 'Pagamento compenso', 0),
-  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0);
+  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0),
+  ('PROVA', 302, 1, 1, 'F', 0, 'A', 'Fattura professionista', 1),
+  ('PROVA', 302, 2, 2, ' ', 4001, 'D', 'Fattura professionista', 0);
 
 -- STUDIO: a second, professional company (tb_azprofes 'S', cash basis) with its suspended revenue/cost accounts.
 insert into tabanaz (codditt, tb_azragsoc, tb_azcodpcon, tb_azprofes, tb_azstato, tb_azcodrtac, tb_escomp, tb_escompp)

@@ -44,12 +44,14 @@ Public Class RitenuteTests
     Return dtr
   End Function
 
-  ''' <summary>Saves the open registration behind the licence check: TestPresalva must refuse it for the licence only.</summary>
+  ''' <summary>Saves the open registration behind the licence check: TestPresalva refuses it for the licence only, then this area's checks pass.</summary>
   Private Shared Sub Salva(ByVal h As Host, ByVal strState As String)
     Dim n As Integer = h.lstEventi.Count
     Assert.False(h.oPrin.TestPresalva(strState))
     Assert.Contains("chiave di attivazione", h.Messaggi())
     Assert.Equal(1, h.lstEventi.Skip(n).Count(Function(e) e.strTipo = ""))
+    ' The checks of this area come after the licence's for a new registration.
+    Assert.True(h.oPrin.TestPreSalvaProfess(strState) And h.oPrin.TestPreSalvaRitenute(strState), h.Messaggi())
     Assert.True(h.oPrin.Salva(strState), h.Messaggi())
   End Sub
 
@@ -127,6 +129,135 @@ Public Class RitenuteTests
     Assert.Contains("già stato parzialmente incassato/saldato", h.Messaggi())
     Assert.False(h.oPrin.TestPreSalvaRitenute("D"))
     Assert.Contains("la fattura è stata parzialmente o totalmente pagata", h.Messaggi())
+  End Sub
+
+  ''' <summary>J15: a payment registration of dImporto on the payee's note lProgr, linked in the selection window; its number.</summary>
+  Private Shared Function PagaNotula(ByVal h As Host, ByVal strDatreg As String, ByVal dImporto As Decimal, ByVal lProgr As Integer, _
+                                     ByRef dResiduo As Decimal) As Integer
+    Dim lNumreg As Integer = 0
+    Apri(h, strDatreg, lNumreg, 301)
+    Dim dtrF As DataRow = Riga(h, 14001, dImporto, 0)
+    Dim dRes As Decimal
+    h.dicRisposte("VISSERITF:") = Function(e)
+                                    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SALDI").Select("rt_progr = " & lProgr)(0)
+                                    dRes = CDec(dtr("rx_residuo"))
+                                    Return CDate(dtr("rx_datreg")).ToShortDateString & "|" & dtr("rx_numreg").ToString & "|1|" & lProgr
+                                  End Function
+    h.dicRisposte("VISRITPAG:") = Function(e) "0|0|0"
+    h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, dImporto, "D", False, dtrF, False, False)
+    dResiduo = dRes
+    Riga(h, 4003, 0, dImporto)
+    Salva(h, "N")
+    Return lNumreg
+  End Function
+
+  <Fact>
+  Public Sub PagamentiParzialiProseguonoLeRateSulResiduo()
+    Dim h As New Host(fx)
+    Dim lNotula, lProgr As Integer
+    lProgr = RegistraNotula(h, "12/03/2026", lNotula)
+    Dim dResiduo As Decimal
+    PagaNotula(h, "26/03/2026", 300D, lProgr, dResiduo)
+    Assert.Equal(800D, dResiduo)
+    Dim lNumreg As Integer = PagaNotula(h, "27/03/2026", 500D, lProgr, dResiduo)
+    Assert.Equal(500D, dResiduo)
+    Dim dtrP As DataRow = Apri(h, "27/03/2026", lNumreg).Tables("PAGCOMP").Rows(0)
+    Assert.Equal(2, CInt(dtrP("rtp_numrata")))
+    Assert.Equal(625D, CDec(dtrP("rtp_compens")))
+    Assert.Equal(125D, CDec(dtrP("rtp_impritenut")))
+    ' Paid in full, the note is offered no more.
+    h.dicRisposte("VISSERITF:") = Function(e) ""
+    lNumreg = 0
+    Apri(h, "28/03/2026", lNumreg, 301)
+    h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, 100D, "D", False, Riga(h, 14001, 100D, 0), False, False)
+    Assert.Empty(h.oPrin.dsShared.Tables("SALDI").Select("rt_progr = " & lProgr))
+  End Sub
+
+  <Fact>
+  Public Sub SenzaRitenutaOPagamentoAbbinatoIlSalvataggioERifiutato()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Apri(h, "13/03/2026", lNumreg, 300)
+    Riga(h, 14001, 0, 500D)
+    Riga(h, 4001, 500D, 0)
+    Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
+    Assert.Contains("non è stata compilata la sezione relativa alla ritenuta", h.Messaggi())
+
+    lNumreg = 0
+    Apri(h, "13/03/2026", lNumreg, 301)
+    Dim dtrF As DataRow = Riga(h, 14001, 300D, 0)
+    Riga(h, 4003, 0, 300D)
+    Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
+    Assert.Contains("non ha saldato nessuna fattura mentre la causale lo prevede", h.Messaggi())
+    ' No note picked: the payment is kept unlinked and still refused.
+    h.dicRisposte("VISSERITF:") = Function(e) ""
+    h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, 300D, "D", False, dtrF, False, False)
+    Assert.Contains("la causale prevede la selezione di una ritenuta", h.Messaggi())
+    Assert.Equal(-1, CInt(h.oPrin.dsShared.Tables("PAGCOMP").Rows(0)("rtp_numrata")))
+    Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
+    Assert.Contains("non ha saldato nessuna fattura/nota di accredito", h.Messaggi())
+  End Sub
+
+  <Fact>
+  Public Sub FornitoreSenzaPercipienteChiedeDiCrearlo()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Apri(h, "14/03/2026", lNumreg, 300)
+    Dim dtrF As DataRow = Riga(h, 14002, 0, 500D)
+    h.strRisposta = "NO"
+    h.oPrin.RitenuteFatture(1, 14002, "Geom. Carlo Neri", 500D, "A", dtrF)
+    Assert.Empty(h.oPrin.dsShared.Tables("RITENUT").Rows)
+    ' The host's payee form creates it, and the loop finds it.
+    h.strRisposta = "YES"
+    h.dicRisposte("VISPEANPE:") = Function(e)
+                                    fx.Esegui("INSERT INTO percip (codditt, pe_codper, pe_conto, pe_7perimp, pe_7perrit) VALUES ('PROVA', 2, 14002, 100, 20)")
+                                    Return ""
+                                  End Function
+    h.dicRisposte("VISRITFAT:") = Function(e) "100|0|0"
+    Try
+      h.oPrin.RitenuteFatture(1, 14002, "Geom. Carlo Neri", 500D, "A", dtrF)
+      Dim dtr As DataRow = h.oPrin.dsShared.Tables("RITENUT").Rows(0)
+      Assert.Equal(2, CInt(dtr("rt_conto")))
+      Assert.Equal(100D, CDec(dtr("rt_ritenut")))
+    Finally
+      fx.Esegui("DELETE FROM percip WHERE codditt = 'PROVA' AND pe_codper = 2")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub FatturaIvaRilevaLaNotulaRegistrataEControllaIlTotale()
+    Dim h As New Host(fx)
+    Dim lNotula As Integer
+    Dim lProgr As Integer = RegistraNotula(h, "05/03/2026", lNotula)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "30/03/2026", lNumreg, 302)
+    Assert.True(h.oPrin.edConto_Validated("14001", "", ""), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated("30/03/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 60
+    dtrIva("mi_imponib") = 1000D
+    Dim dtrC As DataRow = Riga(h, 4001, 1000D, 0)
+    Dim dResiduo As Decimal
+    h.dicRisposte("VISSELRIT:") = Function(e)
+                                    dResiduo = CDec(h.oPrin.dsShared.Tables("SALDI").Select("rt_progr = " & lProgr)(0)("rx_residuo"))
+                                    Return "||" & lNotula & "|" & lProgr
+                                  End Function
+    h.dicRisposte("VISRITFAT:") = Function(e) "200|0|0"
+    h.oPrin.RitenuteFatture(1, 14001, "Avv. Mario Rossi", 1220D, "A", dtrC)
+    Assert.Equal(800D, dResiduo)
+    Dim dtr As DataRow = ds.Tables("RITENUT").Rows(0)
+    Assert.Equal(lProgr, CInt(dtr("rt_progr")))
+    Assert.Equal(CDate("30/03/2026"), CDate(dtr("rt_datreg")))
+    Assert.Equal("S", CStr(dtr("rt_ricfatt")))
+    Assert.Equal(1220D, CDec(dtr("rt_7totfat")))
+    Assert.Equal(220D, CDec(dtr("rt_iva")))
+    Assert.Equal("A - Prestazioni di lavoro autonomo", CStr(dtr("xx_codtpco")))
+    ' The total changed after the window was filled.
+    Assert.True(h.oPrin.edTotdoc_Validated(1300D), h.Messaggi())
+    Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
+    Assert.Contains("sono stati modificati dopo aver compilato la finestra", h.Messaggi())
   End Sub
 
   <Fact>
