@@ -378,6 +378,35 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
+  Public Sub IncassoSenzaFatturaOConCassaDiversaERifiutato()
+    Dim h As New Host(fx, "STUDIO")
+    Dim lFattura As Integer = RegistraParcella(h, "13/03/2026")
+    Dim lNumreg As Integer = 0
+    Apri(h, "21/03/2026", lNumreg, 311, 8192)
+    Dim dtrB As DataRow = Riga(h, 4503, 500D, 0)
+    Dim dtrC As DataRow = Riga(h, 14501, 0, 500D)
+    ' No invoice picked: no collection row, and the causal wants one.
+    h.dicRisposte("VISSELPRO:") = Function(e) ""
+    h.oPrin.ProfessIncpag(14501, "Verdi S.p.A.", "1", 2, 500D, "A", False, dtrC)
+    Assert.Contains("la causale prevede la selezione di una fattura da saldare", h.Messaggi())
+    Assert.False(h.oPrin.TestPreSalvaProfess("N"))
+    Assert.Contains("non ha saldato nessuna fattura mentre la causale lo prevede", h.Messaggi())
+    ' An answer without the invoice's number leaves a row that blocks the save.
+    h.dicRisposte("VISSELPRO:") = Function(e) "13/03/2026|0|0"
+    h.oPrin.ProfessIncpag(14501, "Verdi S.p.A.", "1", 2, 500D, "A", False, dtrC)
+    Assert.Equal(-1, CInt(h.oPrin.dsShared.Tables("PRINCPAG").Rows(0)("rxp_rigaregr")))
+    Assert.False(h.oPrin.TestPreSalvaProfess("N"))
+    Assert.Contains("non ha saldato nessuna fattura/nota di accredito", h.Messaggi())
+    ' Linked, but the bank line no longer matches the amount collected.
+    h.dicRisposte("VISSELPRO:") = Function(e) "13/03/2026|" & lFattura & "|1"
+    h.oPrin.ProfessIncpag(14501, "Verdi S.p.A.", "1", 2, 500D, "A", False, dtrC)
+    Assert.Equal(500D, CDec(h.oPrin.dsShared.Tables("PRINCPAG").Rows(0)("rxp_impcasban")))
+    dtrB("pn_dare") = 400D
+    Assert.False(h.oPrin.TestPreSalvaProfess("N"))
+    Assert.Contains("Il totale cassa/banca indicato in prima nota è diverso", h.Messaggi())
+  End Sub
+
+  <Fact>
   Public Sub J16DittaProfessionistaLeggeIContiSospesi()
     Dim h As New Host(fx, "STUDIO")
     Assert.True(h.oPrin.bProfessionista)
