@@ -273,4 +273,33 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub SelezioneRifiutaUnaCausaleNonDiSaldoEUnAbbuonoVaSulSuoConto()
+    Dim h As New Host(fx)
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
+    Assert.Contains("deve essere del tipo 'Saldo scadenze'", strErr)
+    ' Instalment 1 collected for 600: the zoom books the other 10 as a write-off.
+    ds = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+    h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 13001§sc_numpar = 1§sc_numrata = 1"
+    Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+    Dim dtt As DataTable = dsTmp.Tables("SCADEN")
+    dtt.ImportRow(dtt.Rows(0))
+    For Each dtr As DataRow In dtt.Rows
+      dtr("sc_flsaldato") = "S" : dtr("sc_dtsaldato") = CDate("28/02/2026") : dtr("sc_rgsaldato") = h.oPrin.lNumeroReg
+    Next
+    dtt.Rows(0)("sc_importo") = 600D
+    dtt.Rows(1)("sc_numrata") = 11 : dtt.Rows(1)("sc_importo") = 10D : dtt.Rows(1)("xx_abbuono") = "S"
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+    Assert.Equal(610D, CDec(dtrCurr("pn_avere")))
+    Assert.Equal(10D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3031")(0)("pn_dare")))
+    Assert.Equal(600D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
+  End Sub
+
 End Class
