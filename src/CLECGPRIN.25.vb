@@ -221,6 +221,7 @@ Partial Public Class CLECGPRIN
                     dsShared.Tables("PRINOT").AcceptChanges()
                 End If
             Next
+            Return True
 
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

@@ -50,7 +50,7 @@ insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) v
 -- == Currency ==
 
 -- == Open items ==
--- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off accounts.
+-- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off and exchange-difference accounts.
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden, an_codpag, an_codnost) values
   ('PROVA', 13001, 'Rossi Mario S.p.A.', 'C', 'S', 'S', 201, '000123'),
   ('PROVA', 13002, 'Bianchi Forniture S.r.l.', 'F', 'S', 'S', 201, '010123456'),
@@ -59,8 +59,10 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden
   ('PROVA', 3010, 'Ricavi vendite', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3020, 'Erario c/IVA vendite', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3030, 'Abbuoni attivi', 'S', 'N', 'N', 0, ''),
-  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, '');
-update tabpecg set tb_conabat = 3030, tb_conabpa = 3031 where codditt = 'PROVA' and tb_codpecg = 1;
+  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3040, 'Utili su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3041, 'Perdite su cambi', 'S', 'N', 'N', 0, '');
+update tabpecg set tb_conabat = 3030, tb_conabpa = 3031, tb_condcat = 3040, tb_condcpa = 3041 where codditt = 'PROVA' and tb_codpecg = 1;
 insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) values
   ('PROVA', 201, 'Rimessa diretta', 3, 1),
   ('PROVA', 202, 'Ri.Ba. 30/60 gg', 1, 2);

@@ -302,4 +302,33 @@ Public Class ScadenzeTests
     Assert.Equal(600D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
   End Sub
 
+  <Fact>
+  Public Sub IncassoInValutaRilevaLaDifferenzaCambio()
+    fx.Esegui("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) VALUES (59, 'GBP', 2, 'M');" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, " & _
+              "sc_importoda, sc_codvalu, sc_cambio, sc_impval, sc_impvalda) VALUES ('PROVA', 13001, 2026, ' ', 92, 1, '2026-01-22', 292, 'D', 125, 125, 59, 1.25, 100, 100)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+      Assert.True(h.oPrin.edValuta_Validated(59, ""), h.Messaggi())
+      h.oPrin.dCambio = 1.2D
+      ' 100 GBP booked at 1.25 are collected at 1.2: a loss of 5 on the exchange.
+      Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_numpar = 92"
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+      Assert.Equal({125D, 100D}, {CDec(dtrCurr("pn_avere")), CDec(dtrCurr("pn_avereval"))})
+      Assert.Equal(5D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3041")(0)("pn_dare")))
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 92; DELETE FROM tabvalu WHERE tb_codvalu = 59")
+    End Try
+  End Sub
+
 End Class
