@@ -331,4 +331,26 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub CodicePvrTrovaIlFornitoreEAttivitaIvaPerCassaAvvisa()
+    Dim h As New Host(fx)
+    ' A 42-character slip in EUR: supplier code 010123456 (at our supplier), amount 125.50.
+    Assert.True(h.oPrin.ImportPVR("21" & "0000012550" & New String("0"c, 20) & "010123456" & "0"), h.Messaggi())
+    Assert.Equal({"CONTO__CF:13002", "CODVALU_N:0", "TOTALEDOC:125,5"}, h.lstEventi.Select(Function(e) e.strTipo).ToArray)
+    Assert.False(h.oPrin.ImportPVR("99999X"))
+    Assert.Contains("Non è stato trovato nessun fornitore", h.Messaggi())
+    ' A new invoice whose VAT activity is cash-basis while its causal is not.
+    Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.True(h.oPrin.CheckIvaDiCassa())
+    Assert.DoesNotContain("Iva per cassa", h.Messaggi())
+    fx.Esegui("UPDATE tabatti SET tb_subforn = 'S' WHERE tb_codatti = 50")
+    Try
+      Assert.True(h.oPrin.CheckIvaDiCassa())
+      Assert.Contains("causale NON di tipo 'Iva per cassa'", h.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabatti SET tb_subforn = 'N' WHERE tb_codatti = 50")
+    End Try
+  End Sub
+
 End Class
