@@ -61,7 +61,9 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden
   ('PROVA', 3030, 'Abbuoni attivi', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3040, 'Utili su cambi', 'S', 'N', 'N', 0, ''),
-  ('PROVA', 3041, 'Perdite su cambi', 'S', 'N', 'N', 0, '');
+  ('PROVA', 3041, 'Perdite su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3021, 'Erario c/IVA acquisti', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3050, 'Acquisti merci', 'S', 'N', 'N', 0, '');
 update tabpecg set tb_conabat = 3030, tb_conabpa = 3031, tb_condcat = 3040, tb_condcpa = 3041 where codditt = 'PROVA' and tb_codpecg = 1;
 insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) values
   ('PROVA', 201, 'Rimessa diretta', 3, 1),
@@ -69,14 +71,15 @@ insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) va
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 50, 'IVA 22%', 22);
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
-values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50);
+values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50), ('PROVA', 'A', 5, 2026, 'Registro acquisti scadenze', 50);
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'P', 'V 005', 2026, 1);
--- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer.
+-- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer, 205 purchase invoice (VAT).
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
   ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),
   ('PROVA', 202, 'Incasso da cliente', 'X', ' ', 0, 0, 'D'),
   ('PROVA', 203, 'Pagamento a fornitore', 'X', ' ', 0, 0, 'D');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_flacconto) values ('PROVA', 204, 'Acconto da cliente', 'S');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values ('PROVA', 205, 'Fattura di acquisto', 'A', 5, 3021, 'D');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
   ('PROVA', 201, 1, 1, 'C', 0, 'D', 'Fattura di vendita', 0),
   ('PROVA', 201, 2, 2, 'S', 3010, 'A', 'Fattura di vendita', 0),
@@ -85,7 +88,9 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 202, 3, 3, 'S', 3001, 'D', 'Incasso da cliente', 0),
   ('PROVA', 203, 1, 1, 'F', 0, 'D', 'Pagamento a fornitore', 2),
   ('PROVA', 203, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
-  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0);
+  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0),
+  ('PROVA', 205, 1, 1, 'F', 0, 'A', 'Fattura di acquisto', 0),
+  ('PROVA', 205, 2, 2, 'S', 3050, 'D', 'Fattura di acquisto', 0);
 -- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201): 1000 + VAT 220, partita 2026/ /1 in two instalments.
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz,

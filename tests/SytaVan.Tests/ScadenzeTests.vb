@@ -353,4 +353,34 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AccontoAlFornitoreChiusoDallaFatturaDAcquisto()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13002, 1900, '.', 999999999, 1, '2026-01-10', 293, 'D', 300, 300)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "12/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(205, ""), h.Messaggi())
+      Assert.True(h.oPrin.edConto_Validated("13002", "", ""), h.Messaggi())
+      Assert.Contains("1900/./999999999/1 - 300,00", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      h.oPrin.edAnnpar_Validated(2026) : h.oPrin.edNumpar_Validated(4) : h.oPrin.edTotdoc_Validated(610D)
+      AggiungiRiga(ds, 3050, 500D, 0)
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, True), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("12/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(Nothing, False, 0, 0, -1, dsTmp, strTipoCF, strErr, 0, 0, False, False, 0, 0D, True), strErr & h.Messaggi())
+      ' The supplier is debited on the invoice's partita and credited on the advance's, both lines of 300.
+      Dim dtrFatt As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 4")(0)
+      Dim dtrAcc As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 999999999")(0)
+      Assert.Equal({300D, 300D}, {CDec(dtrFatt("pn_dare")), CDec(dtrFatt("xx_importoda"))})
+      Assert.Equal({300D, 300D}, {CDec(dtrAcc("pn_avere")), CDec(dtrAcc("xx_importoda"))})
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numreg = 293")
+    End Try
+  End Sub
+
 End Class
