@@ -17,10 +17,9 @@ Public Class CLD__BASE
 
   Public Overridable Sub Init(ByRef App As CLE__APP)
     oApp = App
-    If oConn Is Nothing Then
-      oConn = New NpgsqlConnection(oApp.strConnectionString)
-      oConn.Open()
-    End If
+    ' The connection is opened for each statement (or transaction) and closed after it, so that
+    ' the pool keeps the database's connections few however many entities are alive.
+    If oConn Is Nothing Then oConn = New NpgsqlConnection(oApp.strConnectionString)
   End Sub
 
 #Region "Query helpers"
@@ -54,29 +53,49 @@ Public Class CLD__BASE
 
   Public Function Execute(ByVal strSQL As String, ByVal ParamArray aParams() As Object) As Integer
     Using cmd As NpgsqlCommand = CreaComando(strSQL, aParams)
-      Return cmd.ExecuteNonQuery()
+      Dim bAperta As Boolean = ApriConnessione()
+      Try
+        Return cmd.ExecuteNonQuery()
+      Finally
+        If bAperta Then oConn.Close()
+      End Try
     End Using
   End Function
 
   Public Function GetValue(ByVal strSQL As String, ByVal ParamArray aParams() As Object) As Object
     Using cmd As NpgsqlCommand = CreaComando(strSQL, aParams)
-      Dim oRet As Object = cmd.ExecuteScalar()
-      Return If(oRet Is Nothing, DBNull.Value, oRet)
+      Dim bAperta As Boolean = ApriConnessione()
+      Try
+        Dim oRet As Object = cmd.ExecuteScalar()
+        Return If(oRet Is Nothing, DBNull.Value, oRet)
+      Finally
+        If bAperta Then oConn.Close()
+      End Try
     End Using
   End Function
 
+  ''' <summary>Opens the connection when it is closed; True when it did (the caller closes it again).</summary>
+  Private Function ApriConnessione() As Boolean
+    If oConn.State = ConnectionState.Open Then Return False
+    oConn.Open()
+    Return True
+  End Function
+
   Public Sub BeginTrans()
+    ApriConnessione()
     oTrans = oConn.BeginTransaction()
   End Sub
 
   Public Sub CommitTrans()
     oTrans.Commit()
     oTrans = Nothing
+    oConn.Close()
   End Sub
 
   Public Sub RollbackTrans()
     If oTrans IsNot Nothing Then oTrans.Rollback()
     oTrans = Nothing
+    oConn.Close()
   End Sub
 
   ''' <summary>

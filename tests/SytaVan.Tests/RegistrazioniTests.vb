@@ -274,11 +274,11 @@ Public Class RegistrazioniTests
   <Fact>
   Public Sub SalvaNuovaRifiutaUnProtocolloGiaUsatoSulSecondoRegistro()
     fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tipreg2, " & _
-              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A'); " & _
+              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A') on conflict do nothing; " & _
               "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 12, 1, 1, 'F', 0, 'A'), " & _
-              "('PROVA', 12, 2, 2, 'S', 1020, 'D'); insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
-              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50); insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
-              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5)")
+              "('PROVA', 12, 2, 2, 'S', 1020, 'D') on conflict do nothing; insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
+              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50) on conflict do nothing; insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
+              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5) on conflict do nothing")
     Dim h As New Host(fx)
     Dim ds As DataSet = Apri(h, "24/01/2026", 0)
     Assert.True(h.oPrin.edCausale_Validated(12, ""), h.Messaggi())
