@@ -244,11 +244,18 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Nothing
     Assert.True(h.oPrin.GetDataGriFilt("B", 2, 1000, "30/06/2026", "30/06/2026", 10, ds))
     Assert.Equal(lNumreg, CInt(ds.Tables("PRINOT").Rows.Cast(Of DataRow).Single()("pn_numreg")))
-    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 1, 41)")
+    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 97, 41)")
     Dim strDatreg As String = "", lTrovato As Integer
-    Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 41, strDatreg, lTrovato))
+    Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 41, strDatreg, lTrovato))
     Assert.Equal({"30/06/2026", lNumreg.ToString}, {strDatreg, lTrovato.ToString})
-    Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 42, strDatreg, lTrovato))
+    Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 42, strDatreg, lTrovato))
+    ' Its register printed beyond it: opened as on the stamped registers, until the print is cancelled back.
+    fx.Esegui("insert into tabregb (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_dtulst, tb_rgulst) values ('PROVA', 'V', 97, 2026, '2026-07-31', 0)")
+    Apri(h, "30/06/2026", lNumreg)
+    Assert.True(h.oPrin.bRegsubollato)
+    Assert.True(h.oPrin.AnnullaTabregb())
+    Apri(h, "30/06/2026", lNumreg)
+    Assert.False(h.oPrin.bRegsubollato)
     Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
     Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
   End Sub
