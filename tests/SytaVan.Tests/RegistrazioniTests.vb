@@ -210,6 +210,37 @@ Public Class RegistrazioniTests
   End Sub
 
   <Fact>
+  Public Sub SalvaFatturaNumeraProtocolloEDocumentoERiscriveLaRigaCliente()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "12/02/2026", lNumreg)
+    Assert.True(h.oPrin.edCausale_Validated(10, "") And h.oPrin.edConto_Validated("11001", "", "", 0, 0) And _
+                h.oPrin.edDatdoc_Validated("12/02/2026", True) And h.oPrin.edNumdoc_Validated(31, True) And h.oPrin.edTotdoc_Validated(122D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 1
+    dtrIva("mi_imponib") = 100D
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtr)
+    dtr("pn_avere") = 100D
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "12/02/2026", lNumreg)
+    Assert.Equal({11001, 1400}, ds.Tables("PRINOT").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pn_conto"))).ToArray)
+    Assert.Equal(122D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
+    Assert.Equal(22D, CDec(ds.Tables("MOVIVA").Rows(0)("mi_importo")))
+    Assert.Equal(11001, CInt(ds.Tables("MOVIVA").Rows(0)("mi_contocf")))
+    Assert.Equal(CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'P' and tb_numserie = 'V 001' and tb_numanno = 2026")), h.oPrin.nNumpro1)
+    Assert.Equal(31, CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'A' and tb_numserie = ' ' and tb_numanno = 2026")))
+    ' Changed and saved again, row 1 is rewritten from the header, not doubled.
+    ds.Tables("PRINOT").Rows(1)("pn_descr") = "Modificata"
+    Assert.True(h.oPrin.TestPresalva("M") And h.oPrin.Salva("M"), h.Messaggi())
+    ds = Apri(h, "12/02/2026", lNumreg)
+    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
+    Assert.Equal("Modificata", CStr(ds.Tables("PRINOT").Rows(1)("pn_descr")))
+  End Sub
+
+  <Fact>
   Public Sub SalvaRifiutaUnaRegistrazioneNonQuadrata()
     Dim h As New Host(fx)
     Dim lNumreg As Integer = NuovaSalvata(h, "26/01/2026", 30D)
