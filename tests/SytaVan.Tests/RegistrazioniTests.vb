@@ -162,6 +162,10 @@ Public Class RegistrazioniTests
     Assert.Contains("con codice valuta 2 diverso", h.lstEventi.Last(Function(e) e.strTipo = "MSG_YESNO").strMessage)
     Assert.Equal(1010, CInt(dtr("pn_conto")))
     h.strRisposta = "YES"
+    dtr("pn_controp") = 1020
+    Assert.Equal("Spese generali", CStr(dtr("xx_descontrop")))
+    dtr("pn_controp") = 1999
+    Assert.Equal(1020, CInt(dtr("pn_controp")))
     Dim nRiga As Integer = CInt(AggiungiRiga(ds, 1000, 0, 5D)("pn_riga"))
     Assert.Equal(3, nRiga)
     Dim dDare, dAvere As Decimal
