@@ -325,12 +325,10 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Apri(h, "24/01/2026", 0)
     Assert.True(h.oPrin.edCausale_Validated(12, ""), h.Messaggi())
     Assert.True(h.oPrin.edConto_Validated("11501", "", "", 0, 0), h.Messaggi())
-    h.oPrin.bNonValidare = True
     Dim dtr As DataRow = ds.Tables("MOVIVA").NewRow
-    dtr("mi_riga") = 1 : dtr("mi_conto") = 1300 : dtr("mi_darave") = "D" : dtr("mi_tregiva") = "A" : dtr("mi_nregiva") = 1
-    dtr("mi_codiva") = 1 : dtr("mi_imponib") = 100D : dtr("mi_importo") = 22D
     ds.Tables("MOVIVA").Rows.Add(dtr)
-    h.oPrin.bNonValidare = False
+    dtr("mi_codiva") = 1
+    dtr("mi_imponib") = 100D
     h.oPrin.nNumpro2 = 5
     Assert.False(h.oPrin.Salva("N"))
     Assert.Contains("secondo registro IVA", h.Messaggi())
