@@ -69,14 +69,14 @@ Public Class RegistrazioniTests
   <Fact>
   Public Sub SalvaModificaEConRiaperturaRestituisceIlSalvato()
     Dim h As New Host(fx)
-    Dim lNumreg As Integer = 1
-    Dim ds As DataSet = Apri(h, "15/01/2026", lNumreg)
+    Dim lNumreg As Integer = NuovaSalvata(h, "16/01/2026", 500D)
+    Dim ds As DataSet = Apri(h, "16/01/2026", lNumreg)
     ds.Tables("PRINOT").Rows(0)("pn_dare") = 650D
     ds.Tables("PRINOT").Rows(1)("pn_avere") = 650D
     Assert.True(h.oPrin.PrinIsChanged())
     Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
     Assert.True(h.oPrin.Salva("M"), h.Messaggi())
-    ds = Apri(h, "15/01/2026", lNumreg)
+    ds = Apri(h, "16/01/2026", lNumreg)
     Assert.Equal(650D, CDec(ds.Tables("PRINOT").Rows(0)("pn_importo")))
     Assert.Equal(-650D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
   End Sub
@@ -274,22 +274,22 @@ Public Class RegistrazioniTests
   <Fact>
   Public Sub RicercheUltimaDataProtocolloFiltroSaldo()
     Dim h As New Host(fx)
-    Dim lNumreg As Integer = NuovaSalvata(h, "30/06/2026", 70D)
-    Assert.Equal(New Date(2026, 6, 30), h.oPrin.GetLastDatReg("PROVA", 2026))
+    Dim lNumreg As Integer = NuovaSalvata(h, "31/12/2026", 70D)
+    Assert.Equal(New Date(2026, 12, 31), h.oPrin.GetLastDatReg("PROVA", 2026))
     Dim ds As DataSet = Nothing
-    Assert.True(h.oPrin.GetDataGriFilt("B", 2, 1000, "30/06/2026", "30/06/2026", 10, ds))
+    Assert.True(h.oPrin.GetDataGriFilt("B", 2, 1000, "31/12/2026", "31/12/2026", 10, ds))
     Assert.Equal(lNumreg, CInt(ds.Tables("PRINOT").Rows.Cast(Of DataRow).Single()("pn_numreg")))
-    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 97, 41)")
+    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-12-31', " & lNumreg & ", 1, 'V', 97, 41)")
     Dim strDatreg As String = "", lTrovato As Integer
     Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 41, strDatreg, lTrovato))
-    Assert.Equal({"30/06/2026", lNumreg.ToString}, {strDatreg, lTrovato.ToString})
+    Assert.Equal({"31/12/2026", lNumreg.ToString}, {strDatreg, lTrovato.ToString})
     Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 42, strDatreg, lTrovato))
     ' Its register printed beyond it: opened as on the stamped registers, until the print is cancelled back.
-    fx.Esegui("insert into tabregb (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_dtulst, tb_rgulst) values ('PROVA', 'V', 97, 2026, '2026-07-31', 0)")
-    Apri(h, "30/06/2026", lNumreg)
+    fx.Esegui("insert into tabregb (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_dtulst, tb_rgulst) values ('PROVA', 'V', 97, 2026, '2027-01-15', 0)")
+    Apri(h, "31/12/2026", lNumreg)
     Assert.True(h.oPrin.bRegsubollato)
     Assert.True(h.oPrin.AnnullaTabregb())
-    Apri(h, "30/06/2026", lNumreg)
+    Apri(h, "31/12/2026", lNumreg)
     Assert.False(h.oPrin.bRegsubollato)
     Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
     Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
