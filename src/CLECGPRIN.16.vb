@@ -146,9 +146,9 @@ Partial Public Class CLECGPRIN
             ControllaSerieProt(2)
           End If
 
-          ' The series is passed to the form inside the event code after the "ALFPROT_1:" prefix.
+          ' The series is passed to the form inside the event code after the "ALFPROT_2:" prefix.
           ' The message text is empty.
-          ThrowRemoteEvent(New NTSEventArgs("ALFPROT_1:" & strAlfpro1, ""))
+          ThrowRemoteEvent(New NTSEventArgs("ALFPROT_2:" & strAlfpro2, ""))
 
         End With
 

@@ -56,10 +56,10 @@ insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipi
   ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
   ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values
-  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1),
-  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1),
-  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0);
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
+  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
+  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
+  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),

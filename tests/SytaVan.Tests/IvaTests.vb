@@ -171,4 +171,33 @@ Public Class IvaTests
       fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 900")
     End Try
   End Sub
+
+  <Fact>
+  Public Sub ReverseChargeCopiaLeRigheSulSecondoRegistro()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 103, 12501, 1000D)
+    Dim strDesatti As String = ""
+    h.lstEventi.Clear()
+    Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+    Assert.Equal("RC", h.oPrin.strAlfpro2)
+    Assert.Contains(h.lstEventi, Function(e) e.strTipo = "ALFPROT_2:RC")
+    Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
+    Assert.Equal(220D, CDec(RigaIva(ds, 41, 1000D)("mi_importo")))
+    AggiungiRiga(ds, 2210, 1000D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(2, ds.Tables("MOVIVA").Rows.Count)
+    With ds.Tables("MOVIVA").Rows(1)
+      Assert.Equal(2, CInt(.Item("mi_riga")))
+      Assert.Equal(2120, CInt(.Item("mi_conto")))
+      Assert.Equal("A", CStr(.Item("mi_darave")))
+      Assert.Equal("V", CStr(.Item("mi_tregiva")))
+      Assert.Equal("RC", CStr(.Item("mi_alfpro")))
+      Assert.Equal(220D, CDec(.Item("mi_importo")))
+    End With
+  End Sub
 End Class
