@@ -200,4 +200,46 @@ Public Class IvaTests
       Assert.Equal(220D, CDec(.Item("mi_importo")))
     End With
   End Sub
+
+  <Fact>
+  Public Sub IvaDifferitaFatturaEIncassoCollegato()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
+    Assert.Equal(1, h.oPrin.nIvaDiff)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lFattura As Integer = h.oPrin.lNumeroReg
+    ' The collection: the customer's line is linked to the invoice picked among its open ones.
+    Dim h2 As New Host(fx)
+    Dim dsInc As DataSet = Nothing
+    Dim lNumreg As Integer = 0
+    Dim strDes As String = ""
+    h2.oPrin.nCodpagAcconti = 0
+    Assert.True(h2.oPrin.Apri("25/01/2026", lNumreg, False, 0, 0, "A", dsInc, False, 2026), h2.Messaggi())
+    Assert.True(h2.oPrin.edCausale_Validated(105, strDes), h2.Messaggi())
+    Assert.Equal(2, h2.oPrin.nIvaDiff)
+    Dim dtr As DataRow = AggiungiRiga(dsInc, 12001, 0, 500D)
+    AggiungiRiga(dsInc, 1010, 500D, 0)
+    Assert.False(h2.oPrin.TestPreSalvaIvadiff())
+    Assert.Contains("non ha saldato nessuna fattura", h2.lstEventi.Last.strMessage)
+    Dim dResiduo As Decimal = -1
+    h2.dicRisposte("VISSELIVA:") = Function(e)
+                                     Dim dtrS As DataRow = h2.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
+                                     dResiduo = CDec(dtrS("rx_residuo"))
+                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
+                                   End Function
+    h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
+    Assert.Equal(1220D, dResiduo)
+    Assert.Equal(lFattura, CInt(dtr("pn_iednumregr")))
+    Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
+    Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
+    ' What is left to collect shrinks; the invoice, reopened, has its VAT locked.
+    h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
+    Assert.Equal(720D, dResiduo)
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lFattura, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.True(h.oPrin.bBloccaIva)
+  End Sub
 End Class
