@@ -126,7 +126,7 @@ Partial Public Class CLECGPRIN
 		If srtFiltri.Length = 0 Then
 			Return True
 		Else
-			nConOld = NTSCInt(srtFiltri(0)("mi_riga"))
+			nConOld = NTSCInt(dsShared.Tables("MOVIVA").Compute("MAX(mi_riga)", ""))
 		End If
 
 		' Each row is edited in an empty clone with the same schema, so the source row itself is

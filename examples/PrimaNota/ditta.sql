@@ -64,14 +64,18 @@ insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
-  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+update tabcauc set tb_tipmov = 'E' where codditt = 'PROVA' and tb_codcauc = 106;
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
   ('PROVA', 101, 2, 2, 'S', 2200, 'A', 'Ricavi'),
   ('PROVA', 102, 1, 1, 'F', 0, 'A', 'Fornitore'),
   ('PROVA', 102, 2, 2, 'S', 2210, 'D', 'Acquisti'),
   ('PROVA', 103, 1, 1, 'F', 0, 'A', 'Fornitore'),
-  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti');
+  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 106, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti');
 insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
   ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
 

@@ -242,4 +242,24 @@ Public Class IvaTests
     Assert.True(h.oPrin.Apri("20/01/2026", lFattura, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.True(h.oPrin.bBloccaIva)
   End Sub
+
+  <Fact>
+  Public Sub AcquistoEsteroCopiaSoloLeRigheReverseChargeConNumeriNuovi()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 106, 12501, 1122D)
+    Dim strDesatti As String = ""
+    Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+    Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
+    h.oPrin.bAutoDoubleIva = False ' as for a registration of a causal of type E reopened
+    RigaIva(ds, 41, 1000D)
+    RigaIva(ds, 22, 100D)
+    AggiungiRiga(ds, 2210, 1100D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, ds.Tables("MOVIVA").Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
+  End Sub
 End Class
