@@ -1032,6 +1032,7 @@ Partial Public Class CLECGPRIN
 								For Each dRowMtm As DataRow In dsDoc.Tables("TESTMAG").Rows
 									nTotDocMG = NTSCDec(dRowMtm.Item("tm_totdoc"))
 									strTipork = NTSCStr(dRowMtm.Item("tm_tipork"))
+									nApplicaDiff = 0
 
 									Select Case strTipork
 										Case "A"

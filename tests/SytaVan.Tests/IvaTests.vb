@@ -136,6 +136,18 @@ Public Class IvaTests
     h.oPrin.nAnnDic = 0 : h.oPrin.lNumDic = 0
     Assert.False(h.oPrin.TestPresalva("M"))
     Assert.Contains("non ha agganciata una Dichiarazione di intento", h.lstEventi.Last.strMessage)
+    ' Warehouse documents count too when the company links them: an invoice (A) does, a
+    ' document of type Z does not.
+    fx.Esegui("UPDATE anaditac SET ac_collmgdi = 'S' WHERE codditt = 'PROVA'; " &
+              "INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_totdoc, tm_dianno, tm_dinumero) VALUES " &
+              "('PROVA', 'A', 2026, ' ', 1, 12002, 1000, 2026, 1), ('PROVA', 'Z', 2026, ' ', 2, 12002, 3000, 2026, 1)")
+    Try
+      h.oPrin.nAnnDic = 2026 : h.oPrin.lNumDic = 1
+      Assert.False(h.oPrin.TestPresalva("M"))
+      Assert.Equal("da MG:                  1000,00", h.lstEventi.Last.strMessage.Split(vbCrLf).First(Function(l) l.StartsWith("da MG")))
+    Finally
+      fx.Esegui("UPDATE anaditac SET ac_collmgdi = 'N' WHERE codditt = 'PROVA'; DELETE FROM testmag WHERE tm_conto = 12002")
+    End Try
   End Sub
 
   <Fact>
