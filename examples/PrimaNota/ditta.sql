@@ -48,7 +48,7 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_codese) values
   ('PROVA', 12001, 'Neri Distribuzione S.p.A.', 'C', 22),
   ('PROVA', 12002, 'Bianchi Export S.r.l.', 'C', 8),
-  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 0);
+  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 10);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipiva, tb_revcharge) values
   ('PROVA', 8, 'Non imponibile art. 8 c. 2', 0, 0, 3, 'N'),
   ('PROVA', 10, 'IVA 10%', 10, 0, 1, 'N'),
@@ -56,6 +56,9 @@ insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipi
   ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
   ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
+insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
+  ('PROVA', 'N', 'Acquisti normali'),
+  ('PROVA', 'R', 'Beni destinati alla rivendita');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
   ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
   ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),

@@ -274,4 +274,35 @@ Public Class IvaTests
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, ds.Tables("MOVIVA").Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
   End Sub
+
+  <Fact>
+  Public Sub AcquistoConIvaIndetraibileRigheControllateERimosse()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 102, 12501, 1220D)
+    Assert.Equal(10, h.oPrin.GetCodivaCF())
+    Dim dsTacq As DataSet = Nothing
+    Assert.True(h.oPrin.GetTipacq(dsTacq))
+    Assert.Equal(2, dsTacq.Tables("TABTACQ").Rows.Count)
+    Dim dtr As DataRow = RigaIva(ds, 40, 1000D)
+    Assert.Equal("D", CStr(dtr("mi_darave")))
+    Assert.Equal(220D, CDec(dtr("mi_importo")))
+    ' The non-deductible share (40% of 220) goes onto the cost line.
+    h.oPrin.CalcolaTotGriIVA(ds)
+    Dim dtrCosto As DataRow = AggiungiRiga(ds, 2210, 1000D, 0)
+    Assert.True(h.oPrin.AddIvaIndedControp(dtrCosto))
+    Assert.Equal(1088D, CDec(dtrCosto("pn_dare")))
+    Assert.Equal(1088D, CDec(dtrCosto("xx_importoda")))
+    ' A row with only a taxable amount is refused until it is removed.
+    Dim dtr2 As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtr2)
+    dtr2("mi_imponib") = 50D
+    Assert.False(h.oPrin.TestPreSalvaRigaIva())
+    Assert.Contains("Il codice IVA deve essere diverso da 0", h.lstEventi.Last.strMessage)
+    Dim nRiga As Integer = CInt(dtr2("mi_riga"))
+    dtr2.Delete()
+    h.oPrin.grvIvaCancellaRiga(nRiga)
+    Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
+    Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
+    Assert.True(h.oPrin.CastellettoIvaCambiato())
+  End Sub
 End Class
