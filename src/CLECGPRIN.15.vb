@@ -268,8 +268,7 @@ Partial Public Class CLECGPRIN
                                                             dCambio, False)
                                 End If
                                 ' Only "N" recalculates the VAT from the foreign taxable amount.
-                                ' Any other value zeroes the foreign taxable and the VAT, after
-                                ' mi_IMPONIB has already been converted.
+                                ' Any other value (margin scheme) zeroes the VAT in both currencies.
                                 If strMargine = "N" Then
                                     .Item("mi_IMPVAL") = oCldPrin.CalcolaIva(NTSCDec(.Item("mi_IMPONIBVAL")), NTSCInt(.Item("mi_CODIVA")), oCldPrin.TrovaNdec(nCodvalu))
                                     If dCambio <> 0 Then
@@ -278,7 +277,7 @@ Partial Public Class CLECGPRIN
                                                                 dCambio, False)
                                     End If
                                 Else
-                                    .Item("mi_IMPONIBVAL") = 0
+                                    .Item("mi_IMPVAL") = 0
                                     .Item("mi_IMPORTO") = 0
                                 End If
                             End With

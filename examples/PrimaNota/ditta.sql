@@ -55,20 +55,24 @@ insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipi
   ('PROVA', 22, 'IVA 22%', 22, 0, 1, 'N'),
   ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
   ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
-insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values
+  ('PROVA', 1, 'Commercio all''ingrosso', 'N'),
+  ('PROVA', 2, 'Commercio di beni usati', 'S');
 insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
   ('PROVA', 'N', 'Acquisti normali'),
   ('PROVA', 'R', 'Beni destinati alla rivendita');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
   ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
   ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
+  ('PROVA', 'V', 2, 2026, 'Registro vendite beni usati', 2, ' '),
   ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
-  ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+  ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 107, 'Fattura di vendita beni usati', 'V', 2, 2100, 'A', ' ', 0, 0, 'A', 'S', '1');
 update tabcauc set tb_tipmov = 'E' where codditt = 'PROVA' and tb_codcauc = 106;
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
@@ -78,7 +82,9 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 103, 1, 1, 'F', 0, 'A', 'Fornitore'),
   ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti'),
   ('PROVA', 106, 1, 1, 'F', 0, 'A', 'Fornitore'),
-  ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti');
+  ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 107, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 107, 2, 2, 'S', 2200, 'A', 'Ricavi');
 insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
   ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
 

@@ -7,14 +7,14 @@ Public Class ValutaTests
     fx = fixture
   End Sub
 
-  ''' <summary>A new invoice of 20/01/2026 (causal 101) to the USD customer 12003.</summary>
-  Private Shared Function NuovaFattura(ByVal h As Host) As DataSet
+  ''' <summary>A new invoice of 20/01/2026 (causal nCausale) to the USD customer 12003.</summary>
+  Private Shared Function NuovaFattura(ByVal h As Host, Optional ByVal nCausale As Integer = 101) As DataSet
     Dim ds As DataSet = Nothing
     Dim lNumreg As Integer = 0
     Dim strDes As String = ""
     h.oPrin.nCodpagAcconti = 0
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
-    Assert.True(h.oPrin.edCausale_Validated(101, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edCausale_Validated(nCausale, strDes), h.Messaggi())
     h.oPrin.lContoCF = 12003
     Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True), h.Messaggi())
     Return ds
@@ -82,6 +82,34 @@ Public Class ValutaTests
       Assert.Equal(1300.72D, CDec(dtrIva("mi_imponib")))
       Assert.Equal(220.12D, CDec(dtrIva("mi_impval")))
       Assert.Equal(286.16D, CDec(dtrIva("mi_importo")))
+    Finally
+      fx.Esegui("DELETE FROM cambi WHERE cb_datcamb = '2026-01-20'")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub BeniUsatiInValutaConservanoImponibileAlCambio()
+    Dim h As New Host(fx)
+    Try
+      Dim ds As DataSet = NuovaFattura(h, 107)
+      Dim strDes As String = ""
+      Assert.True(h.oPrin.edRegiva1_Validated(2, 2026, strDes, False, False), h.Messaggi())
+      Assert.Equal("S", h.oPrin.strMargine)
+      Assert.True(h.oPrin.edValuta_Validated(1, strDes))
+      h.strRisposta = "NO"
+      Dim dTot As Decimal = 0
+      Assert.True(h.oPrin.edCambio_Validated(1, 1.25D, "20/01/2026", dTot, 1000D), h.Messaggi())
+      Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+      ds.Tables("MOVIVA").Rows.Add(dtrIva)
+      dtrIva("mi_codiva") = 22
+      dtrIva("mi_imponibval") = 1000D
+      Assert.Equal(1250D, CDec(dtrIva("mi_imponib")))
+      Assert.Equal(0D, CDec(dtrIva("mi_impval")))
+      ' Under the margin scheme a new rate converts the taxable amount and keeps the foreign one.
+      Assert.True(h.oPrin.edCambio_Validated(1, 1.3D, "20/01/2026", dTot, 1000D), h.Messaggi())
+      Assert.Equal(1300D, CDec(dtrIva("mi_imponib")))
+      Assert.Equal(1000D, CDec(dtrIva("mi_imponibval")))
+      Assert.Equal(0D, CDec(dtrIva("mi_importo")))
     Finally
       fx.Esegui("DELETE FROM cambi WHERE cb_datcamb = '2026-01-20'")
     End Try
