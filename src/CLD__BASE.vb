@@ -4,7 +4,8 @@ Option Explicit On
 Imports Npgsql
 
 ''' <summary>
-''' Base data layer: the connection to the database of oApp, parameterised query helpers (the
+''' Base data layer: the connection to the database of oApp (one of the pool for each statement,
+''' the transaction's own between BeginTrans and its end), parameterised query helpers (the
 ''' values of a statement are @p0, @p1 … in the order given), a generic writer of DataTable
 ''' changes, code lookups, settings and column defaults.
 ''' </summary>
@@ -17,19 +18,22 @@ Public Class CLD__BASE
 
   Public Overridable Sub Init(ByRef App As CLE__APP)
     oApp = App
-    If oConn Is Nothing Then
-      oConn = New NpgsqlConnection(oApp.strConnectionString)
-      oConn.Open()
-    End If
   End Sub
 
 #Region "Query helpers"
-  Protected Function CreaComando(ByVal strSQL As String, ByVal aParams() As Object) As NpgsqlCommand
-    Dim cmd As New NpgsqlCommand(strSQL, oConn, oTrans)
-    For i As Integer = 0 To aParams.Length - 1
-      cmd.Parameters.AddWithValue("p" & i, If(aParams(i), DBNull.Value))
-    Next
-    Return cmd
+  ''' <summary>Runs fEsegui on the statement with its values, on the transaction's connection or on one of the pool.</summary>
+  Protected Function Esegui(Of T)(ByVal strSQL As String, ByVal aParams() As Object, ByVal fEsegui As Func(Of NpgsqlCommand, T)) As T
+    Using cmd As New NpgsqlCommand(strSQL, oConn, oTrans)
+      For i As Integer = 0 To aParams.Length - 1
+        cmd.Parameters.AddWithValue("p" & i, If(aParams(i), DBNull.Value))
+      Next
+      If oTrans IsNot Nothing Then Return fEsegui(cmd)
+      Using conn As New NpgsqlConnection(oApp.strConnectionString)
+        conn.Open()
+        cmd.Connection = conn
+        Return fEsegui(cmd)
+      End Using
+    End Using
   End Function
 
   ''' <summary>The rows of a query, with the string columns' lengths of the database.</summary>
@@ -40,9 +44,7 @@ Public Class CLD__BASE
   ''' <summary>As OpenRecordset, into the table given (its rows emptied first).</summary>
   Public Function OpenRecordsetIn(ByVal dtt As DataTable, ByVal strSQL As String, ByVal ParamArray aParams() As Object) As DataTable
     dtt.Clear()
-    Using da As New NpgsqlDataAdapter(CreaComando(strSQL, aParams))
-      da.Fill(dtt)
-    End Using
+    Esegui(strSQL, aParams, Function(cmd) New NpgsqlDataAdapter(cmd).Fill(dtt))
     For Each dtc As DataColumn In dtt.Columns
       If dtc.DataType Is GetType(String) Then
         Dim dtrCol() As DataRow = ColonneTabella("").Select("column_name = " & CStrSQL(dtc.ColumnName) & " AND character_maximum_length > 0")
@@ -53,30 +55,34 @@ Public Class CLD__BASE
   End Function
 
   Public Function Execute(ByVal strSQL As String, ByVal ParamArray aParams() As Object) As Integer
-    Using cmd As NpgsqlCommand = CreaComando(strSQL, aParams)
-      Return cmd.ExecuteNonQuery()
-    End Using
+    Return Esegui(strSQL, aParams, Function(cmd) cmd.ExecuteNonQuery())
   End Function
 
   Public Function GetValue(ByVal strSQL As String, ByVal ParamArray aParams() As Object) As Object
-    Using cmd As NpgsqlCommand = CreaComando(strSQL, aParams)
-      Dim oRet As Object = cmd.ExecuteScalar()
-      Return If(oRet Is Nothing, DBNull.Value, oRet)
-    End Using
+    Dim oRet As Object = Esegui(strSQL, aParams, Function(cmd) cmd.ExecuteScalar())
+    Return If(oRet Is Nothing, DBNull.Value, oRet)
   End Function
 
   Public Sub BeginTrans()
+    oConn = New NpgsqlConnection(oApp.strConnectionString)
+    oConn.Open()
     oTrans = oConn.BeginTransaction()
   End Sub
 
   Public Sub CommitTrans()
     oTrans.Commit()
-    oTrans = Nothing
+    ChiudiTrans()
   End Sub
 
   Public Sub RollbackTrans()
     If oTrans IsNot Nothing Then oTrans.Rollback()
+    ChiudiTrans()
+  End Sub
+
+  Private Sub ChiudiTrans()
     oTrans = Nothing
+    If oConn IsNot Nothing Then oConn.Dispose()
+    oConn = Nothing
   End Sub
 
   ''' <summary>
@@ -88,15 +94,14 @@ Public Class CLD__BASE
     SyncLock dicColonne
       If Not dicColonne.TryGetValue(oApp.strConnectionString, dttTutte) Then
         dttTutte = New DataTable
-        Using da As New NpgsqlDataAdapter(CreaComando( _
+        Esegui( _
           "SELECT c.table_name::text AS table_name, c.column_name::text AS column_name, c.data_type::text AS data_type, " & _
           "c.character_maximum_length, c.column_default::text AS column_default, " & _
           "EXISTS (SELECT 1 FROM information_schema.key_column_usage k JOIN information_schema.table_constraints t " & _
           "ON t.constraint_name = k.constraint_name AND t.table_name = k.table_name AND t.constraint_type = 'PRIMARY KEY' " & _
           "WHERE k.table_name = c.table_name AND k.column_name = c.column_name) AS is_key " & _
-          "FROM information_schema.columns c WHERE c.table_schema = 'public' ORDER BY c.table_name, c.ordinal_position", New Object() {}))
-          da.Fill(dttTutte)
-        End Using
+          "FROM information_schema.columns c WHERE c.table_schema = 'public' ORDER BY c.table_name, c.ordinal_position", New Object() {}, _
+          Function(cmd) New NpgsqlDataAdapter(cmd).Fill(dttTutte))
         dicColonne(oApp.strConnectionString) = dttTutte
       End If
     End SyncLock
