@@ -162,6 +162,10 @@ Public Class RegistrazioniTests
     Assert.Contains("con codice valuta 2 diverso", h.lstEventi.Last(Function(e) e.strTipo = "MSG_YESNO").strMessage)
     Assert.Equal(1010, CInt(dtr("pn_conto")))
     h.strRisposta = "YES"
+    dtr("pn_controp") = 1020
+    Assert.Equal("Spese generali", CStr(dtr("xx_descontrop")))
+    dtr("pn_controp") = 1999
+    Assert.Equal(1020, CInt(dtr("pn_controp")))
     Dim nRiga As Integer = CInt(AggiungiRiga(ds, 1000, 0, 5D)("pn_riga"))
     Assert.Equal(3, nRiga)
     Dim dDare, dAvere As Decimal
@@ -210,6 +214,37 @@ Public Class RegistrazioniTests
   End Sub
 
   <Fact>
+  Public Sub SalvaFatturaNumeraProtocolloEDocumentoERiscriveLaRigaCliente()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "12/02/2026", lNumreg)
+    Assert.True(h.oPrin.edCausale_Validated(10, "") And h.oPrin.edConto_Validated("11001", "", "", 0, 0) And _
+                h.oPrin.edDatdoc_Validated("12/02/2026", True) And h.oPrin.edNumdoc_Validated(31, True) And h.oPrin.edTotdoc_Validated(122D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 1
+    dtrIva("mi_imponib") = 100D
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtr)
+    dtr("pn_avere") = 100D
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "12/02/2026", lNumreg)
+    Assert.Equal({11001, 1400}, ds.Tables("PRINOT").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pn_conto"))).ToArray)
+    Assert.Equal(122D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
+    Assert.Equal(22D, CDec(ds.Tables("MOVIVA").Rows(0)("mi_importo")))
+    Assert.Equal(11001, CInt(ds.Tables("MOVIVA").Rows(0)("mi_contocf")))
+    Assert.Equal(CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'P' and tb_numserie = 'V 001' and tb_numanno = 2026")), h.oPrin.nNumpro1)
+    Assert.Equal(31, CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'A' and tb_numserie = ' ' and tb_numanno = 2026")))
+    ' Changed and saved again, row 1 is rewritten from the header, not doubled.
+    ds.Tables("PRINOT").Rows(1)("pn_descr") = "Modificata"
+    Assert.True(h.oPrin.TestPresalva("M") And h.oPrin.Salva("M"), h.Messaggi())
+    ds = Apri(h, "12/02/2026", lNumreg)
+    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
+    Assert.Equal("Modificata", CStr(ds.Tables("PRINOT").Rows(1)("pn_descr")))
+  End Sub
+
+  <Fact>
   Public Sub SalvaRifiutaUnaRegistrazioneNonQuadrata()
     Dim h As New Host(fx)
     Dim lNumreg As Integer = NuovaSalvata(h, "26/01/2026", 30D)
@@ -244,11 +279,18 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Nothing
     Assert.True(h.oPrin.GetDataGriFilt("B", 2, 1000, "30/06/2026", "30/06/2026", 10, ds))
     Assert.Equal(lNumreg, CInt(ds.Tables("PRINOT").Rows.Cast(Of DataRow).Single()("pn_numreg")))
-    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 1, 41)")
+    fx.Esegui("insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_numpro) values ('PROVA', '2026-06-30', " & lNumreg & ", 1, 'V', 97, 41)")
     Dim strDatreg As String = "", lTrovato As Integer
-    Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 41, strDatreg, lTrovato))
+    Assert.True(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 41, strDatreg, lTrovato))
     Assert.Equal({"30/06/2026", lNumreg.ToString}, {strDatreg, lTrovato.ToString})
-    Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 42, strDatreg, lTrovato))
+    Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 97, 2026, " ", 42, strDatreg, lTrovato))
+    ' Its register printed beyond it: opened as on the stamped registers, until the print is cancelled back.
+    fx.Esegui("insert into tabregb (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_dtulst, tb_rgulst) values ('PROVA', 'V', 97, 2026, '2026-07-31', 0)")
+    Apri(h, "30/06/2026", lNumreg)
+    Assert.True(h.oPrin.bRegsubollato)
+    Assert.True(h.oPrin.AnnullaTabregb())
+    Apri(h, "30/06/2026", lNumreg)
+    Assert.False(h.oPrin.bRegsubollato)
     Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
     Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
   End Sub
@@ -274,11 +316,11 @@ Public Class RegistrazioniTests
   <Fact>
   Public Sub SalvaNuovaRifiutaUnProtocolloGiaUsatoSulSecondoRegistro()
     fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tipreg2, " & _
-              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A'); " & _
+              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A') on conflict do nothing; " & _
               "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 12, 1, 1, 'F', 0, 'A'), " & _
-              "('PROVA', 12, 2, 2, 'S', 1020, 'D'); insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
-              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50); insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
-              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5)")
+              "('PROVA', 12, 2, 2, 'S', 1020, 'D') on conflict do nothing; insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
+              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50) on conflict do nothing; insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
+              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5) on conflict do nothing")
     Dim h As New Host(fx)
     Dim ds As DataSet = Apri(h, "24/01/2026", 0)
     Assert.True(h.oPrin.edCausale_Validated(12, ""), h.Messaggi())
