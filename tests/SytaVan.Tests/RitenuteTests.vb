@@ -238,6 +238,7 @@ Public Class RitenuteTests
     ds.Tables("MOVIVA").Rows.Add(dtrIva)
     dtrIva("mi_codiva") = 60
     dtrIva("mi_imponib") = 1000D
+    h.oPrin.CalcolaTotGriIVA(ds)
     Dim dtrC As DataRow = Riga(h, 4001, 1000D, 0)
     Dim dResiduo As Decimal
     h.dicRisposte("VISSELRIT:") = Function(e)
@@ -254,6 +255,7 @@ Public Class RitenuteTests
     Assert.Equal(1220D, CDec(dtr("rt_7totfat")))
     Assert.Equal(220D, CDec(dtr("rt_iva")))
     Assert.Equal("A - Prestazioni di lavoro autonomo", CStr(dtr("xx_codtpco")))
+    Assert.True(h.oPrin.TestPreSalvaRitenute("N"), h.Messaggi())
     ' The total changed after the window was filled.
     Assert.True(h.oPrin.edTotdoc_Validated(1300D), h.Messaggi())
     Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
@@ -315,6 +317,7 @@ Public Class RitenuteTests
     ds.Tables("MOVIVA").Rows.Add(dtrIva)
     dtrIva("mi_codiva") = 60
     dtrIva("mi_imponib") = 1000D
+    h.oPrin.CalcolaTotGriIVA(ds)
     Riga(h, 4505, 0, 1000D)
     h.dicRisposte("VISPROFFT:") = Function(e)
                                     Dim dtt As DataTable = h.oPrin.dsShared.Tables("PRFATT")
