@@ -104,7 +104,14 @@ Public Class RitenuteTests
                                     dResiduo = CDec(dtr("rx_residuo"))
                                     Return CDate(dtr("rx_datreg")).ToShortDateString & "|" & dtr("rx_numreg").ToString & "|" & dtr("rx_rigareg").ToString & "|" & lProgr
                                   End Function
-    h.dicRisposte("VISRITPAG:") = Function(e) "200|15|0"
+    ' The payment window: a later payment date moves the due date to the 16th of the month after.
+    h.dicRisposte("VISRITPAG:") = Function(e)
+                                    Dim dtt As DataTable = h.oPrin.dsShared.Tables("PAGCOMP")
+                                    Assert.True(h.oPrin.SetDataTableRITENUT("PROVA", False, dtt))
+                                    dtt.Rows(0)("rtp_datpag") = CDate("02/04/2026")
+                                    Assert.True(h.oPrin.frmPeftTestPreUnload(dtt.Rows(0)))
+                                    Return "200|15|0"
+                                  End Function
     h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, 800D, "D", False, dtrF, False, False)
     Assert.Equal(800D, dResiduo)
     Assert.Equal(200D, h.oPrin.dTotRitenuta770)
@@ -120,7 +127,7 @@ Public Class RitenuteTests
     Assert.Equal(800D, CDec(dtrP("rtp_imppag")))
     Assert.Equal(1000D, CDec(dtrP("rtp_compens")))
     Assert.Equal(200D, CDec(dtrP("rtp_impritenut")))
-    Assert.Equal(CDate("16/04/2026"), CDate(dtrP("rtp_datscad")))
+    Assert.Equal(CDate("16/05/2026"), CDate(dtrP("rtp_datscad")))
     Assert.Contains("importo 800,00", h.oPrin.RitenuteGetMgsboxPagamentiAssociati(lProgr))
 
     ' The note, paid by another registration, can be neither changed nor deleted.
@@ -304,6 +311,12 @@ Public Class RitenuteTests
     Assert.Contains("Codice tributo 9999 inesistente", h.Messaggi())
     Assert.Equal("", CStr(dtr("rt_7cdtri")))
     Assert.False(h.oPrin.frmPeftTestPreUnload(dtr))
+    ' A negative fee asks; NO leaves it at zero.
+    dtr("rt_7totfat") = 1000D
+    h.strRisposta = "NO"
+    dtr("rt_iva") = 1200D
+    Assert.Contains("il compenso è negativo", h.lstEventi.Last(Function(e) e.strTipo = "MSG_NOYES").strMessage)
+    Assert.Equal(0D, CDec(dtr("rt_compens")))
   End Sub
 
   ''' <summary>J16: a fee invoice of 1000 + VAT 220 to the studio's customer, its invoice window confirmed; the registration number.</summary>
@@ -407,6 +420,18 @@ Public Class RitenuteTests
     dtrB("pn_dare") = 400D
     Assert.False(h.oPrin.TestPreSalvaProfess("N"))
     Assert.Contains("Il totale cassa/banca indicato in prima nota è diverso", h.Messaggi())
+    ' The collection window: an unknown cash/bank account is cleared and then required; c/o third parties within the amount.
+    Dim dtt As DataTable = h.oPrin.dsShared.Tables("PRINCPAG")
+    h.oPrin.SetDataTablePROFESS("STUDIO", False, dtt)
+    Dim dtrP As DataRow = dtt.Rows(0)
+    dtrP("rxp_concasban") = 9999
+    Assert.Contains("Conto cassa/banca '9999' inesistente", h.Messaggi())
+    Assert.False(h.oPrin.frmPrftTestPreUnload(True, "1", dtrP))
+    dtrP("rxp_concasban") = 4504
+    Assert.Equal("Cassa", CStr(dtrP("rxp_desconcb")))
+    dtrP("rxp_impcterzi") = 600D
+    Assert.Equal(CDec(dtrP("xx_imponrit")), CDec(dtrP("rxp_impcterzi")))
+    Assert.True(h.oPrin.frmPrftTestPreUnload(True, "1", dtrP))
   End Sub
 
   <Fact>
