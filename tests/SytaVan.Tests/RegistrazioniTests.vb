@@ -12,7 +12,6 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Nothing
     Dim bCausale99 As Boolean
     Dim nEscomp As Integer = 2026
-    h.oPrin.nCodpagAcconti = 0 ' GetCodpagAcconti belongs to the open-items area (not merged yet)
     If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, bCausale99, nEscomp) Then Return Nothing
     Return ds
   End Function
@@ -35,6 +34,16 @@ Public Class RegistrazioniTests
     lNumreg = 0
     Assert.Null(Apri(h, "10/10/2024", lNumreg))
     Assert.Contains("esercizio", h.Messaggi())
+    ' A date on the printed journal asks for the password: a wrong one refuses the new registration.
+    fx.Esegui("UPDATE tabanaz SET tb_dtullg = '2026-01-31' WHERE codditt = 'PROVA'")
+    Try
+      Dim h2 As New Host(fx)
+      h2.dicRisposte("INPUTPWD") = Function(e) "sbagliata"
+      Assert.Null(Apri(h2, "20/01/2026", 0))
+      Assert.Contains("inserimento non consentito", h2.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabanaz SET tb_dtullg = '1900-01-01' WHERE codditt = 'PROVA'")
+    End Try
   End Sub
 
   <Fact>
@@ -146,6 +155,13 @@ Public Class RegistrazioniTests
     ' Undo of one line's edit.
     Assert.True(h.oPrin.PrinRecordRipristina(0, "pn_riga = 1"))
     Assert.Equal(1010, CInt(dtr("pn_conto")))
+    ' An account in another currency is asked about (its currency shown); "NO" keeps the old one.
+    fx.Esegui("insert into anagra (codditt, an_conto, an_descr1, an_valuta) values ('PROVA', 1500, 'Banca USD', 2) on conflict do nothing")
+    h.strRisposta = "NO"
+    dtr("pn_conto") = 1500
+    Assert.Contains("con codice valuta 2 diverso", h.lstEventi.Last(Function(e) e.strTipo = "MSG_YESNO").strMessage)
+    Assert.Equal(1010, CInt(dtr("pn_conto")))
+    h.strRisposta = "YES"
     Dim nRiga As Integer = CInt(AggiungiRiga(ds, 1000, 0, 5D)("pn_riga"))
     Assert.Equal(3, nRiga)
     Dim dDare, dAvere As Decimal
@@ -176,6 +192,18 @@ Public Class RegistrazioniTests
     Assert.False(h.oPrin.edConto_Validated("11999", strDes, strNote, 0, 0))
     Assert.True(h.oPrin.edConto_Validated("11001", strDes, strNote, 0, 0), h.Messaggi())
     Assert.StartsWith("Rossi S.p.A.", strDes)
+    ' The sales document number is proposed from the "A" counter of the series, the partita number from the "Q" one.
+    fx.Esegui("insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'A', 'B', 2026, 14), " & _
+              "('PROVA', 'Q', 'B', 2026, 4) on conflict do nothing")
+    Dim nProt As Integer
+    Assert.True(h.oPrin.edAlfdoc_Validated("B", False, nProt))
+    Assert.Equal(15, nProt)
+    Assert.Equal({5, 6}, {h.oPrin.GetNumPart("B", "2026"), h.oPrin.GetNumPart("B", "2026")})
+    Assert.Equal(0, h.oPrin.GetNumPart("C", "2026"))
+    Assert.False(h.oPrin.edAnnpar_Validated(1800))
+    Assert.False(h.oPrin.edNumpar_Validated(-1))
+    Assert.True(h.oPrin.edTotdoc_Validated(122D) And h.oPrin.edAnnpar_Validated(2026) And h.oPrin.edAlfapar_Validated("B"))
+    Assert.True(h.oPrin.edAlfdoc_Validated(" ", False, nProt))
     Assert.True(h.oPrin.edDatdoc_Validated("20/01/2026", True))
     Assert.True(h.oPrin.edNumdoc_Validated(7, True))
     Assert.Contains("già stato registrato", h.Messaggi())
@@ -223,6 +251,49 @@ Public Class RegistrazioniTests
     Assert.False(h.oPrin.TrovaNumregFromNumprot("V", 1, 2026, " ", 42, strDatreg, lTrovato))
     Dim dSaldo As Decimal = CDec(Valore("select sum(pn_importo) from prinot where pn_conto = 1010 and pn_escomp = 2026"))
     Assert.Equal(dSaldo, h.oPrin.CalcolaSaldoAttuale(1010))
+  End Sub
+
+  <Fact>
+  Public Sub FatturaPropongoLUltimaContropartitaDelCliente()
+    fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) " & _
+              "values ('PROVA', 11, 'Fattura senza ricavo', 'PCON', 'V', 1, 1300, 'A') on conflict do nothing; " & _
+              "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 11, 1, 1, 'C', 0, 'D'), " & _
+              "('PROVA', 11, 2, 2, 'S', 0, 'A') on conflict do nothing; " & _
+              "insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_conto) values " & _
+              "('PROVA', '2026-01-02', 91, 1, 2026, 11, 11001), ('PROVA', '2026-01-02', 91, 2, 2026, 11, 1400) on conflict do nothing")
+    Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "22/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(11, ""), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("11001", "", "", 0, 0), h.Messaggi())
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtr)
+    Assert.Equal(1400, CInt(dtr("pn_conto")))
+  End Sub
+
+  <Fact>
+  Public Sub SalvaNuovaRifiutaUnProtocolloGiaUsatoSulSecondoRegistro()
+    fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tipreg2, " & _
+              "tb_numregi2, tb_contiva2, tb_segnoiva2) values ('PROVA', 12, 'Acquisto reverse charge', 'PCON', 'A', 1, 1300, 'D', 'V', 1, 1300, 'A'); " & _
+              "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 12, 1, 1, 'F', 0, 'A'), " & _
+              "('PROVA', 12, 2, 2, 'S', 1020, 'D'); insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) " & _
+              "values ('PROVA', 'A', 1, 2026, 'Acquisti', 50); insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, " & _
+              "mi_alfpro, mi_numpro) values ('PROVA', '2026-01-03', 92, 1, 'V', 1, ' ', 5)")
+    Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "24/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(12, ""), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("11501", "", "", 0, 0), h.Messaggi())
+    h.oPrin.bNonValidare = True
+    Dim dtr As DataRow = ds.Tables("MOVIVA").NewRow
+    dtr("mi_riga") = 1 : dtr("mi_conto") = 1300 : dtr("mi_darave") = "D" : dtr("mi_tregiva") = "A" : dtr("mi_nregiva") = 1
+    dtr("mi_codiva") = 1 : dtr("mi_imponib") = 100D : dtr("mi_importo") = 22D
+    ds.Tables("MOVIVA").Rows.Add(dtr)
+    h.oPrin.bNonValidare = False
+    h.oPrin.nNumpro2 = 5
+    Assert.False(h.oPrin.Salva("N"))
+    Assert.Contains("secondo registro IVA", h.Messaggi())
+    Assert.DoesNotContain("primo", h.Messaggi())
+    Assert.Equal("NUMPRO2_N:0", h.lstEventi.Last.strTipo)
   End Sub
 
   Private Function Valore(ByVal strSQL As String) As Object
