@@ -167,14 +167,11 @@ insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
   ('PROVA', 300, 'Notula professionista', '1'),
   ('PROVA', 301, 'Pagamento compenso professionista', '1');
--- A professional's purchase invoice on VAT register A 60.
+-- A professional's purchase invoice on the purchase register A 1 (VAT section).
 insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 4004, 'IVA su acquisti', 'S');
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 60, 'IVA 22% acquisti', 22);
-insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 60, 'Servizi');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
-values ('PROVA', 'A', 60, 2026, 'Registro acquisti professionisti', 60);
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva)
-values ('PROVA', 302, 'Fattura professionista', 'A', 60, 4004, 'D', '1');
+values ('PROVA', 302, 'Fattura professionista', 'A', 1, 4004, 'D', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
   ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
   ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
