@@ -167,7 +167,7 @@ Partial Public Class CLECGPRIN
                                                                 "Gestione cespiti integrata: per il sottoconto |" & _
                                                                 rowsMOVCESP(nIndex)("pn_conto").ToString & _
                                                                  "| l'importo indicato in prima nota nella colonna AVERE (|" & _
-                                                                 Format(rowsMOVCESP(nIndex)("pn_dare"), oApp.FormatImporti) & _
+                                                                 Format(rowsMOVCESP(nIndex)("pn_avere"), oApp.FormatImporti) & _
                                                                  "|) differisce dalla somma degli importi indicati nella gestione cespiti con sezione |" & _
                                                                  IIf(strTipoamcont = "F", strFISSEZ, strCIVSEZ).ToString & _
                                                                  "| (|" & _

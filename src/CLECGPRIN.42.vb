@@ -203,6 +203,7 @@ Partial Public Class CLECGPRIN
                     ' An unknown cause is reported through an event rather than an exception, and
                     ' the code is then reset to 0.
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032328784000, "Causale movimentazione cespiti |" & e.ProposedValue.ToString & "| inesistente")))
+                    e.ProposedValue = 0
                     e.Row.Item("me_codcamc") = 0
                     e.Row.Item("xx_codcamc") = ""
                     dttTemp.Clear()

@@ -133,8 +133,8 @@ insert into anacesp (codditt, ae_codcesp, ae_descr1, ae_alorig, ae_cespcoll) val
 -- Two earlier movements of asset 1 (purchase in 2025, increment in 2026).
 insert into movcesp (codditt, me_codcesp, me_riga, me_codcamc, me_datreg, me_descr, me_datregpn, me_numregpn, me_rigaregpn,
                      me_quant, me_valore, me_civvalore) values
-  ('PROVA', 1, 1, 1, '2025-03-10', 'Acquisto tornio', '2025-03-10', 90, 1, 1, 20000, 20000),
-  ('PROVA', 1, 2, 2, '2026-01-15', 'Revisione tornio', '2026-01-15', 91, 1, 0, 1500, 1500);
+  ('PROVA', 1, 1, 1, '2025-03-10', 'Acquisto tornio', '2025-03-10', 9001, 1, 1, 20000, 20000),
+  ('PROVA', 1, 2, 2, '2026-01-15', 'Revisione tornio', '2026-01-15', 9002, 1, 0, 1500, 1500);
 -- Used goods: A analytic margin, F flat-rate margin; 3 is marked sold, 4 was bought and sold in 2025.
 insert into tabusat (codditt, tb_codusat, tb_desusat, tb_tipo, tb_ceduto) values
   ('PROVA', 1, 'Orologio d''epoca', 'A', 'N'),
@@ -143,9 +143,19 @@ insert into tabusat (codditt, tb_codusat, tb_desusat, tb_tipo, tb_ceduto) values
   ('PROVA', 4, 'Auto usata', 'A', 'N');
 insert into movusat (codditt, mu_progr, mu_codusat, mu_tipmov, mu_segno, mu_datreg, mu_datregr, mu_numregr, mu_rigaregr,
                      mu_descr, mu_quant, mu_importo) values
-  ('PROVA', 1, 4, 'A', 1, '2025-05-02', '2025-05-02', 95, 1, 'Auto usata', 1, 8000),
-  ('PROVA', 2, 4, 'V', 1, '2025-09-20', '2025-09-20', 96, 1, 'Auto usata', 1, 9500);
+  ('PROVA', 1, 4, 'A', 1, '2025-05-02', '2025-05-02', 9003, 1, 'Auto usata', 1, 8000),
+  ('PROVA', 2, 4, 'V', 1, '2025-09-20', '2025-09-20', 9004, 1, 'Auto usata', 1, 9500);
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'MU', ' ', 0, 2);
 -- Activity points (sector studies) of 2026; ANADITACE turns the check on for 2026.
 insert into anaditasd (codditt, asd_escomp, asd_codstsa, asd_descr) values ('PROVA', 2026, 1, 'Punto vendita centro');
 insert into anaditace (codditt, ae_escomp, ae_stutpass) values ('PROVA', 2026, 'S');
+-- Margin-scheme sales: activity 7 (tb_beniusat 'A') on sales register V 7, VAT code 70, causal 410.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 5006, 'Erario c/IVA beni usati', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_tipiva) values ('PROVA', 70, 'IVA 22% regime del margine', 22, 1);
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values ('PROVA', 7, 'Commercio di beni usati', 'A');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 7, 2026, 'Registro vendite beni usati', 7);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva) values
+  ('PROVA', 410, 'Vendita beni usati', 'V', 7, 5006, 'A', '1');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 410, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 410, 2, 2, 'S', 5002, 'A', 'Ricavi beni usati');
