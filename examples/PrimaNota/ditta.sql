@@ -20,16 +20,23 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_pariva, an_codfis,
   ('PROVA', 1000, 'Cassa', 'S', '', '', 'N', 'N'),
   ('PROVA', 1010, 'Banca c/c', 'S', '', '', 'N', 'N'),
   ('PROVA', 1020, 'Spese generali', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1300, 'Erario c/IVA a debito', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1400, 'Ricavi vendite', 'S', '', '', 'N', 'N'),
   ('PROVA', 11001, 'Rossi S.p.A.', 'C', '01234567890', '01234567890', 'N', 'N'),
   ('PROVA', 11501, 'Bianchi S.r.l.', 'F', '09876543210', 'BNCMRA80A01H501U', 'N', 'N');
 
 -- == Registrations ==
-insert into tabcauc (codditt, tb_codcauc, tb_descauc) values
-  ('PROVA', 1, 'Giroconto'),
-  ('PROVA', 2, 'Versamento in banca');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon) values
+  ('PROVA', 1, 'Giroconto', ''),
+  ('PROVA', 2, 'Versamento in banca', 'PCON');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbddoc, tb_obbndoc)
+values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 1, 1300, 'A', 'S', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 1, 'Aliquota 22%', 22);
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),
-  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca');
+  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca'),
+  ('PROVA', 10, 1, 1, 'C', 0, 'D', 'Fattura di vendita'),
+  ('PROVA', 10, 2, 2, 'S', 1400, 'A', 'Fattura di vendita');
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_csriga, pn_dtvaluta, pn_datini, pn_datfin) values
   ('PROVA', '2026-01-15', 1, 1, 2026, 2, 'Versamento in banca', 'Versamento contanti', 1010, 1000, 'D', 500, 0, 500, 1,
@@ -39,10 +46,109 @@ insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causal
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'PN', ' ', 2026, 1);
 
 -- == VAT ==
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
+  ('PROVA', 2100, 'Erario c/IVA vendite', 'S'),
+  ('PROVA', 2110, 'Erario c/IVA acquisti', 'S'),
+  ('PROVA', 2120, 'Erario c/IVA vendite reverse charge', 'S'),
+  ('PROVA', 2200, 'Ricavi di vendita', 'S'),
+  ('PROVA', 2210, 'Acquisti di merci', 'S');
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_codese) values
+  ('PROVA', 12001, 'Neri Distribuzione S.p.A.', 'C', 22),
+  ('PROVA', 12002, 'Bianchi Export S.r.l.', 'C', 8),
+  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 0);
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipiva, tb_revcharge) values
+  ('PROVA', 8, 'Non imponibile art. 8 c. 2', 0, 0, 3, 'N'),
+  ('PROVA', 10, 'IVA 10%', 10, 0, 1, 'N'),
+  ('PROVA', 22, 'IVA 22%', 22, 0, 1, 'N'),
+  ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
+  ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values
+  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1),
+  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1),
+  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
+                     tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
+  ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
+  ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
+  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 101, 2, 2, 'S', 2200, 'A', 'Ricavi'),
+  ('PROVA', 102, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 102, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 103, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti');
+insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
+  ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
 
 -- == Currency ==
+insert into tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) values
+  (1, 'USD', 2, 'M'),
+  (2, 'CHF', 2, 'M');
+insert into cambi (cb_codvalu, cb_datcamb, cb_cambio) values
+  (1, '2026-01-01', 1.25),
+  (1, '2026-03-01', 1.2),
+  (2, '2026-01-01', 1.05);
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_valuta) values
+  ('PROVA', 12003, 'Smith Inc.', 'C', 1);
 
 -- == Open items ==
+-- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off and exchange-difference accounts.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden, an_codpag, an_codnost) values
+  ('PROVA', 13001, 'Rossi Mario S.p.A.', 'C', 'S', 'S', 201, '000123'),
+  ('PROVA', 13002, 'Bianchi Forniture S.r.l.', 'F', 'S', 'S', 201, '010123456'),
+  ('PROVA', 3001, 'Banca c/c', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3002, 'Cassa contanti', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3010, 'Ricavi vendite', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3020, 'Erario c/IVA vendite', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3030, 'Abbuoni attivi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3040, 'Utili su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3041, 'Perdite su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3021, 'Erario c/IVA acquisti', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3050, 'Acquisti merci', 'S', 'N', 'N', 0, '');
+update tabpecg set tb_conabat = 3030, tb_conabpa = 3031, tb_condcat = 3040, tb_condcpa = 3041 where codditt = 'PROVA' and tb_codpecg = 1;
+insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) values
+  ('PROVA', 201, 'Rimessa diretta', 3, 1),
+  ('PROVA', 202, 'Ri.Ba. 30/60 gg', 1, 2);
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 50, 'IVA 22%', 22);
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
+values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50), ('PROVA', 'A', 5, 2026, 'Registro acquisti scadenze', 50);
+insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'P', 'V 005', 2026, 1);
+-- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer, 205 purchase invoice (VAT).
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
+  ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),
+  ('PROVA', 202, 'Incasso da cliente', 'X', ' ', 0, 0, 'D'),
+  ('PROVA', 203, 'Pagamento a fornitore', 'X', ' ', 0, 0, 'D');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_flacconto) values ('PROVA', 204, 'Acconto da cliente', 'S');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values ('PROVA', 205, 'Fattura di acquisto', 'A', 5, 3021, 'D');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
+  ('PROVA', 201, 1, 1, 'C', 0, 'D', 'Fattura di vendita', 0),
+  ('PROVA', 201, 2, 2, 'S', 3010, 'A', 'Fattura di vendita', 0),
+  ('PROVA', 202, 1, 1, 'C', 0, 'A', 'Incasso da cliente', 2),
+  ('PROVA', 202, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
+  ('PROVA', 202, 3, 3, 'S', 3001, 'D', 'Incasso da cliente', 0),
+  ('PROVA', 203, 1, 1, 'F', 0, 'D', 'Pagamento a fornitore', 2),
+  ('PROVA', 203, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
+  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0),
+  ('PROVA', 205, 1, 1, 'F', 0, 'A', 'Fattura di acquisto', 0),
+  ('PROVA', 205, 2, 2, 'S', 3050, 'D', 'Fattura di acquisto', 0);
+-- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201): 1000 + VAT 220, partita 2026/ /1 in two instalments.
+insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
+                    pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz,
+                    pn_tregiva, pn_nregiva, pn_contocf) values
+  ('PROVA', '2026-01-20', 201, 1, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 13001, 3010, 'D', 1220, 0, 1220, '2026-01-20', 1, 2026, 1, 'S', 'S', 'V', 5, 13001),
+  ('PROVA', '2026-01-20', 201, 2, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3010, 13001, 'A', 0, 1000, -1000, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001),
+  ('PROVA', '2026-01-20', 201, 3, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3020, 13001, 'A', 0, 220, -220, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001);
+insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_conto, mi_contocf, mi_controp, mi_darave, mi_codiva, mi_aliqiva,
+                    mi_imponib, mi_importo, mi_tregiva, mi_nregiva, mi_numpro, mi_datdoc, mi_numdoc) values
+  ('PROVA', '2026-01-20', 201, 1, 3020, 13001, 3010, 'A', 50, 22, 1000, 220, 'V', 5, 1, '2026-01-20', 1);
+insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_datsca, sc_causale,
+                    sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg) values
+  ('PROVA', 13001, 2026, ' ', 1, 1, '2026-01-20', 201, '2026-02-28', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1),
+  ('PROVA', 13001, 2026, ' ', 1, 2, '2026-01-20', 201, '2026-03-31', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1);
 
 -- == Withholding and professionals ==
 -- PROVA: a professional supplier who is a withholding payee (percipiente), his fee-note and payment causals.
@@ -61,12 +167,22 @@ insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
   ('PROVA', 300, 'Notula professionista', '1'),
   ('PROVA', 301, 'Pagamento compenso professionista', '1');
+-- A professional's purchase invoice on VAT register A 60.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 4004, 'IVA su acquisti', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 60, 'IVA 22% acquisti', 22);
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 60, 'Servizi');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
+values ('PROVA', 'A', 60, 2026, 'Registro acquisti professionisti', 60);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva)
+values ('PROVA', 302, 'Fattura professionista', 'A', 60, 4004, 'D', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
   ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
   ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
   ('PROVA', 301, 1, 1, 'F', 0, 'D', 'Pagamento compenso', 2),
   ('PROVA', 301, 2, 2, ' ', 4003, 'A', 'Pagamento compenso', 0),
-  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0);
+  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0),
+  ('PROVA', 302, 1, 1, 'F', 0, 'A', 'Fattura professionista', 1),
+  ('PROVA', 302, 2, 2, ' ', 4001, 'D', 'Fattura professionista', 0);
 
 -- STUDIO: a second, professional company (tb_azprofes 'S', cash basis) with its suspended revenue/cost accounts.
 insert into tabanaz (codditt, tb_azragsoc, tb_azcodpcon, tb_azprofes, tb_azstato, tb_azcodrtac, tb_escomp, tb_escompp)

@@ -1,0 +1,386 @@
+Imports System.IO
+
+''' <summary>J12-J13: open items of an invoice, their settlement, payment files (PT, MAV, PVR).</summary>
+<Collection("db")>
+Public Class ScadenzeTests
+  Private ReadOnly fx As DbFixture
+
+  Public Sub New(ByVal fixture As DbFixture)
+    fx = fixture
+  End Sub
+
+  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg as the screen does; the DataSet, or Nothing when refused.</summary>
+  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As DataSet
+    Dim ds As DataSet = Nothing
+    Dim nEscomp As Integer = 2026
+    If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, False, nEscomp) Then Return Nothing
+    Return ds
+  End Function
+
+  ''' <summary>
+  ''' Runs the selection of open items from a payment file as the screen does: SelezScadFase1 asks
+  ''' the file through strEvento, the host answers with the path of a file holding the lines given.
+  ''' </summary>
+  Private Shared Function DaFile(ByVal h As Host, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
+                                 ByVal bPvr As Boolean, ByVal ParamArray aRighe() As String) As DataSet
+    Dim strFile As String = Path.GetTempFileName()
+    File.WriteAllLines(strFile, aRighe)
+    h.dicRisposte(strEvento) = Function(e) strFile
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
+    Try
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
+                  strErr & h.Messaggi())
+    Finally
+      File.Delete(strFile)
+    End Try
+    Return dsTmp
+  End Function
+
+  <Fact>
+  Public Sub FilePvrSaldaLaRataTrovataESegnalaQuellaSenzaScadenza()
+    Dim h As New Host(fx)
+    ' Layout 1: account 13001, year 26, series 00, partita 1, instalment 1, EUR 610.00; the second
+    ' record names instalment 9, which does not exist.
+    Dim strRec As String = "01" & New String("0"c, 3) & "1" & New String("0"c, 17) & "000013001" & "26" & "00" & "00001" & "{0}" & "0" & "EUR" & "000000061000"
+    Dim ds As DataSet = DaFile(h, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
+    Dim dtt As DataTable = ds.Tables("SCADEN")
+    Assert.Equal(1, dtt.Rows.Count)
+    Assert.Equal(1, CInt(dtt.Rows(0)("sc_numrata")))
+    Assert.Equal(610D, CDec(dtt.Rows(0)("sc_importo")))
+    Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
+    Assert.Equal(77, CInt(dtt.Rows(0)("sc_rgsaldato")))
+    Assert.Equal(0, CInt(dtt.Rows(0)("xx_ritenut")))
+    Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+  End Sub
+
+  <Fact>
+  Public Sub FileBancopostaConPrefissoAnnoEFileMavTrovanoLaRata()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 202600001, 1, 'D', 250, 250);" & _
+              "INSERT INTO settings (st_prog, st_sezione, st_sottosez, st_chiave, st_valore) VALUES " & _
+              "('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdoc', '1'), ('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdocDaAnno', '2026'), " & _
+              "('Bscgprin', 'Opzioni', '.', 'BancopostaAddAnnoNumdocAAnno', '2026')")
+    Try
+      Dim h As New Host(fx)
+      h.oPrin.bGestBancoposta = True
+      h.oPrin.strNumCCBancoPosta = "000012345678"
+      h.oPrin.strSeriePartitaBancoposta = " "
+      ' Bancoposta: current account at 16, paid 27/02/26 at 28, causal 896, 250.00, partita 1 of
+      ' 2026 (202600001 with the year prefix), customer code 000123; the second line has another
+      ' amount and is discarded.
+      Dim strPt As String = New String(" "c, 15) & "000012345678" & "260227" & "896" & "{0}" & New String(" "c, 15) & "000001" & "2026" & "000123"
+      Dim ds As DataSet = DaFile(h, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
+      Assert.Equal(1, ds.Tables("SCADEN").Rows.Count)
+      Assert.Equal(202600001, CInt(ds.Tables("SCADEN").Rows(0)("sc_numpar")))
+      ' M.AV.: header, a 14 record of 610.00, its 59 record with account, partita and instalment 2.
+      Dim str14 As String = " 14" & New String(" "c, 25) & "07000" & "0000000061000"
+      Dim str59 As String = " 59" & New String(" "c, 62) & "000013001" & "2026" & " " & "000001" & "02"
+      ds = DaFile(h, "VISSELMAV:", False, True, False, " IM", str14, str59)
+      Assert.Equal(2, CInt(ds.Tables("SCADEN").Rows(0)("sc_numrata")))
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Rows(0)("sc_flsaldato")))
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 202600001; DELETE FROM settings WHERE st_chiave LIKE 'BancopostaAdd%'")
+    End Try
+  End Sub
+
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    If lConto <> 0 Then dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+
+  ''' <summary>Writes instalment nRata of partita 2026/ /nNumpar of Rossi as the host's instalment grid does.</summary>
+  Private Shared Function Rata(ByVal h As Host, ByVal nNumpar As Integer, ByVal nRata As Integer, ByVal dImporto As Decimal) As DataRow
+    Dim dtr As DataRow = h.oPrin.dsShared.Tables("SCADEN").NewRow
+    h.oPrin.dsShared.Tables("SCADEN").Rows.Add(dtr)
+    dtr("sc_conto") = 13001 : dtr("sc_annpar") = 2026 : dtr("sc_alfpar") = " " : dtr("sc_numpar") = nNumpar
+    dtr("sc_numrata") = nRata : dtr("sc_datsca") = New Date(2026, 2 + nRata, 28) : dtr("sc_darave") = "D"
+    dtr("sc_importo") = dImporto : dtr("sc_importoda") = dImporto : dtr("sc_integr") = "N"
+    dtr("sc_datreg") = CDate(h.oPrin.strDatreg) : dtr("sc_numreg") = h.oPrin.lNumeroReg
+    Return dtr
+  End Function
+
+  <Fact>
+  Public Sub FatturaConDueRateScritteDalHostSalvaERiapreUnaSommaDiversaERifiutata()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "10/02/2026", lNumreg)
+    Dim strDes As String = "", strNote As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(201, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("13001", strDes, strNote), h.Messaggi())
+    Assert.True(h.oPrin.edDatdoc_Validated("10/02/2026", True), h.Messaggi())
+    Assert.True(h.oPrin.edAnnpar_Validated(2026) And h.oPrin.edAlfapar_Validated(" ") And h.oPrin.edNumpar_Validated(2), h.Messaggi())
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 50
+    dtrIva("mi_imponib") = 1000D
+    AggiungiRiga(ds, 3010, 0, 1000D)
+    ' A new document without instalments asks the host to compute them; it writes two, wrongly.
+    Dim dtrRata1 As DataRow = Nothing
+    h.dicRisposte("CALC_SCAD:") = Function(e)
+                                    dtrRata1 = Rata(h, 2, 1, 600D)
+                                    Rata(h, 2, 2, 610D)
+                                    Return ""
+                                  End Function
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("(1220) e somma scadenze aperte (1210) diverse su conto di testata: 13001", h.Messaggi())
+    dtrRata1("sc_importo") = 610D : dtrRata1("sc_importoda") = 610D
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "10/02/2026", lNumreg)
+    Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+    Assert.Equal(1220D, ds.Tables("SCADEN").AsEnumerable.Sum(Function(r) CDec(r("sc_importo"))))
+  End Sub
+
+  <Fact>
+  Public Sub IncassoDaScadenzarioSaldaLaPrimaRataSalvaRiapreECancellandoLaRiapre()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim ds As DataSet = Apri(h, "28/02/2026", lNumreg)
+    Dim strDes As String = ""
+    Assert.True(h.oPrin.edCausale_Validated(202, strDes), h.Messaggi())
+    ' From an empty line the host offers the due-date zoom; it answers with its filter, then ticks
+    ' the first instalment as the zoom does.
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+    h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 13001§sc_annpar = 2026§sc_numpar = 1"
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr & h.Messaggi())
+    Assert.Equal(2, dsTmp.Tables("SCADEN").Rows.Count)
+    Assert.Equal(3030, lAbbAtt)
+    With dsTmp.Tables("SCADEN").Rows(0)
+      .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = lNumreg
+    End With
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+    Assert.Equal(13001, CInt(dtrCurr("pn_conto")))
+    Assert.Equal(610D, CDec(dtrCurr("pn_avere")))
+    Dim dtrCassa As DataRow = ds.Tables("PRINOT").Rows(ds.Tables("PRINOT").Rows.Count - 1)
+    Assert.Equal(3001, CInt(dtrCassa("pn_conto")))
+    Assert.Equal(610D, CDec(dtrCassa("pn_dare")))
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    ds = Apri(h, "28/02/2026", lNumreg)
+    Dim dtrRata As DataRow = ds.Tables("SCADEN").Select("sc_numrata = 1")(0)
+    Assert.Equal("S", CStr(dtrRata("sc_flsaldato")))
+    Assert.Equal(lNumreg, CInt(dtrRata("sc_rgsaldato")))
+    ' Deleting the collection reopens the instalment.
+    Assert.True(h.oPrin.Salva("D"), h.Messaggi())
+    Dim dttDb As New DataTable
+    Assert.True(h.oPrin.oCldPrin.GetScadenOpen("PROVA", "20/01/2026", 201, "N", dttDb))
+    Assert.Equal(2, dttDb.Select("sc_flsaldato = 'N'").Length)
+  End Sub
+
+  ''' <summary>A new collection of 28/02/2026 (causal 202) with a line on partita 2026/ /nNumpar of Rossi and its bank line.</summary>
+  Private Shared Function Incasso(ByVal h As Host, ByVal nNumpar As Integer, ByVal dImporto As Decimal) As DataSet
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtr As DataRow = AggiungiRiga(ds, 13001, 0, 0)
+    dtr("pn_annpar") = 2026 : dtr("pn_alfpar") = " " : dtr("pn_numpar") = nNumpar
+    dtr("pn_avere") = dImporto
+    AggiungiRiga(ds, 3001, dImporto, 0)
+    Return ds
+  End Function
+
+  <Fact>
+  Public Sub ControllaScadenzeChiudeSpezzaOCreaLaRataEAltrimentiRifiuta()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_dare, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-01-25', 290, 1, 13001, 'D', 500, 500, 2026, 90, 'S');" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 90, 1, '2026-01-25', 290, 'D', 500, 500)")
+    Try
+      Dim h As New Host(fx)
+      ' The whole partita collected: both open instalments are closed by the registration.
+      Dim ds As DataSet = Incasso(h, 1, 1220D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+      Assert.Equal(2, ds.Tables("SCADEN").Select("sc_flsaldato = 'S' AND sc_rgsaldato = " & h.oPrin.lNumeroReg).Length)
+      ' Part of a single instalment: it is split into a settled one and the rest.
+      h.oPrin.bSaldaESpezzaAutScadenzaUnica = True
+      ds = Incasso(h, 90, 200D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Equal(300D, CDec(ds.Tables("SCADEN").Select("sc_numrata = 1")(0)("sc_importo")))
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Select("sc_numrata = 2 AND sc_importo = 200")(0)("sc_flsaldato")))
+      ' A new partita gets the default direct-remittance instalment.
+      h.oPrin.nCodpagRDDefault = 201
+      ds = Incasso(h, 91, 300D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+      Assert.Equal(-300D, CDec(ds.Tables("SCADEN").Select("sc_numpar = 91")(0)("sc_importo")))
+      Assert.Equal(1, CInt(ds.Tables("SCADEN").Select("sc_numpar = 91")(0)("sc_codstpg")))
+      ' Otherwise a balance that differs from the open instalments is refused.
+      h.oPrin.bAutoCollegaScadenze = False
+      Incasso(h, 1, 100D)
+      Assert.False(h.oPrin.TestPresalva("N"))
+      Assert.Contains("e somma scadenze aperte (1.220,00) diverse sulla partita 1/", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 290; DELETE FROM scaden WHERE sc_numpar = 90")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AccontoCreaLaRataEdELaFatturaLoSegnalaELoChiude()
+    Dim h As New Host(fx)
+    Dim lAcconto As Integer = 0
+    Dim ds As DataSet = Apri(h, "05/02/2026", lAcconto)
+    Assert.True(h.oPrin.edCausale_Validated(204, ""), h.Messaggi())
+    Dim dtr As DataRow = AggiungiRiga(ds, 13001, 0, 0)
+    dtr("pn_annpar") = 1900 : dtr("pn_alfpar") = "." : dtr("pn_numpar") = 999999999
+    dtr("pn_avere") = 500D
+    AggiungiRiga(ds, 3001, 500D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Dim dtrAcc As DataRow = ds.Tables("SCADEN").Rows(0)
+    Assert.Equal(-500D, CDec(dtrAcc("sc_importo")))
+    Assert.Equal(201, CInt(dtrAcc("sc_codpaga")))
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Try
+      ' An invoice to the same customer tells of the open advance, and the advances zoom closes it.
+      Dim lNumreg As Integer = 0
+      ds = Apri(h, "12/02/2026", lNumreg)
+      Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+      Assert.True(h.oPrin.edConto_Validated("13001", "", ""), h.Messaggi())
+      Assert.Contains("1900/./999999999/1 - 500,00", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      h.oPrin.edAnnpar_Validated(2026) : h.oPrin.edNumpar_Validated(3) : h.oPrin.edTotdoc_Validated(1220D)
+      AggiungiRiga(ds, 3010, 0, 1000D)
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, True), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("12/02/2026") : .Item("sc_rgsaldato") = lNumreg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(Nothing, False, 0, 0, -1, dsTmp, strTipoCF, strErr, 0, 0, False, False, 0, 0D, True), strErr & h.Messaggi())
+      Dim aRighe() As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13001", "pn_riga")
+      Assert.Equal(2, aRighe.Length)
+      Assert.Equal({3, 500D, 0D}, {CInt(aRighe(0)("pn_numpar")), CDec(aRighe(0)("pn_avere")), CDec(aRighe(0)("pn_dare"))})
+      Assert.Equal({999999999, 500D}, {CInt(aRighe(1)("pn_numpar")), CDec(aRighe(1)("pn_dare"))})
+      Assert.Equal("S", CStr(ds.Tables("SCADEN").Select("sc_numpar = 999999999")(0)("sc_flsaldato")))
+    Finally
+      Assert.True(h.oPrin.Apri("05/02/2026", lAcconto, False, 0, 0, "A", ds, False, 2026) AndAlso h.oPrin.Salva("D"), h.Messaggi())
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub SelezioneRifiutaUnaCausaleNonDiSaldoEUnAbbuonoVaSulSuoConto()
+    Dim h As New Host(fx)
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
+    Assert.Contains("deve essere del tipo 'Saldo scadenze'", strErr)
+    ' Instalment 1 collected for 600: the zoom books the other 10 as a write-off.
+    ds = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+    h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 13001§sc_numpar = 1§sc_numrata = 1"
+    Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+    Dim dtt As DataTable = dsTmp.Tables("SCADEN")
+    dtt.ImportRow(dtt.Rows(0))
+    For Each dtr As DataRow In dtt.Rows
+      dtr("sc_flsaldato") = "S" : dtr("sc_dtsaldato") = CDate("28/02/2026") : dtr("sc_rgsaldato") = h.oPrin.lNumeroReg
+    Next
+    dtt.Rows(0)("sc_importo") = 600D
+    dtt.Rows(1)("sc_numrata") = 11 : dtt.Rows(1)("sc_importo") = 10D : dtt.Rows(1)("xx_abbuono") = "S"
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+    Assert.Equal(610D, CDec(dtrCurr("pn_avere")))
+    Assert.Equal(10D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3031")(0)("pn_dare")))
+    Assert.Equal(600D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
+  End Sub
+
+  <Fact>
+  Public Sub IncassoInValutaRilevaLaDifferenzaCambio()
+    fx.Esegui("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) VALUES (59, 'GBP', 2, 'M');" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, " & _
+              "sc_importoda, sc_codvalu, sc_cambio, sc_impval, sc_impvalda) VALUES ('PROVA', 13001, 2026, ' ', 92, 1, '2026-01-22', 292, 'D', 125, 125, 59, 1.25, 100, 100)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+      Assert.True(h.oPrin.edValuta_Validated(59, ""), h.Messaggi())
+      h.oPrin.dCambio = 1.2D
+      ' 100 GBP booked at 1.25 are collected at 1.2: a loss of 5 on the exchange.
+      Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_numpar = 92"
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+      Assert.Equal({125D, 100D}, {CDec(dtrCurr("pn_avere")), CDec(dtrCurr("pn_avereval"))})
+      Assert.Equal(5D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3041")(0)("pn_dare")))
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 92; DELETE FROM tabvalu WHERE tb_codvalu = 59")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub CodicePvrTrovaIlFornitoreEAttivitaIvaPerCassaAvvisa()
+    Dim h As New Host(fx)
+    ' A 42-character slip in EUR: supplier code 010123456 (at our supplier), amount 125.50.
+    Assert.True(h.oPrin.ImportPVR("21" & "0000012550" & New String("0"c, 20) & "010123456" & "0"), h.Messaggi())
+    Assert.Equal({"CONTO__CF:13002", "CODVALU_N:0", "TOTALEDOC:125,5"}, h.lstEventi.Select(Function(e) e.strTipo).ToArray)
+    Assert.False(h.oPrin.ImportPVR("99999X"))
+    Assert.Contains("Non è stato trovato nessun fornitore", h.Messaggi())
+    ' A new invoice whose VAT activity is cash-basis while its causal is not.
+    Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.True(h.oPrin.CheckIvaDiCassa())
+    Assert.DoesNotContain("Iva per cassa", h.Messaggi())
+    fx.Esegui("UPDATE tabatti SET tb_subforn = 'S' WHERE tb_codatti = 50")
+    Try
+      Assert.True(h.oPrin.CheckIvaDiCassa())
+      Assert.Contains("causale NON di tipo 'Iva per cassa'", h.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabatti SET tb_subforn = 'N' WHERE tb_codatti = 50")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AccontoAlFornitoreChiusoDallaFatturaDAcquisto()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13002, 1900, '.', 999999999, 1, '2026-01-10', 293, 'D', 300, 300)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "12/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(205, ""), h.Messaggi())
+      Assert.True(h.oPrin.edConto_Validated("13002", "", ""), h.Messaggi())
+      Assert.Contains("1900/./999999999/1 - 300,00", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      h.oPrin.edAnnpar_Validated(2026) : h.oPrin.edNumpar_Validated(4) : h.oPrin.edTotdoc_Validated(610D)
+      AggiungiRiga(ds, 3050, 500D, 0)
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, True), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("12/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(Nothing, False, 0, 0, -1, dsTmp, strTipoCF, strErr, 0, 0, False, False, 0, 0D, True), strErr & h.Messaggi())
+      ' The supplier is debited on the invoice's partita and credited on the advance's, both lines of 300.
+      Dim dtrFatt As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 4")(0)
+      Dim dtrAcc As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 999999999")(0)
+      Assert.Equal({300D, 300D}, {CDec(dtrFatt("pn_dare")), CDec(dtrFatt("xx_importoda"))})
+      Assert.Equal({300D, 300D}, {CDec(dtrAcc("pn_avere")), CDec(dtrAcc("xx_importoda"))})
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numreg = 293")
+    End Try
+  End Sub
+
+End Class
