@@ -140,7 +140,7 @@ Public Class CespitiTests
     dtrCesp("pn_dare") = 600D
     Assert.False(h.oPrin.TestPreSalvaCespiti("N"))
     Assert.Contains("colonna DARE (600,00) differisce dalla somma degli importi indicati nella gestione cespiti con sezione FISCALE (500,00)", h.Messaggi())
-    ' Undoing the line removes its movements.
+    ' Deleting the line removes its movements.
     h.oPrin.grvContrCancellaRigheCollegate(CInt(dtrCesp("pn_riga")))
     Assert.Equal(0, ds.Tables("MOVCESP").Rows.Count)
   End Sub
