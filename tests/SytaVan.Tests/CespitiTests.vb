@@ -8,11 +8,12 @@ Public Class CespitiTests
   End Sub
 
   ''' <summary>Opens registration lNumreg (0 = new) of strDatreg as the screen does, with the supplementary modules lModuliSup.</summary>
-  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer, Optional ByVal lModuliSup As Integer = 0) As DataSet
+  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer, Optional ByVal lModuliSup As Integer = 0, _
+                               Optional ByVal lModuli As Integer = 0) As DataSet
     Dim ds As DataSet = Nothing
     Dim nEscomp As Integer = 2026
     h.oPrin.nCodpagAcconti = 0
-    Assert.True(h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, False, nEscomp, lModuliSup), h.Messaggi())
+    Assert.True(h.oPrin.Apri(strDatreg, lNumreg, False, lModuli, 0, "A", ds, False, nEscomp, lModuliSup), h.Messaggi())
     Return ds
   End Function
 
@@ -206,6 +207,26 @@ Public Class CespitiTests
                             Assert.Equal("MSG_NOYES", h.lstEventi.Last.strTipo)
                           End Sub)
     h.oPrin.MovimentaCespiti(CInt(dtrCesp("pn_riga")), 100D, "", 0, dtrCesp)
+  End Sub
+
+  <Fact>
+  Public Sub CespitiInFatturaConIvaIndetraibileRifiutaIlGirocontoAutomatico()
+    Dim h As New Host(fx)
+    Dim lNumreg As Integer = 0
+    Dim strDes As String = ""
+    ' The module of bit 256 granted; the check runs even without the integrated assets.
+    Dim ds As DataSet = Apri(h, "21/02/2026", lNumreg, 0, 256)
+    Assert.True(h.oPrin.edCausale_Validated(102, strDes), h.Messaggi())
+    Assert.True(h.oPrin.edConto_Validated("12501", strDes, ""), h.Messaggi())
+    Dim dtrIva As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtrIva)
+    dtrIva("mi_codiva") = 40
+    dtrIva("mi_imponib") = 1000D
+    Dim dtrCesp As DataRow = Riga(ds, 5000, 1000D, 0)
+    Assert.False(h.oPrin.TestPreSalvaCespiti("N"))
+    Assert.Contains("non è possibile utilizzare la funzione di giroconto IVA indetr. automatico", h.Messaggi())
+    dtrCesp("pn_conto") = 2210
+    Assert.True(h.oPrin.TestPreSalvaCespiti("N"), h.Messaggi())
   End Sub
 
   ''' <summary>A new margin-scheme sale (causal 410, customer 15001) with its VAT row of taxable 1000.</summary>
