@@ -20,16 +20,23 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_pariva, an_codfis,
   ('PROVA', 1000, 'Cassa', 'S', '', '', 'N', 'N'),
   ('PROVA', 1010, 'Banca c/c', 'S', '', '', 'N', 'N'),
   ('PROVA', 1020, 'Spese generali', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1300, 'Erario c/IVA a debito', 'S', '', '', 'N', 'N'),
+  ('PROVA', 1400, 'Ricavi vendite', 'S', '', '', 'N', 'N'),
   ('PROVA', 11001, 'Rossi S.p.A.', 'C', '01234567890', '01234567890', 'N', 'N'),
   ('PROVA', 11501, 'Bianchi S.r.l.', 'F', '09876543210', 'BNCMRA80A01H501U', 'N', 'N');
 
 -- == Registrations ==
-insert into tabcauc (codditt, tb_codcauc, tb_descauc) values
-  ('PROVA', 1, 'Giroconto'),
-  ('PROVA', 2, 'Versamento in banca');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon) values
+  ('PROVA', 1, 'Giroconto', ''),
+  ('PROVA', 2, 'Versamento in banca', 'PCON');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbddoc, tb_obbndoc)
+values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 1, 1300, 'A', 'S', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 1, 'Aliquota 22%', 22);
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),
-  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca');
+  ('PROVA', 2, 2, 2, 'S', 1000, 'A', 'Versamento in banca'),
+  ('PROVA', 10, 1, 1, 'C', 0, 'D', 'Fattura di vendita'),
+  ('PROVA', 10, 2, 2, 'S', 1400, 'A', 'Fattura di vendita');
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_csriga, pn_dtvaluta, pn_datini, pn_datfin) values
   ('PROVA', '2026-01-15', 1, 1, 2026, 2, 'Versamento in banca', 'Versamento contanti', 1010, 1000, 'D', 500, 0, 500, 1,
@@ -112,7 +119,7 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_valuta) values
   ('PROVA', 12003, 'Smith Inc.', 'C', 1);
 
 -- == Open items ==
--- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off accounts.
+-- Customers/suppliers with open items, bank/cash, revenue, VAT, write-off and exchange-difference accounts.
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden, an_codpag, an_codnost) values
   ('PROVA', 13001, 'Rossi Mario S.p.A.', 'C', 'S', 'S', 201, '000123'),
   ('PROVA', 13002, 'Bianchi Forniture S.r.l.', 'F', 'S', 'S', 201, '010123456'),
@@ -121,22 +128,27 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden
   ('PROVA', 3010, 'Ricavi vendite', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3020, 'Erario c/IVA vendite', 'S', 'N', 'N', 0, ''),
   ('PROVA', 3030, 'Abbuoni attivi', 'S', 'N', 'N', 0, ''),
-  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, '');
-update tabpecg set tb_conabat = 3030, tb_conabpa = 3031 where codditt = 'PROVA' and tb_codpecg = 1;
+  ('PROVA', 3031, 'Abbuoni passivi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3040, 'Utili su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3041, 'Perdite su cambi', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3021, 'Erario c/IVA acquisti', 'S', 'N', 'N', 0, ''),
+  ('PROVA', 3050, 'Acquisti merci', 'S', 'N', 'N', 0, '');
+update tabpecg set tb_conabat = 3030, tb_conabpa = 3031, tb_condcat = 3040, tb_condcpa = 3041 where codditt = 'PROVA' and tb_codpecg = 1;
 insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) values
   ('PROVA', 201, 'Rimessa diretta', 3, 1),
   ('PROVA', 202, 'Ri.Ba. 30/60 gg', 1, 2);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 50, 'IVA 22%', 22);
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
-values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50);
+values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50), ('PROVA', 'A', 5, 2026, 'Registro acquisti scadenze', 50);
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'P', 'V 005', 2026, 1);
--- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer.
+-- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer, 205 purchase invoice (VAT).
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
   ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),
   ('PROVA', 202, 'Incasso da cliente', 'X', ' ', 0, 0, 'D'),
   ('PROVA', 203, 'Pagamento a fornitore', 'X', ' ', 0, 0, 'D');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_flacconto) values ('PROVA', 204, 'Acconto da cliente', 'S');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values ('PROVA', 205, 'Fattura di acquisto', 'A', 5, 3021, 'D');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
   ('PROVA', 201, 1, 1, 'C', 0, 'D', 'Fattura di vendita', 0),
   ('PROVA', 201, 2, 2, 'S', 3010, 'A', 'Fattura di vendita', 0),
@@ -145,7 +157,9 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 202, 3, 3, 'S', 3001, 'D', 'Incasso da cliente', 0),
   ('PROVA', 203, 1, 1, 'F', 0, 'D', 'Pagamento a fornitore', 2),
   ('PROVA', 203, 2, 2, ' ', 0, ' ', 'Abbuono', 0),
-  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0);
+  ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0),
+  ('PROVA', 205, 1, 1, 'F', 0, 'A', 'Fattura di acquisto', 0),
+  ('PROVA', 205, 2, 2, 'S', 3050, 'D', 'Fattura di acquisto', 0);
 -- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201): 1000 + VAT 220, partita 2026/ /1 in two instalments.
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz,
@@ -178,12 +192,19 @@ insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
   ('PROVA', 300, 'Notula professionista', '1'),
   ('PROVA', 301, 'Pagamento compenso professionista', '1');
+-- A professional's purchase invoice on the purchase register A 1 (VAT section).
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 4004, 'IVA su acquisti', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 60, 'IVA 22% acquisti', 22);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva)
+values ('PROVA', 302, 'Fattura professionista', 'A', 1, 4004, 'D', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
   ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
   ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
   ('PROVA', 301, 1, 1, 'F', 0, 'D', 'Pagamento compenso', 2),
   ('PROVA', 301, 2, 2, ' ', 4003, 'A', 'Pagamento compenso', 0),
-  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0);
+  ('PROVA', 301, 3, 3, ' ', 4002, 'A', 'Pagamento compenso', 0),
+  ('PROVA', 302, 1, 1, 'F', 0, 'A', 'Fattura professionista', 1),
+  ('PROVA', 302, 2, 2, ' ', 4001, 'D', 'Fattura professionista', 0);
 
 -- STUDIO: a second, professional company (tb_azprofes 'S', cash basis) with its suspended revenue/cost accounts.
 insert into tabanaz (codditt, tb_azragsoc, tb_azcodpcon, tb_azprofes, tb_azstato, tb_azcodrtac, tb_escomp, tb_escompp)
@@ -221,3 +242,58 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('STUDIO', 311, 2, 2, 'C', 0, 'A', 'Incasso parcella', '1');
 
 -- == Fixed assets, used goods, analytic ==
+-- Accounts: 5000 an asset account (an_tipacq 'S' makes its lines asset lines, pn_tipmovc = 1),
+-- 5004 a cost under analytic accounting (an_flci) that needs the activity point (an_stseimp).
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_tipacq, an_flci, an_stseimp) values
+  ('PROVA', 5000, 'Impianti e macchinari', 'S', 'S', ' ', 0),
+  ('PROVA', 5001, 'Banca c/c cespiti', 'S', ' ', ' ', 0),
+  ('PROVA', 5002, 'Ricavi vendite beni usati', 'S', ' ', ' ', 0),
+  ('PROVA', 5003, 'Acquisti beni usati', 'S', ' ', ' ', 0),
+  ('PROVA', 5004, 'Spese di manutenzione', 'S', ' ', 'S', 1),
+  ('PROVA', 5005, 'Plusvalenze patrimoniali', 'S', ' ', ' ', 0);
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
+  ('PROVA', 15000, 'Fornitore macchine S.p.A.', 'F'),
+  ('PROVA', 15001, 'Cliente beni usati', 'C');
+-- Causal 400: journal transfer (no VAT) for assets and analytic lines.
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov) values ('PROVA', 400, 'Giroconto cespiti', 'G');
+-- Asset-movement causals: A purchase, I increment, T total disposal, P partial disposal, M amortisation.
+insert into tabcamc (codditt, tb_codcamc, tb_descamc, tb_tipomov) values
+  ('PROVA', 1, 'Acquisto cespite', 'A'),
+  ('PROVA', 2, 'Incremento', 'I'),
+  ('PROVA', 3, 'Cessione totale', 'T'),
+  ('PROVA', 4, 'Cessione parziale', 'P'),
+  ('PROVA', 5, 'Ammortamento', 'M');
+-- Assets: 2 is a secondary asset linked to the main asset 1.
+insert into anacesp (codditt, ae_codcesp, ae_descr1, ae_alorig, ae_cespcoll) values
+  ('PROVA', 1, 'Tornio CNC', 15, 0),
+  ('PROVA', 2, 'Utensileria del tornio', 15, 1),
+  ('PROVA', 3, 'Furgone', 20, 0);
+-- Two earlier movements of asset 1 (purchase in 2025, increment in 2026).
+insert into movcesp (codditt, me_codcesp, me_riga, me_codcamc, me_datreg, me_descr, me_datregpn, me_numregpn, me_rigaregpn,
+                     me_quant, me_valore, me_civvalore) values
+  ('PROVA', 1, 1, 1, '2025-03-10', 'Acquisto tornio', '2025-03-10', 9001, 1, 1, 20000, 20000),
+  ('PROVA', 1, 2, 2, '2026-01-15', 'Revisione tornio', '2026-01-15', 9002, 1, 0, 1500, 1500);
+-- Used goods: A analytic margin, F flat-rate margin; 3 is marked sold, 4 was bought and sold in 2025.
+insert into tabusat (codditt, tb_codusat, tb_desusat, tb_tipo, tb_ceduto) values
+  ('PROVA', 1, 'Orologio d''epoca', 'A', 'N'),
+  ('PROVA', 2, 'Lotto di libri usati', 'F', 'N'),
+  ('PROVA', 3, 'Quadro venduto', 'A', 'S'),
+  ('PROVA', 4, 'Auto usata', 'A', 'N');
+insert into movusat (codditt, mu_progr, mu_codusat, mu_tipmov, mu_segno, mu_datreg, mu_datregr, mu_numregr, mu_rigaregr,
+                     mu_descr, mu_quant, mu_importo) values
+  ('PROVA', 1, 4, 'A', 1, '2025-05-02', '2025-05-02', 9003, 1, 'Auto usata', 1, 8000),
+  ('PROVA', 2, 4, 'V', 1, '2025-09-20', '2025-09-20', 9004, 1, 'Auto usata', 1, 9500);
+insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'MU', ' ', 0, 2);
+-- Activity points (sector studies) of 2026; ANADITACE turns the check on for 2026.
+insert into anaditasd (codditt, asd_escomp, asd_codstsa, asd_descr) values ('PROVA', 2026, 1, 'Punto vendita centro');
+insert into anaditace (codditt, ae_escomp, ae_stutpass) values ('PROVA', 2026, 'S');
+-- Margin-scheme sales: activity 7 (tb_beniusat 'A') on sales register V 7, VAT code 70, causal 410.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 5006, 'Erario c/IVA beni usati', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_tipiva) values ('PROVA', 70, 'IVA 22% regime del margine', 22, 1);
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values ('PROVA', 7, 'Commercio di beni usati', 'A');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 7, 2026, 'Registro vendite beni usati', 7);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva) values
+  ('PROVA', 410, 'Vendita beni usati', 'V', 7, 5006, 'A', '1');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 410, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 410, 2, 2, 'S', 5002, 'A', 'Ricavi beni usati');

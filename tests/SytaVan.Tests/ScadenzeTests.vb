@@ -273,4 +273,114 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub SelezioneRifiutaUnaCausaleNonDiSaldoEUnAbbuonoVaSulSuoConto()
+    Dim h As New Host(fx)
+    Dim dsTmp As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
+    Assert.Contains("deve essere del tipo 'Saldo scadenze'", strErr)
+    ' Instalment 1 collected for 600: the zoom books the other 10 as a write-off.
+    ds = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+    h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 13001§sc_numpar = 1§sc_numrata = 1"
+    Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+    Dim dtt As DataTable = dsTmp.Tables("SCADEN")
+    dtt.ImportRow(dtt.Rows(0))
+    For Each dtr As DataRow In dtt.Rows
+      dtr("sc_flsaldato") = "S" : dtr("sc_dtsaldato") = CDate("28/02/2026") : dtr("sc_rgsaldato") = h.oPrin.lNumeroReg
+    Next
+    dtt.Rows(0)("sc_importo") = 600D
+    dtt.Rows(1)("sc_numrata") = 11 : dtt.Rows(1)("sc_importo") = 10D : dtt.Rows(1)("xx_abbuono") = "S"
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+    Assert.Equal(610D, CDec(dtrCurr("pn_avere")))
+    Assert.Equal(10D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3031")(0)("pn_dare")))
+    Assert.Equal(600D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
+  End Sub
+
+  <Fact>
+  Public Sub IncassoInValutaRilevaLaDifferenzaCambio()
+    fx.Esegui("INSERT INTO tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) VALUES (59, 'GBP', 2, 'M');" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, " & _
+              "sc_importoda, sc_codvalu, sc_cambio, sc_impval, sc_impvalda) VALUES ('PROVA', 13001, 2026, ' ', 92, 1, '2026-01-22', 292, 'D', 125, 125, 59, 1.25, 100, 100)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+      Assert.True(h.oPrin.edValuta_Validated(59, ""), h.Messaggi())
+      h.oPrin.dCambio = 1.2D
+      ' 100 GBP booked at 1.25 are collected at 1.2: a loss of 5 on the exchange.
+      Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_numpar = 92"
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
+      Assert.Equal({125D, 100D}, {CDec(dtrCurr("pn_avere")), CDec(dtrCurr("pn_avereval"))})
+      Assert.Equal(5D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3041")(0)("pn_dare")))
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 92; DELETE FROM tabvalu WHERE tb_codvalu = 59")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub CodicePvrTrovaIlFornitoreEAttivitaIvaPerCassaAvvisa()
+    Dim h As New Host(fx)
+    ' A 42-character slip in EUR: supplier code 010123456 (at our supplier), amount 125.50.
+    Assert.True(h.oPrin.ImportPVR("21" & "0000012550" & New String("0"c, 20) & "010123456" & "0"), h.Messaggi())
+    Assert.Equal({"CONTO__CF:13002", "CODVALU_N:0", "TOTALEDOC:125,5"}, h.lstEventi.Select(Function(e) e.strTipo).ToArray)
+    Assert.False(h.oPrin.ImportPVR("99999X"))
+    Assert.Contains("Non è stato trovato nessun fornitore", h.Messaggi())
+    ' A new invoice whose VAT activity is cash-basis while its causal is not.
+    Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
+    Assert.True(h.oPrin.CheckIvaDiCassa())
+    Assert.DoesNotContain("Iva per cassa", h.Messaggi())
+    fx.Esegui("UPDATE tabatti SET tb_subforn = 'S' WHERE tb_codatti = 50")
+    Try
+      Assert.True(h.oPrin.CheckIvaDiCassa())
+      Assert.Contains("causale NON di tipo 'Iva per cassa'", h.Messaggi())
+    Finally
+      fx.Esegui("UPDATE tabatti SET tb_subforn = 'N' WHERE tb_codatti = 50")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AccontoAlFornitoreChiusoDallaFatturaDAcquisto()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13002, 1900, '.', 999999999, 1, '2026-01-10', 293, 'D', 300, 300)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "12/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(205, ""), h.Messaggi())
+      Assert.True(h.oPrin.edConto_Validated("13002", "", ""), h.Messaggi())
+      Assert.Contains("1900/./999999999/1 - 300,00", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      h.oPrin.edAnnpar_Validated(2026) : h.oPrin.edNumpar_Validated(4) : h.oPrin.edTotdoc_Validated(610D)
+      AggiungiRiga(ds, 3050, 500D, 0)
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, True), strErr)
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("12/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(Nothing, False, 0, 0, -1, dsTmp, strTipoCF, strErr, 0, 0, False, False, 0, 0D, True), strErr & h.Messaggi())
+      ' The supplier is debited on the invoice's partita and credited on the advance's, both lines of 300.
+      Dim dtrFatt As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 4")(0)
+      Dim dtrAcc As DataRow = ds.Tables("PRINOT").Select("pn_conto = 13002 AND pn_numpar = 999999999")(0)
+      Assert.Equal({300D, 300D}, {CDec(dtrFatt("pn_dare")), CDec(dtrFatt("xx_importoda"))})
+      Assert.Equal({300D, 300D}, {CDec(dtrAcc("pn_avere")), CDec(dtrAcc("xx_importoda"))})
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numreg = 293")
+    End Try
+  End Sub
+
 End Class
