@@ -57,32 +57,57 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_codese) values
   ('PROVA', 12001, 'Neri Distribuzione S.p.A.', 'C', 22),
   ('PROVA', 12002, 'Bianchi Export S.r.l.', 'C', 8),
-  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 0);
+  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 10);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipiva, tb_revcharge) values
   ('PROVA', 8, 'Non imponibile art. 8 c. 2', 0, 0, 3, 'N'),
   ('PROVA', 10, 'IVA 10%', 10, 0, 1, 'N'),
   ('PROVA', 22, 'IVA 22%', 22, 0, 1, 'N'),
   ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
   ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
-insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values
-  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1),
-  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1),
-  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0);
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values
+  ('PROVA', 1, 'Commercio all''ingrosso', 'N'),
+  ('PROVA', 2, 'Commercio di beni usati', 'S');
+insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
+  ('PROVA', 'N', 'Acquisti normali'),
+  ('PROVA', 'R', 'Beni destinati alla rivendita');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
+  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
+  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
+  ('PROVA', 'V', 2, 2026, 'Registro vendite beni usati', 2, ' '),
+  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
-  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 107, 'Fattura di vendita beni usati', 'V', 2, 2100, 'A', ' ', 0, 0, 'A', 'S', '1');
+update tabcauc set tb_tipmov = 'E' where codditt = 'PROVA' and tb_codcauc = 106;
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
   ('PROVA', 101, 2, 2, 'S', 2200, 'A', 'Ricavi'),
   ('PROVA', 102, 1, 1, 'F', 0, 'A', 'Fornitore'),
   ('PROVA', 102, 2, 2, 'S', 2210, 'D', 'Acquisti'),
   ('PROVA', 103, 1, 1, 'F', 0, 'A', 'Fornitore'),
-  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti');
+  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 106, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 107, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 107, 2, 2, 'S', 2200, 'A', 'Ricavi');
 insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
   ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
+
+-- Deferred VAT (esigibilità differita): the invoice (tipmov O) and its collection (tipmov Q).
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
+  ('PROVA', 2130, 'Erario c/IVA a esigibilità differita', 'S');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbndoc, tb_tdociva) values
+  ('PROVA', 104, 'Fattura di vendita IVA differita', 'O', 'V', 1, 2130, 'A', 'S', '1'),
+  ('PROVA', 105, 'Incasso fattura IVA differita', 'Q', ' ', 0, 0, 'D', 'N', ' ');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 104, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 104, 2, 2, 'S', 2200, 'A', 'Ricavi'),
+  ('PROVA', 105, 1, 1, 'C', 0, 'A', 'Cliente'),
+  ('PROVA', 105, 2, 2, 'S', 1010, 'D', 'Banca');
 
 -- == Currency ==
 insert into tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) values
@@ -169,14 +194,11 @@ insert into tabcaus (codditt, tb_codcaus, tb_anno, tb_descaus, tb_codtri) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tdociva) values
   ('PROVA', 300, 'Notula professionista', '1'),
   ('PROVA', 301, 'Pagamento compenso professionista', '1');
--- A professional's purchase invoice on VAT register A 60.
+-- A professional's purchase invoice on the purchase register A 1 (VAT section).
 insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 4004, 'IVA su acquisti', 'S');
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 60, 'IVA 22% acquisti', 22);
-insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 60, 'Servizi');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
-values ('PROVA', 'A', 60, 2026, 'Registro acquisti professionisti', 60);
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva)
-values ('PROVA', 302, 'Fattura professionista', 'A', 60, 4004, 'D', '1');
+values ('PROVA', 302, 'Fattura professionista', 'A', 1, 4004, 'D', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipmovr) values
   ('PROVA', 300, 1, 1, 'F', 0, 'A', 'Notula professionista', 1),
   ('PROVA', 300, 2, 2, ' ', 4001, 'D', 'Notula professionista', 0),
@@ -251,8 +273,8 @@ insert into anacesp (codditt, ae_codcesp, ae_descr1, ae_alorig, ae_cespcoll) val
 -- Two earlier movements of asset 1 (purchase in 2025, increment in 2026).
 insert into movcesp (codditt, me_codcesp, me_riga, me_codcamc, me_datreg, me_descr, me_datregpn, me_numregpn, me_rigaregpn,
                      me_quant, me_valore, me_civvalore) values
-  ('PROVA', 1, 1, 1, '2025-03-10', 'Acquisto tornio', '2025-03-10', 90, 1, 1, 20000, 20000),
-  ('PROVA', 1, 2, 2, '2026-01-15', 'Revisione tornio', '2026-01-15', 91, 1, 0, 1500, 1500);
+  ('PROVA', 1, 1, 1, '2025-03-10', 'Acquisto tornio', '2025-03-10', 9001, 1, 1, 20000, 20000),
+  ('PROVA', 1, 2, 2, '2026-01-15', 'Revisione tornio', '2026-01-15', 9002, 1, 0, 1500, 1500);
 -- Used goods: A analytic margin, F flat-rate margin; 3 is marked sold, 4 was bought and sold in 2025.
 insert into tabusat (codditt, tb_codusat, tb_desusat, tb_tipo, tb_ceduto) values
   ('PROVA', 1, 'Orologio d''epoca', 'A', 'N'),
@@ -261,9 +283,19 @@ insert into tabusat (codditt, tb_codusat, tb_desusat, tb_tipo, tb_ceduto) values
   ('PROVA', 4, 'Auto usata', 'A', 'N');
 insert into movusat (codditt, mu_progr, mu_codusat, mu_tipmov, mu_segno, mu_datreg, mu_datregr, mu_numregr, mu_rigaregr,
                      mu_descr, mu_quant, mu_importo) values
-  ('PROVA', 1, 4, 'A', 1, '2025-05-02', '2025-05-02', 95, 1, 'Auto usata', 1, 8000),
-  ('PROVA', 2, 4, 'V', 1, '2025-09-20', '2025-09-20', 96, 1, 'Auto usata', 1, 9500);
+  ('PROVA', 1, 4, 'A', 1, '2025-05-02', '2025-05-02', 9003, 1, 'Auto usata', 1, 8000),
+  ('PROVA', 2, 4, 'V', 1, '2025-09-20', '2025-09-20', 9004, 1, 'Auto usata', 1, 9500);
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'MU', ' ', 0, 2);
 -- Activity points (sector studies) of 2026; ANADITACE turns the check on for 2026.
 insert into anaditasd (codditt, asd_escomp, asd_codstsa, asd_descr) values ('PROVA', 2026, 1, 'Punto vendita centro');
 insert into anaditace (codditt, ae_escomp, ae_stutpass) values ('PROVA', 2026, 'S');
+-- Margin-scheme sales: activity 7 (tb_beniusat 'A') on sales register V 7, VAT code 70, causal 410.
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values ('PROVA', 5006, 'Erario c/IVA beni usati', 'S');
+insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_tipiva) values ('PROVA', 70, 'IVA 22% regime del margine', 22, 1);
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values ('PROVA', 7, 'Commercio di beni usati', 'A');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 7, 2026, 'Registro vendite beni usati', 7);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_tdociva) values
+  ('PROVA', 410, 'Vendita beni usati', 'V', 7, 5006, 'A', '1');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 410, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 410, 2, 2, 'S', 5002, 'A', 'Ricavi beni usati');
