@@ -138,10 +138,18 @@ Partial Public Class CLDCGPRIN
     Return NTSCInt(dtt.Rows(0)("tb_codvalu"))
   End Function
 
-  ''' <summary>Fills dttRitenut with the withholding already recorded in the invoice strDatreg/lNumreg.</summary>
+  ''' <summary>
+  ''' Fills dttRitenut with the withholding notes of the invoice strDatreg/lNumreg (rt_ritenut, rt_altriprev,
+  ''' rt_7totfat, rt_totdoc) with the credit (pn_avere) of the invoice line each note belongs to (rt_rigareg).
+  ''' </summary>
   Public Overridable Function RitenutCheckRitenutaRilevataInFattura(ByVal strDitta As String, ByRef dttRitenut As DataTable, _
                                                                     ByVal strDatreg As String, ByVal lNumreg As Integer) As Boolean
-    Throw New NotImplementedException("open items")
+    If dttRitenut Is Nothing Then dttRitenut = New DataTable
+    OpenRecordsetIn(dttRitenut, "SELECT r.rt_ritenut, r.rt_altriprev, r.rt_7totfat, r.rt_totdoc, coalesce(p.pn_avere, 0) AS pn_avere " & _
+                    "FROM ritenut r LEFT JOIN prinot p ON p.codditt = r.codditt AND p.pn_datreg = r.rt_datreg AND p.pn_numreg = r.rt_numreg AND " & _
+                    "p.pn_riga = r.rt_rigareg WHERE r.codditt = @p0 AND r.rt_datreg = @p1 AND r.rt_numreg = @p2 ORDER BY r.rt_progr", _
+                    strDitta, NTSCDate(strDatreg), lNumreg)
+    Return True
   End Function
 
   ''' <summary>Fills dttOut with the settled instalments of the partite of dttScaden (settled by other registrations), in the shape of dttScaden's source.</summary>

@@ -383,4 +383,38 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub PagamentoDiUnaNotulaConRitenutaRilevaLaRitenuta()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_avere, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-01-26', 294, 1, 14001, 'A', 800, -800, 2026, 96, 'S');" & _
+              "INSERT INTO ritenut (codditt, rt_progr, rt_datreg, rt_numreg, rt_rigareg, rt_conto, rt_annpar, rt_alfpar, rt_numpar, rt_codtpco, rt_7annoc, " & _
+              "rt_7cdtri, rt_7totfat, rt_totdoc, rt_compens, rt_ritenut, rt_percomp, rt_perrite) VALUES ('PROVA', 294, '2026-01-26', 294, 1, 1, 2026, ' ', 96, " & _
+              "1, 2026, '1040', 1000, 800, 1000, 200, 100, 20);" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 14001, 2026, ' ', 96, 1, '2026-01-26', 294, 'A', -800, 800)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(203, ""), h.Messaggi())
+      Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 14001§sc_numpar = 96"
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+      Assert.Equal(1, CInt(dsTmp.Tables("SCADEN").Rows(0)("xx_ritenut")))
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 4002, False, False, 0, 0D), strErr & h.Messaggi())
+      ' The payment line becomes a withholding payment of the note, for its 200 of withholding.
+      Assert.Equal(2, CInt(dtrCurr("pn_tipmovr")))
+      Dim dtrPag As DataRow = ds.Tables("PAGCOMP").Rows(0)
+      Assert.Equal({294D, 800D, 1D}, {CDec(dtrPag("rtp_progr")), CDec(dtrPag("rtp_imppag")), CDec(dtrPag("rtp_numrata"))})
+      Assert.Equal(200D, h.oPrin.dTotRitenuta770)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 294; DELETE FROM ritenut WHERE rt_progr = 294; DELETE FROM scaden WHERE sc_numreg = 294")
+    End Try
+  End Sub
+
 End Class
