@@ -115,15 +115,15 @@ insert into tabpaga (codditt, tb_codpaga, tb_despaga, tb_tippaga, tb_codstpg) va
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 50, 'IVA 22%', 22);
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 50, 'Commercio');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti)
-values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50), ('PROVA', 'A', 5, 2026, 'Registro acquisti scadenze', 50);
+values ('PROVA', 'V', 5, 2026, 'Registro vendite scadenze', 50);
 insert into tabnuma (codditt, tb_numtipo, tb_numserie, tb_numanno, tb_numprog) values ('PROVA', 'P', 'V 005', 2026, 1);
--- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer, 205 purchase invoice (VAT).
+-- Causals: 201 sales invoice (VAT), 202 collection of open items, 203 payment of open items, 204 advance from a customer, 205 purchase invoice (VAT, on the purchase register of the VAT section).
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values
   ('PROVA', 201, 'Fattura di vendita', ' ', 'V', 5, 3020, 'A'),
   ('PROVA', 202, 'Incasso da cliente', 'X', ' ', 0, 0, 'D'),
   ('PROVA', 203, 'Pagamento a fornitore', 'X', ' ', 0, 0, 'D');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_flacconto) values ('PROVA', 204, 'Acconto da cliente', 'S');
-insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values ('PROVA', 205, 'Fattura di acquisto', 'A', 5, 3021, 'D');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) values ('PROVA', 205, 'Fattura di acquisto', 'A', 1, 3021, 'D');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
   ('PROVA', 201, 1, 1, 'C', 0, 'D', 'Fattura di vendita', 0),
   ('PROVA', 201, 2, 2, 'S', 3010, 'A', 'Fattura di vendita', 0),
