@@ -274,7 +274,7 @@ Public Class ScadenzeTests
   End Sub
 
   <Fact>
-  Public Sub SelezioneRifiutaUnaCausaleNonDiSaldoEUnAbbuonoVaSulSuoConto()
+  Public Sub SelezioneRifiutaCausaleNonDiSaldoEScadenzeIvaDifferitaEUnAbbuonoVaSulSuoConto()
     Dim h As New Host(fx)
     Dim dsTmp As New DataSet
     Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
@@ -283,6 +283,20 @@ Public Class ScadenzeTests
     Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
     Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
     Assert.Contains("deve essere del tipo 'Saldo scadenze'", strErr)
+    ' The instalments of a deferred-VAT invoice are taken out of the zoom of an ordinary collection.
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_iednumregr) VALUES ('PROVA', '2026-01-27', 295, 1, 13001, 295);" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_importo) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 97, 1, '2026-01-27', 295, 100)")
+    Try
+      ds = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_numpar = 97"
+      Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
+      Assert.Contains("IVA ad esegibilità differita", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      Assert.Contains("Nessuna scadenza trovata", strErr)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 295; DELETE FROM scaden WHERE sc_numreg = 295")
+    End Try
     ' Instalment 1 collected for 600: the zoom books the other 10 as a write-off.
     ds = Apri(h, "28/02/2026", 0)
     Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
