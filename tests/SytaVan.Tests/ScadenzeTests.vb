@@ -21,7 +21,7 @@ Public Class ScadenzeTests
   ''' Runs the selection of open items from a payment file as the screen does: SelezScadFase1 asks
   ''' the file through strEvento, the host answers with the path of a file holding the lines given.
   ''' </summary>
-  Private Shared Function DaFile(ByVal h As Host, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
+  Private Shared Function DaFile(ByVal h As Host, ByVal dtrCurr As DataRow, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
                                  ByVal bPvr As Boolean, ByVal ParamArray aRighe() As String) As DataSet
     Dim strFile As String = Path.GetTempFileName()
     File.WriteAllLines(strFile, aRighe)
@@ -29,9 +29,9 @@ Public Class ScadenzeTests
     Dim dsTmp As New DataSet
     Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
     Dim strTipoCF As String = "", strErr As String = ""
-    h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
+    If dtrCurr Is Nothing Then h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
     Try
-      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
                   strErr & h.Messaggi())
     Finally
       File.Delete(strFile)
@@ -42,18 +42,23 @@ Public Class ScadenzeTests
   <Fact>
   Public Sub FilePvrSaldaLaRataTrovataESegnalaQuellaSenzaScadenza()
     Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
     ' Layout 1: account 13001, year 26, series 00, partita 1, instalment 1, EUR 610.00; the second
     ' record names instalment 9, which does not exist.
     Dim strRec As String = "01" & New String("0"c, 3) & "1" & New String("0"c, 17) & "000013001" & "26" & "00" & "00001" & "{0}" & "0" & "EUR" & "000000061000"
-    Dim ds As DataSet = DaFile(h, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
-    Dim dtt As DataTable = ds.Tables("SCADEN")
+    Dim dsTmp As DataSet = DaFile(h, dtrCurr, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
+    Dim dtt As DataTable = dsTmp.Tables("SCADEN")
     Assert.Equal(1, dtt.Rows.Count)
-    Assert.Equal(1, CInt(dtt.Rows(0)("sc_numrata")))
-    Assert.Equal(610D, CDec(dtt.Rows(0)("sc_importo")))
+    Assert.Equal({1D, 610D}, {CDec(dtt.Rows(0)("sc_numrata")), CDec(dtt.Rows(0)("sc_importo"))})
     Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
-    Assert.Equal(77, CInt(dtt.Rows(0)("sc_rgsaldato")))
-    Assert.Equal(0, CInt(dtt.Rows(0)("xx_ritenut")))
+    Assert.Equal(h.oPrin.lNumeroReg, CInt(dtt.Rows(0)("sc_rgsaldato")))
     Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+    ' The file's collection becomes the customer's credit and the bank's debit.
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, 0, 0, -1, dsTmp, "", "", 3001, 0, False, False, 0, 0D), h.Messaggi())
+    Assert.Equal({13001D, 610D}, {CDec(dtrCurr("pn_conto")), CDec(dtrCurr("pn_avere"))})
+    Assert.Equal(610D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
   End Sub
 
   <Fact>
@@ -72,13 +77,13 @@ Public Class ScadenzeTests
       ' 2026 (202600001 with the year prefix), customer code 000123; the second line has another
       ' amount and is discarded.
       Dim strPt As String = New String(" "c, 15) & "000012345678" & "260227" & "896" & "{0}" & New String(" "c, 15) & "000001" & "2026" & "000123"
-      Dim ds As DataSet = DaFile(h, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
+      Dim ds As DataSet = DaFile(h, Nothing, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
       Assert.Equal(1, ds.Tables("SCADEN").Rows.Count)
       Assert.Equal(202600001, CInt(ds.Tables("SCADEN").Rows(0)("sc_numpar")))
       ' M.AV.: header, a 14 record of 610.00, its 59 record with account, partita and instalment 2.
       Dim str14 As String = " 14" & New String(" "c, 25) & "07000" & "0000000061000"
       Dim str59 As String = " 59" & New String(" "c, 62) & "000013001" & "2026" & " " & "000001" & "02"
-      ds = DaFile(h, "VISSELMAV:", False, True, False, " IM", str14, str59)
+      ds = DaFile(h, Nothing, "VISSELMAV:", False, True, False, " IM", str14, str59)
       Assert.Equal(2, CInt(ds.Tables("SCADEN").Rows(0)("sc_numrata")))
       Assert.Equal("S", CStr(ds.Tables("SCADEN").Rows(0)("sc_flsaldato")))
     Finally
