@@ -30,9 +30,9 @@ insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon) values
   ('PROVA', 1, 'Giroconto', ''),
   ('PROVA', 2, 'Versamento in banca', 'PCON');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbddoc, tb_obbndoc)
-values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 2, 1300, 'A', 'S', 'S');
+values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 10, 1300, 'A', 'S', 'S');
 insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 20, 'Vendite al dettaglio');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 2, 2026, 'Registro vendite dettaglio', 20);
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 10, 2026, 'Registro vendite dettaglio', 20);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 1, 'Aliquota 22%', 22);
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),

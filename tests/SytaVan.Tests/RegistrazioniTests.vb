@@ -234,7 +234,7 @@ Public Class RegistrazioniTests
     Assert.Equal(122D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
     Assert.Equal(22D, CDec(ds.Tables("MOVIVA").Rows(0)("mi_importo")))
     Assert.Equal(11001, CInt(ds.Tables("MOVIVA").Rows(0)("mi_contocf")))
-    Assert.Equal(CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'P' and tb_numserie = 'V 002' and tb_numanno = 2026")), h.oPrin.nNumpro1)
+    Assert.Equal(CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'P' and tb_numserie = 'V 010' and tb_numanno = 2026")), h.oPrin.nNumpro1)
     Assert.Equal(31, CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'A' and tb_numserie = ' ' and tb_numanno = 2026")))
     ' Changed and saved again, row 1 is rewritten from the header, not doubled.
     ds.Tables("PRINOT").Rows(1)("pn_descr") = "Modificata"
