@@ -273,6 +273,13 @@ Partial Public Class CLDCGPRIN
           dtr("codditt") = strDitta
         Next
         RiscriviRighe(dttScad, "scaden")
+        ' A used good sold by this registration is marked sold (or no longer) as its sale row says.
+        If dicTab.ContainsKey("MOVUSAT") Then
+          For Each dtr As DataRow In dicTab("MOVUSAT").Select("mu_tipmov = 'V'")
+            Execute("UPDATE tabusat SET tb_ceduto = @p2 WHERE codditt = @p0 AND tb_codusat = @p1", strDitta, dtr("mu_codusat"), _
+                    If(dtr("xx_ceduto").ToString = "S", "S", "N"))
+          Next
+        End If
       End If
       CommitTrans()
     Catch
@@ -511,9 +518,10 @@ Partial Public Class CLDCGPRIN
     Return True
   End Function
 
-  ''' <summary>Returns the type of account lConto (an_tipo: "S" account, "C" customer, "F" supplier; "" when it does not exist); note the account comes before the company.</summary>
+  ''' <summary>Returns the type of the ledger group (mastro) of account lConto: "K" costs, "R" revenues, "A"/"Q" assets/liabilities, "O" memorandum …; "" when it has none. Note the account comes before the company.</summary>
   Public Overridable Function RitornaTipoConto(ByVal lConto As Integer, ByVal strDitta As String) As String
-    Return NTSCStr(GetValue("SELECT an_tipo FROM anagra WHERE codditt = @p0 AND an_conto = @p1", strDitta, lConto))
+    Return NTSCStr(GetValue("SELECT m.tb_tipomast FROM anagra a JOIN tabmast m ON m.codditt = a.codditt AND m.tb_codmast = a.an_mastro " & _
+                            "WHERE a.codditt = @p0 AND a.an_conto = @p1", strDitta, lConto))
   End Function
 
 #End Region

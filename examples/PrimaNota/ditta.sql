@@ -220,14 +220,16 @@ values ('STUDIO', 2025, 'Esercizio 2025', '2025-01-01', '2025-12-31', 'C'),
 insert into tabcontr (codditt, tb_codcontr, tb_descontr, tb_conto) values ('STUDIO', 40, 'Ricavi sospesi', 4501);
 -- Suspended revenue through its counter-account code 40, suspended costs by account.
 insert into tabpecg (codditt, tb_codpecg, tb_contrricsosp, tb_concossosp) values ('STUDIO', 1, 40, 4502);
-insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_totcron) values
-  ('STUDIO', 4501, 'Ricavi sospesi', 'S', 0),
-  ('STUDIO', 4502, 'Costi sospesi', 'S', 0),
-  ('STUDIO', 4503, 'Banca Intesa c/c', 'S', 16),
-  ('STUDIO', 4504, 'Cassa', 'S', 16),
-  ('STUDIO', 4505, 'Onorari', 'S', 0),
-  ('STUDIO', 4506, 'IVA su vendite', 'S', 0),
-  ('STUDIO', 14501, 'Verdi S.p.A.', 'C', 0);
+insert into tabmast (codditt, tb_codmast, tb_desmast, tb_tipomast) values
+  ('STUDIO', 50, 'Costi', 'K'), ('STUDIO', 60, 'Ricavi', 'R'), ('STUDIO', 10, 'Attività', 'A');
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_totcron, an_mastro, an_sosppr) values
+  ('STUDIO', 4501, 'Ricavi sospesi', 'S', 0, 60, 'N'),
+  ('STUDIO', 4502, 'Costi sospesi', 'S', 0, 50, 'N'),
+  ('STUDIO', 4503, 'Banca Intesa c/c', 'S', 16, 10, 'N'),
+  ('STUDIO', 4504, 'Cassa', 'S', 16, 0, 'N'),
+  ('STUDIO', 4505, 'Onorari', 'S', 0, 60, 'S'),
+  ('STUDIO', 4506, 'IVA su vendite', 'S', 0, 0, 'N'),
+  ('STUDIO', 14501, 'Verdi S.p.A.', 'C', 0, 0, 'N');
 insert into tabrtac (codditt, tb_codrtac, tb_desrtac, tb_percomp, tb_perrite)
 values ('STUDIO', 1, 'Soggetto a ritenuta 20%', 100, 20);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('STUDIO', 60, 'IVA 22%', 22);

@@ -567,6 +567,15 @@ create table anagra (
     primary key (codditt, an_conto)
 );
 
+-- Ledger groups (mastri) of the accounts, with their type (K costs, R revenues, A assets, Q liabilities, O memorandum …).
+create table tabmast (
+    codditt     varchar(12) not null,
+    tb_codmast  integer not null default 0,
+    tb_desmast  varchar(60) not null default '',
+    tb_tipomast varchar(1) not null default ' ',
+    primary key (codditt, tb_codmast)
+);
+
 -- Counter-account codes (contropartite): a causal/settings code resolved to the company's account.
 create table tabcontr (
     codditt     varchar(12) not null,

@@ -442,6 +442,19 @@ Public Class RitenuteTests
     ' Suspended revenue through its counter-account code, suspended costs by account.
     Assert.Equal(4501, h.oPrin.lContoRicSosp)
     Assert.Equal(4502, h.oPrin.lContoCostSosp)
+    ' A revenue line on an account turned to suspended ones takes the suspended revenue account; a
+    ' line whose group is neither cost nor revenue is told so.
+    Apri(h, "10/03/2026", 0, 311, 8192)
+    fx.Esegui("UPDATE anagra SET an_sosppr = 'S' WHERE codditt = 'STUDIO' AND an_conto = 4503")
+    Try
+      Assert.Equal(0, CInt(Riga(h, 4503, 100D, 0)("pn_contodef")))
+      Assert.Contains("di tipo 'Attività'", h.Messaggi())
+      Apri(h, "10/03/2026", 0, 310, 8192)
+      Riga(h, 14501, 100D, 0)
+      Assert.Equal(4501, CInt(Riga(h, 4505, 0, 100D)("pn_contodef")))
+    Finally
+      fx.Esegui("UPDATE anagra SET an_sosppr = 'N' WHERE codditt = 'STUDIO' AND an_conto = 4503")
+    End Try
 
     fx.Esegui("UPDATE tabpecg SET tb_concossosp = 0 WHERE codditt = 'STUDIO'")
     Try
