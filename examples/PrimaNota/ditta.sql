@@ -135,16 +135,15 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 203, 3, 3, 'S', 3001, 'A', 'Pagamento a fornitore', 0),
   ('PROVA', 205, 1, 1, 'F', 0, 'A', 'Fattura di acquisto', 0),
   ('PROVA', 205, 2, 2, 'S', 3050, 'D', 'Fattura di acquisto', 0);
--- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201): 1000 + VAT 220, partita 2026/ /1 in two instalments.
+-- Demo invoice 1/2026 to Rossi (registration 20/01/2026 n. 201, protocol 1 of register V5): 1000 + VAT 220, partita 2026/ /1 in two instalments.
 insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
                     pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz,
-                    pn_tregiva, pn_nregiva, pn_contocf) values
-  ('PROVA', '2026-01-20', 201, 1, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 13001, 3010, 'D', 1220, 0, 1220, '2026-01-20', 1, 2026, 1, 'S', 'S', 'V', 5, 13001),
-  ('PROVA', '2026-01-20', 201, 2, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3010, 13001, 'A', 0, 1000, -1000, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001),
-  ('PROVA', '2026-01-20', 201, 3, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3020, 13001, 'A', 0, 220, -220, '2026-01-20', 1, 0, 0, 'N', 'N', ' ', 0, 13001);
+                    pn_tregiva, pn_nregiva, pn_numpro, pn_contocf, pn_csriga) values
+  ('PROVA', '2026-01-20', 201, 1, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 13001, 3010, 'D', 1220, 0, 1220, '2026-01-20', 1, 2026, 1, 'S', 'S', 'V', 5, 1, 13001, 1),
+  ('PROVA', '2026-01-20', 201, 2, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3010, 13001, 'A', 0, 1000, -1000, '2026-01-20', 1, 2026, 1, 'N', 'N', ' ', 0, 1, 13001, 0);
 insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_conto, mi_contocf, mi_controp, mi_darave, mi_codiva, mi_aliqiva,
-                    mi_imponib, mi_importo, mi_tregiva, mi_nregiva, mi_numpro, mi_datdoc, mi_numdoc) values
-  ('PROVA', '2026-01-20', 201, 1, 3020, 13001, 3010, 'A', 50, 22, 1000, 220, 'V', 5, 1, '2026-01-20', 1);
+                    mi_imponib, mi_importo, mi_tregiva, mi_nregiva, mi_numpro, mi_datdoc, mi_numdoc, mi_datreg3, mi_flcee, mi_flrsm1, mi_flrsm2) values
+  ('PROVA', '2026-01-20', 201, 1, 3020, 13001, 3010, 'A', 50, 22, 1000, 220, 'V', 5, 1, '2026-01-20', 1, '2026-01-20', 'M', 'O', 'N');
 insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_datsca, sc_causale,
                     sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg) values
   ('PROVA', 13001, 2026, ' ', 1, 1, '2026-01-20', 201, '2026-02-28', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1),

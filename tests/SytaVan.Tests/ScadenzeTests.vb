@@ -436,4 +436,23 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub FatturaConRataSaldataDaAltraRegistrazioneChiedePrimaDiRiaprirla()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_avere, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-02-27', 296, 1, 13001, 'A', 610, -610, 2026, 1, 'S');" & _
+              "UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = '2026-02-27', sc_rgsaldato = 296 WHERE sc_numpar = 1 AND sc_numrata = 1")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "20/01/2026", 201)
+      Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+      ' The host drops the settled instalment: the user is asked before it is reopened.
+      ds.Tables("SCADEN").Select("sc_numrata = 1")(0).Delete()
+      h.dicRisposte("MSG_CANCOK") = Function(e) "CANCEL"
+      Assert.False(h.oPrin.TestPresalva("M"))
+      Assert.Contains("erano presenti delle scadenze saldate", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 296; UPDATE scaden SET sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0 WHERE sc_rgsaldato = 296")
+    End Try
+  End Sub
+
 End Class
