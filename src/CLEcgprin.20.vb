@@ -419,11 +419,11 @@ Partial Public Class CLECGPRIN
                 End If
 
                 Try
-                    ' A rename failure whose message starts with "impossibile" returns False. Any
-                    ' other failure is ignored and execution continues.
+                    ' A rename failure because no table was loaded returns False. Any other
+                    ' failure is ignored and execution continues.
                     dsTmp.Tables(0).TableName = "SCADEN"
                 Catch ex As Exception
-                    If Left(ex.Message.ToLower.Trim(), 11) = "impossibile" Then
+                    If dsTmp.Tables.Count = 0 Then
                         Return False
                     End If
                 End Try

@@ -55,6 +55,13 @@ Public Class ScadenzeTests
     Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
     Assert.Equal(h.oPrin.lNumeroReg, CInt(dtt.Rows(0)("sc_rgsaldato")))
     Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+    ' A file whose every record is discarded selects nothing.
+    Dim strFile As String = Path.GetTempFileName()
+    File.WriteAllLines(strFile, {String.Format(strRec, "09")})
+    h.dicRisposte("VISSELPVR:") = Function(e) strFile
+    Dim dsVuoto As New DataSet
+    Assert.False(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, True, 0, 0, 0, dsVuoto, "", ""))
+    File.Delete(strFile)
     ' The file's collection becomes the customer's credit and the bank's debit.
     Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, 0, 0, -1, dsTmp, "", "", 3001, 0, False, False, 0, 0D), h.Messaggi())
     Assert.Equal({13001D, 610D}, {CDec(dtrCurr("pn_conto")), CDec(dtrCurr("pn_avere"))})
