@@ -30,7 +30,9 @@ insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon) values
   ('PROVA', 1, 'Giroconto', ''),
   ('PROVA', 2, 'Versamento in banca', 'PCON');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbddoc, tb_obbndoc)
-values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 1, 1300, 'A', 'S', 'S');
+values ('PROVA', 10, 'Fattura di vendita', 'PCON', 'V', 10, 1300, 'A', 'S', 'S');
+insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 20, 'Vendite al dettaglio');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values ('PROVA', 'V', 10, 2026, 'Registro vendite dettaglio', 20);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq) values ('PROVA', 1, 'Aliquota 22%', 22);
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 2, 1, 1, 'S', 1010, 'D', 'Versamento in banca'),
@@ -55,32 +57,57 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_codese) values
   ('PROVA', 12001, 'Neri Distribuzione S.p.A.', 'C', 22),
   ('PROVA', 12002, 'Bianchi Export S.r.l.', 'C', 8),
-  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 0);
+  ('PROVA', 12501, 'Verdi Forniture S.r.l.', 'F', 10);
 insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipiva, tb_revcharge) values
   ('PROVA', 8, 'Non imponibile art. 8 c. 2', 0, 0, 3, 'N'),
   ('PROVA', 10, 'IVA 10%', 10, 0, 1, 'N'),
   ('PROVA', 22, 'IVA 22%', 22, 0, 1, 'N'),
   ('PROVA', 40, 'IVA 22% indetraibile 40%', 22, 40, 1, 'N'),
   ('PROVA', 41, 'IVA 22% reverse charge', 22, 0, 1, 'S');
-insert into tabatti (codditt, tb_codatti, tb_desatti) values ('PROVA', 1, 'Commercio all''ingrosso');
-insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti) values
-  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1),
-  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1),
-  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0);
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values
+  ('PROVA', 1, 'Commercio all''ingrosso', 'N'),
+  ('PROVA', 2, 'Commercio di beni usati', 'S');
+insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
+  ('PROVA', 'N', 'Acquisti normali'),
+  ('PROVA', 'R', 'Beni destinati alla rivendita');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
+  ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
+  ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
+  ('PROVA', 'V', 2, 2026, 'Registro vendite beni usati', 2, ' '),
+  ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
-  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1');
+  ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
+  ('PROVA', 107, 'Fattura di vendita beni usati', 'V', 2, 2100, 'A', ' ', 0, 0, 'A', 'S', '1');
+update tabcauc set tb_tipmov = 'E' where codditt = 'PROVA' and tb_codcauc = 106;
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
   ('PROVA', 101, 2, 2, 'S', 2200, 'A', 'Ricavi'),
   ('PROVA', 102, 1, 1, 'F', 0, 'A', 'Fornitore'),
   ('PROVA', 102, 2, 2, 'S', 2210, 'D', 'Acquisti'),
   ('PROVA', 103, 1, 1, 'F', 0, 'A', 'Fornitore'),
-  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti');
+  ('PROVA', 103, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 106, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti'),
+  ('PROVA', 107, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 107, 2, 2, 'S', 2200, 'A', 'Ricavi');
 insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
   ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
+
+-- Deferred VAT (esigibilità differita): the invoice (tipmov O) and its collection (tipmov Q).
+insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
+  ('PROVA', 2130, 'Erario c/IVA a esigibilità differita', 'S');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbndoc, tb_tdociva) values
+  ('PROVA', 104, 'Fattura di vendita IVA differita', 'O', 'V', 1, 2130, 'A', 'S', '1'),
+  ('PROVA', 105, 'Incasso fattura IVA differita', 'Q', ' ', 0, 0, 'D', 'N', ' ');
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
+  ('PROVA', 104, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 104, 2, 2, 'S', 2200, 'A', 'Ricavi'),
+  ('PROVA', 105, 1, 1, 'C', 0, 'A', 'Cliente'),
+  ('PROVA', 105, 2, 2, 'S', 1010, 'D', 'Banca');
 
 -- == Currency ==
 insert into tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) values

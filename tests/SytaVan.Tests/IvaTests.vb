@@ -136,6 +136,18 @@ Public Class IvaTests
     h.oPrin.nAnnDic = 0 : h.oPrin.lNumDic = 0
     Assert.False(h.oPrin.TestPresalva("M"))
     Assert.Contains("non ha agganciata una Dichiarazione di intento", h.lstEventi.Last.strMessage)
+    ' Warehouse documents count too when the company links them: an invoice (A) does, a
+    ' document of type Z does not.
+    fx.Esegui("UPDATE anaditac SET ac_collmgdi = 'S' WHERE codditt = 'PROVA'; " &
+              "INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_totdoc, tm_dianno, tm_dinumero) VALUES " &
+              "('PROVA', 'A', 2026, ' ', 1, 12002, 1000, 2026, 1), ('PROVA', 'Z', 2026, ' ', 2, 12002, 3000, 2026, 1)")
+    Try
+      h.oPrin.nAnnDic = 2026 : h.oPrin.lNumDic = 1
+      Assert.False(h.oPrin.TestPresalva("M"))
+      Assert.Equal("da MG:                  1000,00", h.lstEventi.Last.strMessage.Split(vbCrLf).First(Function(l) l.StartsWith("da MG")))
+    Finally
+      fx.Esegui("UPDATE anaditac SET ac_collmgdi = 'N' WHERE codditt = 'PROVA'; DELETE FROM testmag WHERE tm_conto = 12002")
+    End Try
   End Sub
 
   <Fact>
@@ -170,5 +182,127 @@ Public Class IvaTests
     Finally
       fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 900")
     End Try
+  End Sub
+
+  <Fact>
+  Public Sub ReverseChargeCopiaLeRigheSulSecondoRegistro()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 103, 12501, 1000D)
+    Dim strDesatti As String = ""
+    h.lstEventi.Clear()
+    Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+    Assert.Equal("RC", h.oPrin.strAlfpro2)
+    Assert.Contains(h.lstEventi, Function(e) e.strTipo = "ALFPROT_2:RC")
+    Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
+    Assert.Equal(220D, CDec(RigaIva(ds, 41, 1000D)("mi_importo")))
+    AggiungiRiga(ds, 2210, 1000D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal(2, ds.Tables("MOVIVA").Rows.Count)
+    With ds.Tables("MOVIVA").Rows(1)
+      Assert.Equal(2, CInt(.Item("mi_riga")))
+      Assert.Equal(2120, CInt(.Item("mi_conto")))
+      Assert.Equal("A", CStr(.Item("mi_darave")))
+      Assert.Equal("V", CStr(.Item("mi_tregiva")))
+      Assert.Equal("RC", CStr(.Item("mi_alfpro")))
+      Assert.Equal(220D, CDec(.Item("mi_importo")))
+    End With
+  End Sub
+
+  <Fact>
+  Public Sub IvaDifferitaFatturaEIncassoCollegato()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
+    Assert.Equal(1, h.oPrin.nIvaDiff)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lFattura As Integer = h.oPrin.lNumeroReg
+    ' The collection: the customer's line is linked to the invoice picked among its open ones.
+    Dim h2 As New Host(fx)
+    Dim dsInc As DataSet = Nothing
+    Dim lNumreg As Integer = 0
+    Dim strDes As String = ""
+    h2.oPrin.nCodpagAcconti = 0
+    Assert.True(h2.oPrin.Apri("25/01/2026", lNumreg, False, 0, 0, "A", dsInc, False, 2026), h2.Messaggi())
+    Assert.True(h2.oPrin.edCausale_Validated(105, strDes), h2.Messaggi())
+    Assert.Equal(2, h2.oPrin.nIvaDiff)
+    Dim dtr As DataRow = AggiungiRiga(dsInc, 12001, 0, 500D)
+    AggiungiRiga(dsInc, 1010, 500D, 0)
+    Assert.False(h2.oPrin.TestPreSalvaIvadiff())
+    Assert.Contains("non ha saldato nessuna fattura", h2.lstEventi.Last.strMessage)
+    Dim dResiduo As Decimal = -1
+    h2.dicRisposte("VISSELIVA:") = Function(e)
+                                     Dim dtrS As DataRow = h2.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
+                                     dResiduo = CDec(dtrS("rx_residuo"))
+                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
+                                   End Function
+    h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
+    Assert.Equal(1220D, dResiduo)
+    Assert.Equal(lFattura, CInt(dtr("pn_iednumregr")))
+    Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
+    Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
+    ' What is left to collect shrinks; the invoice, reopened, has its VAT locked.
+    h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
+    Assert.Equal(720D, dResiduo)
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lFattura, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.True(h.oPrin.bBloccaIva)
+  End Sub
+
+  <Fact>
+  Public Sub AcquistoEsteroCopiaSoloLeRigheReverseChargeConNumeriNuovi()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 106, 12501, 1122D)
+    Dim strDesatti As String = ""
+    Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+    Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
+    h.oPrin.bAutoDoubleIva = False ' as for a registration of a causal of type E reopened
+    RigaIva(ds, 41, 1000D)
+    RigaIva(ds, 22, 100D)
+    AggiungiRiga(ds, 2210, 1100D, 0)
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, ds.Tables("MOVIVA").Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
+  End Sub
+
+  <Fact>
+  Public Sub AcquistoConIvaIndetraibileRigheControllateERimosse()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 102, 12501, 1220D)
+    Assert.Equal(10, h.oPrin.GetCodivaCF())
+    Dim dsTacq As DataSet = Nothing
+    Assert.True(h.oPrin.GetTipacq(dsTacq))
+    Assert.Equal(2, dsTacq.Tables("TABTACQ").Rows.Count)
+    Dim dtr As DataRow = RigaIva(ds, 40, 1000D)
+    Assert.Equal("D", CStr(dtr("mi_darave")))
+    Assert.Equal(220D, CDec(dtr("mi_importo")))
+    ' The non-deductible share (40% of 220) goes onto the cost line.
+    h.oPrin.CalcolaTotGriIVA(ds)
+    Dim dtrCosto As DataRow = AggiungiRiga(ds, 2210, 1000D, 0)
+    Assert.True(h.oPrin.AddIvaIndedControp(dtrCosto))
+    Assert.Equal(1088D, CDec(dtrCosto("pn_dare")))
+    Assert.Equal(1088D, CDec(dtrCosto("xx_importoda")))
+    ' A row with only a taxable amount is refused until it is removed.
+    Dim dtr2 As DataRow = ds.Tables("MOVIVA").NewRow
+    ds.Tables("MOVIVA").Rows.Add(dtr2)
+    dtr2("mi_imponib") = 50D
+    Assert.False(h.oPrin.TestPreSalvaRigaIva())
+    Assert.Contains("Il codice IVA deve essere diverso da 0", h.lstEventi.Last.strMessage)
+    Dim nRiga As Integer = CInt(dtr2("mi_riga"))
+    dtr2.Delete()
+    h.oPrin.grvIvaCancellaRiga(nRiga)
+    Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
+    Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
+    Assert.True(h.oPrin.CastellettoIvaCambiato())
   End Sub
 End Class
