@@ -3,7 +3,8 @@ Imports System.Globalization
 ''' <summary>
 ''' Plays the host's part: opens the demo company with the journal-entry entity, prints every
 ''' event it raises (answering questions with YES), changes and saves the saved registration,
-''' then enters a new one and shows what TestPresalva says of it.
+''' then enters a new one and a collection of an invoice's first instalment, and shows what
+''' TestPresalva says of them.
 ''' </summary>
 Module Program
   Private WithEvents oPrin As CLECGPRIN
@@ -48,6 +49,25 @@ Module Program
     Next
     Stampa(ds, "Nuova registrazione")
     Console.WriteLine("TestPresalva: " & oPrin.TestPresalva("N"))
+
+    ' A collection (causal 202) of the first instalment of the demo invoice 20/01/2026 n. 201: the
+    ' due-date zoom is answered with its filter and its first instalment ticked, as the screen does.
+    lNumreg = 0
+    If Not Apri("28/02/2026", lNumreg, ds) Then Return
+    Console.WriteLine("Incasso n. " & lNumreg & ", causale 202: " & oPrin.edCausale_Validated(202, strDescauc) & " " & strDescauc)
+    Dim dtrIncasso As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtrIncasso)
+    strZoomScadenze = "sc_conto = 13001§sc_annpar = 2026§sc_numpar = 1"
+    Dim dsScad As New DataSet
+    Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+    Dim strTipoCF As String = "", strErr As String = ""
+    If Not oPrin.SelezScadFase1(dtrIncasso, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsScad, strTipoCF, strErr) Then Return
+    With dsScad.Tables("SCADEN").Rows(0)
+      .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = lNumreg
+    End With
+    If Not oPrin.SelezScadFase2(dtrIncasso, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsScad, strTipoCF, strErr, 3001, 0, False, False, 0, 0D) Then Return
+    Stampa(ds, "Incasso della prima rata")
+    Console.WriteLine("TestPresalva: " & oPrin.TestPresalva("N"))
   End Sub
 
   ''' <summary>Opens registration lNumreg (0 = new) of strDatreg; no module is granted (masks 0).</summary>
@@ -64,8 +84,12 @@ Module Program
     Next
   End Sub
 
+  ''' <summary>The filter with which the due-date zoom answers.</summary>
+  Private strZoomScadenze As String = ""
+
   Private Sub oPrin_RemoteEvent(ByVal sender As Object, ByRef e As NTSEventArgs) Handles oPrin.RemoteEvent
     Console.WriteLine("[" & e.strTipo & "] " & e.strMessage)
     If e.strTipo.StartsWith("MSG_") Then e.RetValue = "YES"
+    If e.strTipo = "VISSELSCA:" Then e.RetValue = strZoomScadenze
   End Sub
 End Module
