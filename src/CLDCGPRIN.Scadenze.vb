@@ -38,13 +38,15 @@ Partial Public Class CLDCGPRIN
   ''' <summary>
   ''' Fills dsOut (table "SCADEN") with the instalments of the company for strPnint: only the open
   ''' ones when bSoloAperte, only those of lConto when it is not 0, and those meeting every
-  ''' condition of strWhere (SQL conditions joined by "§", as the entity builds them).
+  ''' condition of strWhere (SQL conditions joined by "§", as the entity builds them). With
+  ''' bDaDistRIBA it also fills table "SCADEN_TMP" with the entries (effdist) of the Ri.Ba. lists
+  ''' of those instalments (sc_anndist/sc_numdist), each as the list holds it: sc_controp (the
+  ''' customer), sc_annpar, sc_alfpar, sc_numpar, sc_numrata and sc_importoda (the listed amount).
   ''' </summary>
   Public Overridable Function Apri_Carica_Scaden(ByRef dsOut As DataSet, ByVal strDitta As String, ByVal strDatreg As String, _
                                                  ByVal lNumreg As Integer, ByVal bSoloAperte As Boolean, ByVal lConto As Integer, _
                                                  ByVal strPnint As String, ByVal strWhere As String, _
                                                  Optional ByVal bDaDistRIBA As Boolean = False) As Boolean
-    If bDaDistRIBA Then Throw New NotImplementedException("open items: Ri.Ba. lists")
     Dim lstCond As New List(Of String) From {"sc_integr = @p1"}
     If bSoloAperte Then lstCond.Add("sc_flsaldato <> 'S'")
     If lConto <> 0 Then lstCond.Add("sc_conto = @p2")
@@ -56,6 +58,17 @@ Partial Public Class CLDCGPRIN
     If dsOut Is Nothing Then dsOut = New DataSet
     If dsOut.Tables.Contains("SCADEN") Then dsOut.Tables.Remove("SCADEN")
     dsOut.Tables.Add(dtt)
+    If bDaDistRIBA Then
+      Dim dttDist As DataTable = OpenRecordset("SELECT codditt, ed_anndist AS sc_anndist, ed_numdist AS sc_numdist, ed_conto AS sc_controp, " & _
+                                               "ed_annpar AS sc_annpar, ed_alfpar AS sc_alfpar, ed_numpar AS sc_numpar, ed_numrata AS sc_numrata, " & _
+                                               "ed_importo AS sc_importoda FROM effdist WHERE codditt = @p0 AND (ed_anndist, ed_numdist) IN " & _
+                                               "(SELECT sc_anndist, sc_numdist FROM scaden WHERE codditt = @p0 AND sc_numdist <> 0 AND " & _
+                                               String.Join(" AND ", lstCond) & ") ORDER BY ed_anndist, ed_numdist, ed_conto, ed_annpar, " & _
+                                               "ed_alfpar, ed_numpar, ed_numrata", strDitta, strPnint, lConto)
+      dttDist.TableName = "SCADEN_TMP"
+      If dsOut.Tables.Contains("SCADEN_TMP") Then dsOut.Tables.Remove("SCADEN_TMP")
+      dsOut.Tables.Add(dttDist)
+    End If
     Return True
   End Function
 

@@ -175,6 +175,38 @@ insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numra
                     sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg) values
   ('PROVA', 13001, 2026, ' ', 1, 1, '2026-01-20', 201, '2026-02-28', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1),
   ('PROVA', 13001, 2026, ' ', 1, 2, '2026-01-20', 201, '2026-03-31', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1);
+-- Ri.Ba.: customer Verdi (3101) pays invoice 26 by bank receipt (Ri.Ba.). The emission registration moved its two
+-- instalments to the customers' c/RB account (3102) against the bank's bills account (3103), and both are on the
+-- bank list 2026/1 (effdist). Causals: 260 invoice (no VAT), 261 emission of bills (tb_cauemef), 262 collection of
+-- a Ri.Ba. list (closes c/RB with the customer).
+insert into anagra (codditt, an_conto, an_descr1, an_tipo, an_partite, an_scaden, an_codpag) values
+  ('PROVA', 3101, 'Verdi Ri.Ba. S.r.l.', 'C', 'S', 'S', 202),
+  ('PROVA', 3102, 'Clienti c/RB', 'C', 'S', 'S', 202),
+  ('PROVA', 3103, 'Banca c/effetti SBF', 'S', 'N', 'N', 0);
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_segnoiva) values
+  ('PROVA', 260, 'Fattura Ri.Ba.', ' ', 'D'),
+  ('PROVA', 261, 'Emissione effetti Ri.Ba.', ' ', 'D'),
+  ('PROVA', 262, 'Incasso distinta Ri.Ba.', 'X', 'D');
+update tabpecg set tb_cauemef = 261 where codditt = 'PROVA' and tb_codpecg = 1;
+insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc, cs_tipoop) values
+  ('PROVA', 262, 1, 1, 'C', 0, 'D', 'Incasso distinta Ri.Ba.', 2),
+  ('PROVA', 262, 2, 2, ' ', 0, ' ', 'Abbuono', 0);
+insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
+                    pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_annpar, pn_numpar, pn_partite, pn_scadenz) values
+  ('PROVA', '2026-01-25', 261, 1, 2026, 260, 'Fattura Ri.Ba.', 'Fattura 26 del 25/01/2026', 3101, 3010, 'D', 1220, 0, 1220, '2026-01-25', 26, 2026, 26, 'S', 'S'),
+  ('PROVA', '2026-01-25', 261, 2, 2026, 260, 'Fattura Ri.Ba.', 'Fattura 26 del 25/01/2026', 3010, 3101, 'A', 0, 1220, -1220, '2026-01-25', 26, 0, 0, 'N', 'N'),
+  ('PROVA', '2026-02-05', 262, 1, 2026, 261, 'Emissione effetti Ri.Ba.', 'Distinta 1/2026', 3103, 3102, 'D', 1220, 0, 1220, '2026-01-25', 26, 0, 0, 'N', 'N'),
+  ('PROVA', '2026-02-05', 262, 2, 2026, 261, 'Emissione effetti Ri.Ba.', 'Distinta 1/2026', 3102, 3103, 'A', 0, 1220, -1220, '2026-01-25', 26, 2026, 26, 'S', 'S');
+insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_datsca, sc_causale,
+                    sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg,
+                    sc_controp, sc_fldis, sc_dtdist, sc_anndist, sc_numdist) values
+  ('PROVA', 3101, 2026, ' ', 26, 1, '2026-01-25', 261, '2026-02-28', 260, 'D', 610, 610, 1220, '2026-01-25', 26, 202, 1, 2, 3102, 'S', '2026-02-05', 2026, 1),
+  ('PROVA', 3101, 2026, ' ', 26, 2, '2026-01-25', 261, '2026-03-31', 260, 'D', 610, 610, 1220, '2026-01-25', 26, 202, 1, 2, 3102, 'S', '2026-02-05', 2026, 1),
+  ('PROVA', 3102, 2026, ' ', 26, 1, '2026-02-05', 262, '2026-02-28', 261, 'A', -610, 610, 1220, '2026-01-25', 26, 202, 1, 2, 3101, 'S', '2026-02-05', 2026, 1),
+  ('PROVA', 3102, 2026, ' ', 26, 2, '2026-02-05', 262, '2026-03-31', 261, 'A', -610, 610, 1220, '2026-01-25', 26, 202, 1, 2, 3101, 'S', '2026-02-05', 2026, 1);
+insert into effdist (codditt, ed_anndist, ed_numdist, ed_conto, ed_annpar, ed_alfpar, ed_numpar, ed_numrata, ed_importo) values
+  ('PROVA', 2026, 1, 3101, 2026, ' ', 26, 1, 610),
+  ('PROVA', 2026, 1, 3101, 2026, ' ', 26, 2, 610);
 
 -- == Withholding and professionals ==
 -- PROVA: a professional supplier who is a withholding payee (percipiente), his fee-note and payment causals.

@@ -222,6 +222,22 @@ create table scaden (
     primary key (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata)
 );
 
+-- Entries of the Ri.Ba. bank lists (distinte effetti), written by the program that issues the lists:
+-- list ed_anndist/ed_numdist holds instalment ed_numrata of the customer's partita ed_conto/ed_annpar/
+-- ed_alfpar/ed_numpar for ed_importo, the amount as it stood on the list.
+create table effdist (
+    codditt     varchar(12) not null,
+    ed_anndist  integer not null default 0,
+    ed_numdist  integer not null default 0,
+    ed_conto    integer not null default 0,
+    ed_annpar   integer not null default 0,
+    ed_alfpar   varchar(10) not null default ' ',
+    ed_numpar   integer not null default 0,
+    ed_numrata  integer not null default 0,
+    ed_importo  numeric(18,2) not null default 0,
+    primary key (codditt, ed_anndist, ed_numdist, ed_conto, ed_annpar, ed_alfpar, ed_numpar, ed_numrata)
+);
+
 -- Causal template rows (contropartite proposte dalla causale), one row per cs_riga of a causal.
 create table caucset (
     codditt      varchar(12) not null,
