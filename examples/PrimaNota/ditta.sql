@@ -70,6 +70,7 @@ insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
   ('PROVA', 'R', 'Beni destinati alla rivendita');
 insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_serfatt) values
   ('PROVA', 'V', 1, 2026, 'Registro vendite', 1, 'RC'),
+  ('PROVA', 'A', 1, 2025, 'Registro acquisti', 1, ' '),
   ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
   ('PROVA', 'V', 2, 2026, 'Registro vendite beni usati', 2, ' '),
   ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');

@@ -159,8 +159,8 @@ Public Class IvaTests
       NuovaFattura(h, 102, 12501, 122D)
       Dim strDesatti As String = ""
       Dim bBloccaNumpro, bBloccaNumregiva As Boolean
-      ' The only purchase register of the year is locked; a register without activity is cleared.
-      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      ' The only purchase register of a year is locked; a register without activity is cleared.
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2025, strDesatti, bBloccaNumpro, bBloccaNumregiva))
       Assert.True(bBloccaNumregiva)
       Assert.Equal("Commercio all'ingrosso", strDesatti)
       Assert.False(h.oPrin.edRegiva1_Validated(4, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
