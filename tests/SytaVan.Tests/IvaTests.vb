@@ -111,6 +111,12 @@ Public Class IvaTests
     Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2027"))
     Assert.Equal(0, dsDic.Tables("DICHINT").Rows.Count)
     Assert.False(h.oPrin.IsSoggettoconDichiarazioni(12001))
+    Dim lProgr As Integer = -1
+    Assert.False(h.oPrin.GetIntrac("20/01/2026", 77, lProgr))
+    fx.Esegui("INSERT INTO intrac (codditt, ic_progr, ic_datreg, ic_numreg) VALUES ('PROVA', 5, '2026-01-20', 77)")
+    Assert.True(h.oPrin.GetIntrac("20/01/2026", 77, lProgr))
+    Assert.Equal(5, lProgr)
+    fx.Esegui("DELETE FROM intrac WHERE ic_progr = 5")
     h.oPrin.bModDII = True
     Dim ds As DataSet = NuovaFattura(h, 101, 12002, 6000D)
     Assert.Equal(6000D, CDec(RigaIva(ds, 8)("mi_imponib")))
@@ -216,13 +222,7 @@ Public Class IvaTests
   <Fact>
   Public Sub IvaDifferitaFatturaEIncassoCollegato()
     Dim h As New Host(fx)
-    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
-    Assert.Equal(1, h.oPrin.nIvaDiff)
-    RigaIva(ds, 22)
-    AggiungiRiga(ds, 2200, 0, 1000D)
-    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
-    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
-    Dim lFattura As Integer = h.oPrin.lNumeroReg
+    Dim lFattura As Integer = FatturaIvaDifferita(h)
     ' The collection: the customer's line is linked to the invoice picked among its open ones.
     Dim h2 As New Host(fx)
     Dim dsInc As DataSet = Nothing
@@ -236,21 +236,17 @@ Public Class IvaTests
     AggiungiRiga(dsInc, 1010, 500D, 0)
     Assert.False(h2.oPrin.TestPreSalvaIvadiff())
     Assert.Contains("non ha saldato nessuna fattura", h2.lstEventi.Last.strMessage)
-    Dim dResiduo As Decimal = -1
-    h2.dicRisposte("VISSELIVA:") = Function(e)
-                                     Dim dtrS As DataRow = h2.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
-                                     dResiduo = CDec(dtrS("rx_residuo"))
-                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
-                                   End Function
+    Dim dResiduo(0) As Decimal
+    ScegliFattura(h2, lFattura, dResiduo)
     h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
-    Assert.Equal(1220D, dResiduo)
+    Assert.Equal(1220D, dResiduo(0))
     Assert.Equal(lFattura, CInt(dtr("pn_iednumregr")))
     Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
     Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
     ' What is left to collect shrinks; the invoice, reopened, has its VAT locked.
     h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
-    Assert.Equal(720D, dResiduo)
-    ds = Nothing
+    Assert.Equal(720D, dResiduo(0))
+    Dim ds As DataSet = Nothing
     Assert.True(h.oPrin.Apri("20/01/2026", lFattura, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.True(h.oPrin.bBloccaIva)
   End Sub
@@ -304,5 +300,57 @@ Public Class IvaTests
     Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
     Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
     Assert.True(h.oPrin.CastellettoIvaCambiato())
+  End Sub
+
+  ''' <summary>A deferred-VAT invoice (causal 104) to customer 12001 of 1000 + 22% VAT, saved; its number.</summary>
+  Private Shared Function FatturaIvaDifferita(ByVal h As Host) As Integer
+    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
+    Assert.Equal(1, h.oPrin.nIvaDiff)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Return h.oPrin.lNumeroReg
+  End Function
+
+  ''' <summary>Answers the VISSELIVA: request with invoice lFattura of the SALDI table, keeping its rest in dResiduo.</summary>
+  Private Shared Sub ScegliFattura(ByVal h As Host, ByVal lFattura As Integer, ByVal dResiduo As Decimal())
+    h.dicRisposte("VISSELIVA:") = Function(e)
+                                     Dim dtrS As DataRow = h.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
+                                     dResiduo(0) = CDec(dtrS("rx_residuo"))
+                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
+                                   End Function
+  End Sub
+
+  <Fact>
+  Public Sub NotaDiCreditoIvaDifferitaSoloConICodiciDellaFattura()
+    Dim h As New Host(fx)
+    Dim lFattura As Integer = FatturaIvaDifferita(h)
+    Dim h2 As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h2, 108, 12001, 122D)
+    Assert.Equal(2, h2.oPrin.nIvaDiff)
+    Dim dtr As DataRow = RigaIva(ds, 10, 100D)
+    AggiungiRiga(ds, 2200, 100D, 0)
+    Dim dResiduo(0) As Decimal
+    ScegliFattura(h2, lFattura, dResiduo)
+    ' The invoice has only code 22: the link is refused and cleared.
+    h2.oPrin.IncassoIvaDiff(12001, "", 0, 122D, "A", True, Nothing)
+    Assert.Contains("codici IVA diversi da quelli utilizzati nella fattura", h2.lstEventi.Last.strMessage)
+    Assert.Equal(0, h2.oPrin.lIvadifNumregr)
+    Assert.False(h2.oPrin.TestPreSalvaIvadiff())
+    dtr("mi_codiva") = 22
+    dtr("mi_imponib") = 100D
+    h2.oPrin.IncassoIvaDiff(12001, "", 0, 122D, "A", True, Nothing)
+    Assert.Equal(lFattura, h2.oPrin.lIvadifNumregr)
+    Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
+    Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
+    ' Reopened, the credit note takes the invoice's codes again and refuses any other.
+    Dim lNumreg As Integer = h2.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h2.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h2.Messaggi())
+    Assert.Equal(22, h2.oPrin.nCodIvaOk(0))
+    ds.Tables("MOVIVA").Rows(0)("mi_codiva") = 10
+    Assert.Contains("non è presente nella fattura richiamata", h2.Messaggi())
+    Assert.Equal(0, CInt(ds.Tables("MOVIVA").Rows(0)("mi_codiva")))
   End Sub
 End Class

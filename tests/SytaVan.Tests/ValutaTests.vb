@@ -82,6 +82,9 @@ Public Class ValutaTests
       Assert.Equal(1300.72D, CDec(dtrIva("mi_imponib")))
       Assert.Equal(220.12D, CDec(dtrIva("mi_impval")))
       Assert.Equal(286.16D, CDec(dtrIva("mi_importo")))
+      ' A foreign VAT amount typed by the user is converted too.
+      dtrIva("mi_impval") = 200D
+      Assert.Equal(260D, CDec(dtrIva("mi_importo")))
     Finally
       fx.Esegui("DELETE FROM cambi WHERE cb_datcamb = '2026-01-20'")
     End Try
