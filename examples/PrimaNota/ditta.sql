@@ -102,14 +102,17 @@ insert into anagra (codditt, an_conto, an_descr1, an_tipo) values
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbndoc, tb_tdociva) values
   ('PROVA', 104, 'Fattura di vendita IVA differita', 'O', 'V', 1, 2130, 'A', 'S', '1'),
   ('PROVA', 105, 'Incasso fattura IVA differita', 'Q', ' ', 0, 0, 'D', 'N', ' '),
-  ('PROVA', 108, 'Nota di credito IVA differita', 'Q', 'V', 1, 2130, 'D', 'S', '2');
+  ('PROVA', 108, 'Nota di credito IVA differita', 'Q', 'V', 1, 2130, 'D', 'S', '2'),
+  ('PROVA', 109, 'Fattura di vendita IVA per cassa', 'C', 'V', 1, 2100, 'A', 'S', '1');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 104, 1, 1, 'C', 0, 'D', 'Cliente'),
   ('PROVA', 104, 2, 2, 'S', 2200, 'A', 'Ricavi'),
   ('PROVA', 105, 1, 1, 'C', 0, 'A', 'Cliente'),
   ('PROVA', 105, 2, 2, 'S', 1010, 'D', 'Banca'),
   ('PROVA', 108, 1, 1, 'C', 0, 'A', 'Cliente'),
-  ('PROVA', 108, 2, 2, 'S', 2200, 'D', 'Storno ricavi');
+  ('PROVA', 108, 2, 2, 'S', 2200, 'D', 'Storno ricavi'),
+  ('PROVA', 109, 1, 1, 'C', 0, 'D', 'Cliente'),
+  ('PROVA', 109, 2, 2, 'S', 2200, 'A', 'Ricavi');
 
 -- == Currency ==
 insert into tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) values

@@ -353,4 +353,27 @@ Public Class IvaTests
     Assert.Contains("non è presente nella fattura richiamata", h2.Messaggi())
     Assert.Equal(0, CInt(ds.Tables("MOVIVA").Rows(0)("mi_codiva")))
   End Sub
+
+  <Fact>
+  Public Sub IvaPerCassaGiaIncassataChiedePrimaDiCancellare()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 109, 12001, 1220D)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    h.strRisposta = "NO"
+    Assert.True(h.oPrin.TestPreCancella(), h.Messaggi())
+    ' A collection line of another registration that refers to the invoice.
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_avere, pn_ieddatregr, pn_iednumregr, pn_iedrigaregr) " &
+              "VALUES ('PROVA', '2026-02-10', 901, 1, 12001, 500, '2026-01-20', " & lNumreg & ", 1)")
+    Try
+      Assert.False(h.oPrin.TestPreCancella())
+      Assert.Contains("Iva di cassa: Attenzione, la registrazione risulta essere già incassata", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 901")
+    End Try
+  End Sub
 End Class
