@@ -21,7 +21,7 @@ Public Class ScadenzeTests
   ''' Runs the selection of open items from a payment file as the screen does: SelezScadFase1 asks
   ''' the file through strEvento, the host answers with the path of a file holding the lines given.
   ''' </summary>
-  Private Shared Function DaFile(ByVal h As Host, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
+  Private Shared Function DaFile(ByVal h As Host, ByVal dtrCurr As DataRow, ByVal strEvento As String, ByVal bPt As Boolean, ByVal bMav As Boolean, _
                                  ByVal bPvr As Boolean, ByVal ParamArray aRighe() As String) As DataSet
     Dim strFile As String = Path.GetTempFileName()
     File.WriteAllLines(strFile, aRighe)
@@ -29,9 +29,9 @@ Public Class ScadenzeTests
     Dim dsTmp As New DataSet
     Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
     Dim strTipoCF As String = "", strErr As String = ""
-    h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
+    If dtrCurr Is Nothing Then h.oPrin.strDatreg = "28/02/2026" : h.oPrin.lNumeroReg = 77
     Try
-      Assert.True(h.oPrin.SelezScadFase1(Nothing, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, bPt, bMav, bPvr, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, False, False), _
                   strErr & h.Messaggi())
     Finally
       File.Delete(strFile)
@@ -42,18 +42,23 @@ Public Class ScadenzeTests
   <Fact>
   Public Sub FilePvrSaldaLaRataTrovataESegnalaQuellaSenzaScadenza()
     Dim h As New Host(fx)
+    Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+    Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
     ' Layout 1: account 13001, year 26, series 00, partita 1, instalment 1, EUR 610.00; the second
     ' record names instalment 9, which does not exist.
     Dim strRec As String = "01" & New String("0"c, 3) & "1" & New String("0"c, 17) & "000013001" & "26" & "00" & "00001" & "{0}" & "0" & "EUR" & "000000061000"
-    Dim ds As DataSet = DaFile(h, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
-    Dim dtt As DataTable = ds.Tables("SCADEN")
+    Dim dsTmp As DataSet = DaFile(h, dtrCurr, "VISSELPVR:", False, False, True, String.Format(strRec, "01"), String.Format(strRec, "09"))
+    Dim dtt As DataTable = dsTmp.Tables("SCADEN")
     Assert.Equal(1, dtt.Rows.Count)
-    Assert.Equal(1, CInt(dtt.Rows(0)("sc_numrata")))
-    Assert.Equal(610D, CDec(dtt.Rows(0)("sc_importo")))
+    Assert.Equal({1D, 610D}, {CDec(dtt.Rows(0)("sc_numrata")), CDec(dtt.Rows(0)("sc_importo"))})
     Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
-    Assert.Equal(77, CInt(dtt.Rows(0)("sc_rgsaldato")))
-    Assert.Equal(0, CInt(dtt.Rows(0)("xx_ritenut")))
+    Assert.Equal(h.oPrin.lNumeroReg, CInt(dtt.Rows(0)("sc_rgsaldato")))
     Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+    ' The file's collection becomes the customer's credit and the bank's debit.
+    Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, 0, 0, -1, dsTmp, "", "", 3001, 0, False, False, 0, 0D), h.Messaggi())
+    Assert.Equal({13001D, 610D}, {CDec(dtrCurr("pn_conto")), CDec(dtrCurr("pn_avere"))})
+    Assert.Equal(610D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3001")(0)("pn_dare")))
   End Sub
 
   <Fact>
@@ -72,13 +77,13 @@ Public Class ScadenzeTests
       ' 2026 (202600001 with the year prefix), customer code 000123; the second line has another
       ' amount and is discarded.
       Dim strPt As String = New String(" "c, 15) & "000012345678" & "260227" & "896" & "{0}" & New String(" "c, 15) & "000001" & "2026" & "000123"
-      Dim ds As DataSet = DaFile(h, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
+      Dim ds As DataSet = DaFile(h, Nothing, "VISSELPT_:", True, False, False, String.Format(strPt, "0000025000"), String.Format(strPt, "0000099900"))
       Assert.Equal(1, ds.Tables("SCADEN").Rows.Count)
       Assert.Equal(202600001, CInt(ds.Tables("SCADEN").Rows(0)("sc_numpar")))
       ' M.AV.: header, a 14 record of 610.00, its 59 record with account, partita and instalment 2.
       Dim str14 As String = " 14" & New String(" "c, 25) & "07000" & "0000000061000"
       Dim str59 As String = " 59" & New String(" "c, 62) & "000013001" & "2026" & " " & "000001" & "02"
-      ds = DaFile(h, "VISSELMAV:", False, True, False, " IM", str14, str59)
+      ds = DaFile(h, Nothing, "VISSELMAV:", False, True, False, " IM", str14, str59)
       Assert.Equal(2, CInt(ds.Tables("SCADEN").Rows(0)("sc_numrata")))
       Assert.Equal("S", CStr(ds.Tables("SCADEN").Rows(0)("sc_flsaldato")))
     Finally
@@ -274,7 +279,7 @@ Public Class ScadenzeTests
   End Sub
 
   <Fact>
-  Public Sub SelezioneRifiutaUnaCausaleNonDiSaldoEUnAbbuonoVaSulSuoConto()
+  Public Sub SelezioneRifiutaCausaleNonDiSaldoEScadenzeIvaDifferitaEUnAbbuonoVaSulSuoConto()
     Dim h As New Host(fx)
     Dim dsTmp As New DataSet
     Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
@@ -283,6 +288,20 @@ Public Class ScadenzeTests
     Assert.True(h.oPrin.edCausale_Validated(201, ""), h.Messaggi())
     Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
     Assert.Contains("deve essere del tipo 'Saldo scadenze'", strErr)
+    ' The instalments of a deferred-VAT invoice are taken out of the zoom of an ordinary collection.
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_iednumregr) VALUES ('PROVA', '2026-01-27', 295, 1, 13001, 295);" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_importo) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 97, 1, '2026-01-27', 295, 100)")
+    Try
+      ds = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_numpar = 97"
+      Assert.False(h.oPrin.SelezScadFase1(AggiungiRiga(ds, 0, 0, 0), False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr))
+      Assert.Contains("IVA ad esegibilità differita", h.lstEventi.Last(Function(e) e.strTipo = "MSG_INFO").strMessage)
+      Assert.Contains("Nessuna scadenza trovata", strErr)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 295; DELETE FROM scaden WHERE sc_numreg = 295")
+    End Try
     ' Instalment 1 collected for 600: the zoom books the other 10 as a write-off.
     ds = Apri(h, "28/02/2026", 0)
     Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
@@ -380,6 +399,40 @@ Public Class ScadenzeTests
       Assert.Equal({300D, 300D}, {CDec(dtrAcc("pn_avere")), CDec(dtrAcc("xx_importoda"))})
     Finally
       fx.Esegui("DELETE FROM scaden WHERE sc_numreg = 293")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub PagamentoDiUnaNotulaConRitenutaRilevaLaRitenuta()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_avere, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-01-26', 294, 1, 14001, 'A', 800, -800, 2026, 96, 'S');" & _
+              "INSERT INTO ritenut (codditt, rt_progr, rt_datreg, rt_numreg, rt_rigareg, rt_conto, rt_annpar, rt_alfpar, rt_numpar, rt_codtpco, rt_7annoc, " & _
+              "rt_7cdtri, rt_7totfat, rt_totdoc, rt_compens, rt_ritenut, rt_percomp, rt_perrite) VALUES ('PROVA', 294, '2026-01-26', 294, 1, 1, 2026, ' ', 96, " & _
+              "1, 2026, '1040', 1000, 800, 1000, 200, 100, 20);" & _
+              "INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 14001, 2026, ' ', 96, 1, '2026-01-26', 294, 'A', -800, 800)")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+      Assert.True(h.oPrin.edCausale_Validated(203, ""), h.Messaggi())
+      Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+      h.dicRisposte("VISSELSCA:") = Function(e) "sc_conto = 14001§sc_numpar = 96"
+      Dim dsTmp As New DataSet
+      Dim lAbbAtt, lAbbPas, nRigaAbbuono As Integer
+      Dim strTipoCF As String = "", strErr As String = ""
+      Assert.True(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr), strErr)
+      Assert.Equal(1, CInt(dsTmp.Tables("SCADEN").Rows(0)("xx_ritenut")))
+      With dsTmp.Tables("SCADEN").Rows(0)
+        .Item("sc_flsaldato") = "S" : .Item("sc_dtsaldato") = CDate("28/02/2026") : .Item("sc_rgsaldato") = h.oPrin.lNumeroReg
+      End With
+      Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 4002, False, False, 0, 0D), strErr & h.Messaggi())
+      ' The payment line becomes a withholding payment of the note, for its 200 of withholding.
+      Assert.Equal(2, CInt(dtrCurr("pn_tipmovr")))
+      Dim dtrPag As DataRow = ds.Tables("PAGCOMP").Rows(0)
+      Assert.Equal({294D, 800D, 1D}, {CDec(dtrPag("rtp_progr")), CDec(dtrPag("rtp_imppag")), CDec(dtrPag("rtp_numrata"))})
+      Assert.Equal(200D, h.oPrin.dTotRitenuta770)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 294; DELETE FROM ritenut WHERE rt_progr = 294; DELETE FROM scaden WHERE sc_numreg = 294")
     End Try
   End Sub
 
