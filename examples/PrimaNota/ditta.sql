@@ -67,6 +67,8 @@ insert into tabciva (codditt, tb_codciva, tb_desciva, tb_aliq, tb_inded, tb_tipi
 insert into tabatti (codditt, tb_codatti, tb_desatti, tb_beniusat) values
   ('PROVA', 1, 'Commercio all''ingrosso', 'N'),
   ('PROVA', 2, 'Commercio di beni usati', 'S');
+insert into tabatti (codditt, tb_codatti, tb_desatti, tb_prorata, tb_aliqesen, tb_atmentri) values
+  ('PROVA', 3, 'Autotrasporto con pro-rata', 'P', 20, 'T');
 insert into tabtacq (codditt, tb_codtacq, tb_destacq) values
   ('PROVA', 'N', 'Acquisti normali'),
   ('PROVA', 'R', 'Beni destinati alla rivendita');
@@ -76,6 +78,8 @@ insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucoda
   ('PROVA', 'A', 1, 2026, 'Registro acquisti', 1, ' '),
   ('PROVA', 'V', 2, 2026, 'Registro vendite beni usati', 2, ' '),
   ('PROVA', 'V', 9, 2026, 'Registro vendite senza attività', 0, ' ');
+insert into tabduri (codditt, tb_tiporeg, tb_nreg, tb_anno, tb_desregi, tb_ucodatti, tb_regautotr) values
+  ('PROVA', 'A', 3, 2026, 'Registro acquisti autotrasporto', 3, 'S');
 insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva,
                      tb_tipreg2, tb_numregi2, tb_contiva2, tb_segnoiva2, tb_obbndoc, tb_tdociva) values
   ('PROVA', 101, 'Fattura di vendita', 'V', 1, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
@@ -106,6 +110,8 @@ insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_n
   ('PROVA', 105, 'Incasso fattura IVA differita', 'Q', ' ', 0, 0, 'D', 'N', ' '),
   ('PROVA', 108, 'Nota di credito IVA differita', 'Q', 'V', 1, 2130, 'D', 'S', '2'),
   ('PROVA', 109, 'Fattura di vendita IVA per cassa', 'C', 'V', 1, 2100, 'A', 'S', '1');
+insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva, tb_obbndoc, tb_gestdtciva) values
+  ('PROVA', 110, 'Fattura di acquisto autotrasporto', 'A', 3, 2110, 'D', 'S', 'R');
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 104, 1, 1, 'C', 0, 'D', 'Cliente'),
   ('PROVA', 104, 2, 2, 'S', 2200, 'A', 'Ricavi'),
@@ -114,7 +120,9 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 108, 1, 1, 'C', 0, 'A', 'Cliente'),
   ('PROVA', 108, 2, 2, 'S', 2200, 'D', 'Storno ricavi'),
   ('PROVA', 109, 1, 1, 'C', 0, 'D', 'Cliente'),
-  ('PROVA', 109, 2, 2, 'S', 2200, 'A', 'Ricavi');
+  ('PROVA', 109, 2, 2, 'S', 2200, 'A', 'Ricavi'),
+  ('PROVA', 110, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 110, 2, 2, 'S', 2210, 'D', 'Acquisti');
 
 -- == Currency ==
 insert into tabvalu (tb_codvalu, tb_desvalu, tb_ndec, tb_divmol) values

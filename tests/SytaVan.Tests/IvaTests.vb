@@ -376,4 +376,15 @@ Public Class IvaTests
       fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 901")
     End Try
   End Sub
+
+  <Fact>
+  Public Sub AutotrasportoConProRataIndetraibileEDataDiCompetenza()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 110, 12501, 1220D)
+    ' The register's activity has 20% pro-rata: of the 60% left deductible a fifth is not.
+    Assert.Equal(52D, CDec(RigaIva(ds, 40, 1000D)("mi_indetr")))
+    Assert.Equal(20D, CDec(RigaIva(ds, 22, 0D)("mi_indetr")))
+    ' Quarterly settlement: the VAT accrues at the end of the next quarter.
+    Assert.Equal("30/06/2026", h.oPrin.CalcolaDtcomiva())
+  End Sub
 End Class
