@@ -35,7 +35,7 @@ Partial Public Class CLECGPRIN
 
       If nRegiva = 0 And strTregiva2.Trim <> "" And bNew Then
 			  ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127982285750781250, _
-			  "Attenzione: numero reg. IVA 1 obbligatorio")))
+			  "Attenzione: numero reg. IVA 2 obbligatorio")))
 			  Return False
 		  End If
 

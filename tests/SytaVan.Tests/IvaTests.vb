@@ -195,6 +195,8 @@ Public Class IvaTests
     Dim h As New Host(fx)
     Dim ds As DataSet = NuovaFattura(h, 103, 12501, 1000D)
     Dim strDesatti As String = ""
+    Assert.False(h.oPrin.edRegiva2_Validated(0, 2026, strDesatti, False, False))
+    Assert.Contains("numero reg. IVA 2 obbligatorio", h.lstEventi.Last.strMessage)
     h.lstEventi.Clear()
     Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
     Assert.Equal("RC", h.oPrin.strAlfpro2)
