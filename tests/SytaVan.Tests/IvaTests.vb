@@ -100,6 +100,10 @@ Public Class IvaTests
     End With
     Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
     Assert.Equal(1, h.oPrin.nNumpro1)
+    ' Reopened as saved, the VAT grid is unchanged until a cell is.
+    Assert.False(h.oPrin.CastellettoIvaCambiato())
+    ds.Tables("MOVIVA").Rows(0)("mi_imponib") = 900D
+    Assert.True(h.oPrin.CastellettoIvaCambiato())
   End Sub
 
   <Fact>
