@@ -85,6 +85,12 @@ Public Class IvaTests
     Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
     RigaIva(ds, 22)
     AggiungiRiga(ds, 2200, 0, 1000D)
+    ' A protocol number that is not the register's next one is given back with its event.
+    Dim nProt As Integer = h.oPrin.nNumpro1
+    Assert.True(h.oPrin.edNumpro1_Validated(nProt + 5, 0))
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains(h.lstEventi, Function(e) e.strTipo = "NUMPRO1_N:" & nProt)
+    Assert.Equal(nProt, h.oPrin.nNumpro1)
     Assert.False(h.oPrin.TestPresalva("N"))
     Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
     Assert.True(h.oPrin.Salva("N"), h.Messaggi())
@@ -96,10 +102,10 @@ Public Class IvaTests
       Assert.Equal(1000D, CDec(.Item("mi_imponib")))
       Assert.Equal(220D, CDec(.Item("mi_importo")))
       Assert.Equal(12001, CInt(.Item("mi_contocf")))
-      Assert.Equal(1, CInt(.Item("mi_numpro")))
+      Assert.Equal(nProt, CInt(.Item("mi_numpro")))
     End With
     Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
-    Assert.Equal(1, h.oPrin.nNumpro1)
+    Assert.Equal(nProt, h.oPrin.nNumpro1)
     ' Reopened as saved, the VAT grid is unchanged until a cell is.
     Assert.False(h.oPrin.CastellettoIvaCambiato())
     ds.Tables("MOVIVA").Rows(0)("mi_imponib") = 900D
