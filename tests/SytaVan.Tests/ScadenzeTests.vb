@@ -55,6 +55,13 @@ Public Class ScadenzeTests
     Assert.Equal("S", CStr(dtt.Rows(0)("sc_flsaldato")))
     Assert.Equal(h.oPrin.lNumeroReg, CInt(dtt.Rows(0)("sc_rgsaldato")))
     Assert.Contains("Nessuna scadenza aperta", h.Messaggi())
+    ' A file whose every record is discarded selects nothing.
+    Dim strFile As String = Path.GetTempFileName()
+    File.WriteAllLines(strFile, {String.Format(strRec, "09")})
+    h.dicRisposte("VISSELPVR:") = Function(e) strFile
+    Dim dsVuoto As New DataSet
+    Assert.False(h.oPrin.SelezScadFase1(dtrCurr, False, False, False, True, 0, 0, 0, dsVuoto, "", ""))
+    File.Delete(strFile)
     ' The file's collection becomes the customer's credit and the bank's debit.
     Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, 0, 0, -1, dsTmp, "", "", 3001, 0, False, False, 0, 0D), h.Messaggi())
     Assert.Equal({13001D, 610D}, {CDec(dtrCurr("pn_conto")), CDec(dtrCurr("pn_avere"))})
@@ -433,6 +440,25 @@ Public Class ScadenzeTests
       Assert.Equal(200D, h.oPrin.dTotRitenuta770)
     Finally
       fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 294; DELETE FROM ritenut WHERE rt_progr = 294; DELETE FROM scaden WHERE sc_numreg = 294")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub FatturaConRataSaldataDaAltraRegistrazioneChiedePrimaDiRiaprirla()
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_darave, pn_avere, pn_importo, pn_annpar, pn_numpar, pn_scadenz) " & _
+              "VALUES ('PROVA', '2026-02-27', 296, 1, 13001, 'A', 610, -610, 2026, 1, 'S');" & _
+              "UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = '2026-02-27', sc_rgsaldato = 296 WHERE sc_numpar = 1 AND sc_numrata = 1")
+    Try
+      Dim h As New Host(fx)
+      Dim ds As DataSet = Apri(h, "20/01/2026", 201)
+      Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
+      ' The host drops the settled instalment: the user is asked before it is reopened.
+      ds.Tables("SCADEN").Select("sc_numrata = 1")(0).Delete()
+      h.dicRisposte("MSG_CANCOK") = Function(e) "CANCEL"
+      Assert.False(h.oPrin.TestPresalva("M"))
+      Assert.Contains("erano presenti delle scadenze saldate", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 296; UPDATE scaden SET sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0 WHERE sc_rgsaldato = 296")
     End Try
   End Sub
 
