@@ -207,6 +207,7 @@ Partial Public Class CLECGPRIN
       If bInApri = False Then
         bPrinHasChanges = True
       End If
+      Return True
     Catch ex As Exception
       If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
       ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))

@@ -210,6 +210,7 @@ Public Class IvaTests
     h.lstEventi.Clear()
     Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
     Assert.Equal("RC", h.oPrin.strAlfpro2)
+    Assert.True(h.oPrin.edAlfpro2_Validated("RC"))
     Assert.Contains(h.lstEventi, Function(e) e.strTipo = "ALFPROT_2:RC")
     Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
     Assert.Equal(220D, CDec(RigaIva(ds, 41, 1000D)("mi_importo")))
