@@ -318,8 +318,8 @@ Partial Public Class CLECGPRIN
 
       nAnno = NTSCDate(strDatreg).Year
 
-      ' The guard tests nNumpro1 and bNew, the same condition as for the first register.
-      If nNumpro1 <> 0 And bNew Then
+      ' These checks run only for new entries with a non-zero protocol on this register.
+      If nNumpro2 <> 0 And bNew Then
         If oCldPrin.ProtocolloUsatoNellAnno(strDittaCorrente, strTregiva2, nRegiva2, _
         nAnno, nNumpro2, strAlfpro2, dDatReg, lNumRegUsato) Then
           If (lModuliAbilitatiDitt And 33554432) = 0 Then

@@ -86,7 +86,8 @@ insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipreg, tb_numregi, tb_
   ('PROVA', 102, 'Fattura di acquisto', 'A', 1, 2110, 'D', ' ', 0, 0, 'A', 'S', '1'),
   ('PROVA', 103, 'Fattura di acquisto reverse charge', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
   ('PROVA', 106, 'Fattura di acquisto estero', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'S', '1'),
-  ('PROVA', 107, 'Fattura di vendita beni usati', 'V', 2, 2100, 'A', ' ', 0, 0, 'A', 'S', '1');
+  ('PROVA', 107, 'Fattura di vendita beni usati', 'V', 2, 2100, 'A', ' ', 0, 0, 'A', 'S', '1'),
+  ('PROVA', 111, 'Autofattura reverse charge senza protocollo obbligatorio', 'A', 1, 2110, 'D', 'V', 1, 2120, 'A', 'N', '1');
 update tabcauc set tb_tipmov = 'E' where codditt = 'PROVA' and tb_codcauc = 106;
 insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave, cs_descauc) values
   ('PROVA', 101, 1, 1, 'C', 0, 'D', 'Cliente'),
@@ -98,7 +99,9 @@ insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_d
   ('PROVA', 106, 1, 1, 'F', 0, 'A', 'Fornitore'),
   ('PROVA', 106, 2, 2, 'S', 2210, 'D', 'Acquisti'),
   ('PROVA', 107, 1, 1, 'C', 0, 'D', 'Cliente'),
-  ('PROVA', 107, 2, 2, 'S', 2200, 'A', 'Ricavi');
+  ('PROVA', 107, 2, 2, 'S', 2200, 'A', 'Ricavi'),
+  ('PROVA', 111, 1, 1, 'F', 0, 'A', 'Fornitore'),
+  ('PROVA', 111, 2, 2, 'S', 2210, 'D', 'Acquisti');
 insert into dichint (codditt, di_tipo, di_anno, di_numero, di_conto, di_datini, di_datfin, di_impmaxplaf) values
   ('PROVA', 'C', 2026, 1, 12002, '2026-01-01', '2026-12-31', 5000);
 

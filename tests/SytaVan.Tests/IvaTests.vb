@@ -400,4 +400,22 @@ Public Class IvaTests
     ' Quarterly settlement: the VAT accrues at the end of the next quarter.
     Assert.Equal("30/06/2026", h.oPrin.CalcolaDtcomiva())
   End Sub
+
+  <Fact>
+  Public Sub ProtocolloDelSecondoRegistroGiaUsatoSegnalato()
+    Dim h As New Host(fx)
+    fx.Esegui("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_alfpro, mi_numpro) " &
+              "VALUES ('PROVA', '2026-01-10', 902, 1, 'V', 1, 'RC', 40)")
+    Try
+      ' Protocols not mandatory for the causal: register 1 has none, register 2 gets one.
+      NuovaFattura(h, 111, 12501, 1000D)
+      Assert.Equal(0, h.oPrin.nNumpro1)
+      Dim strDesatti As String = ""
+      Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+      Assert.True(h.oPrin.edNumpro2_Validated(40, 0))
+      Assert.Contains("40/RC| (registro tipo |'V'|) è già stato utilizzato".Replace("|", ""), h.Messaggi())
+    Finally
+      fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 902")
+    End Try
+  End Sub
 End Class
