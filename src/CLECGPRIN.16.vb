@@ -75,7 +75,7 @@ Partial Public Class CLECGPRIN
           If nCodatti <> 0 Then
             If nCodatti <> NTSCInt(.Item("tb_ucodatti")) And nRegiva2 <> 0 Then
               Dim evnt As New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127982285774218750, _
-                "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è associato ad una attività diversa da quello del registro IVA 2: proseguo?"))
+                "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è associato ad una attività diversa da quello del registro IVA 1: proseguo?"))
               ThrowRemoteEvent(evnt)
               ' If the user answers NO, the second-register fields are cleared and the activity
               ' data is left as it was.

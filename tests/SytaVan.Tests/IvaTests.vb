@@ -414,6 +414,10 @@ Public Class IvaTests
       Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
       Assert.True(h.oPrin.edNumpro2_Validated(40, 0))
       Assert.Contains("40/RC| (registro tipo |'V'|) è già stato utilizzato".Replace("|", ""), h.Messaggi())
+      ' A second register of another activity than the first's is questioned.
+      h.strRisposta = "NO"
+      Assert.True(h.oPrin.edRegiva2_Validated(2, 2026, strDesatti, False, False))
+      Assert.Contains("attività diversa da quello del registro IVA 1", String.Join("|", h.lstEventi.Select(Function(e) e.strMessage)))
     Finally
       fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 902")
     End Try
