@@ -11,7 +11,7 @@ Partial Public Class CLDCGPRIN
   ''' </summary>
   Protected strDittaIva As String = ""
 
-  ''' <summary>The rate (tb_aliq) of VAT code nCodiva of the current company; 0 when the code does not exist.</summary>
+  ''' <summary>The rate (tb_aliq) of VAT code nCodiva of the company of strDittaIva (while no VAT call has named one yet, of the first company having the code); 0 when the code does not exist.</summary>
   Protected Function AliquotaIva(ByVal nCodiva As Integer) As Decimal
     Return NTSCDec(GetValue("SELECT tb_aliq FROM tabciva WHERE tb_codciva = @p0 AND (codditt = @p1 OR @p1 = '') " & _
                             "ORDER BY codditt LIMIT 1", nCodiva, strDittaIva))
