@@ -35,7 +35,7 @@ Partial Public Class CLECGPRIN
 
       If nRegiva = 0 And strTregiva2.Trim <> "" And bNew Then
 			  ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127982285750781250, _
-			  "Attenzione: numero reg. IVA 1 obbligatorio")))
+			  "Attenzione: numero reg. IVA 2 obbligatorio")))
 			  Return False
 		  End If
 
@@ -75,7 +75,7 @@ Partial Public Class CLECGPRIN
           If nCodatti <> 0 Then
             If nCodatti <> NTSCInt(.Item("tb_ucodatti")) And nRegiva2 <> 0 Then
               Dim evnt As New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127982285774218750, _
-                "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è associato ad una attività diversa da quello del registro IVA 2: proseguo?"))
+                "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è associato ad una attività diversa da quello del registro IVA 1: proseguo?"))
               ThrowRemoteEvent(evnt)
               ' If the user answers NO, the second-register fields are cleared and the activity
               ' data is left as it was.
@@ -207,6 +207,7 @@ Partial Public Class CLECGPRIN
       If bInApri = False Then
         bPrinHasChanges = True
       End If
+      Return True
     Catch ex As Exception
       If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
       ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
@@ -317,8 +318,8 @@ Partial Public Class CLECGPRIN
 
       nAnno = NTSCDate(strDatreg).Year
 
-      ' The guard tests nNumpro1 and bNew, the same condition as for the first register.
-      If nNumpro1 <> 0 And bNew Then
+      ' These checks run only for new entries with a non-zero protocol on this register.
+      If nNumpro2 <> 0 And bNew Then
         If oCldPrin.ProtocolloUsatoNellAnno(strDittaCorrente, strTregiva2, nRegiva2, _
         nAnno, nNumpro2, strAlfpro2, dDatReg, lNumRegUsato) Then
           If (lModuliAbilitatiDitt And 33554432) = 0 Then

@@ -85,6 +85,12 @@ Public Class IvaTests
     Dim ds As DataSet = NuovaFattura(h, 101, 12001, 1220D)
     RigaIva(ds, 22)
     AggiungiRiga(ds, 2200, 0, 1000D)
+    ' A protocol number that is not the register's next one is given back with its event.
+    Dim nProt As Integer = h.oPrin.nNumpro1
+    Assert.True(h.oPrin.edNumpro1_Validated(nProt + 5, 0))
+    Assert.False(h.oPrin.TestPresalva("N"))
+    Assert.Contains(h.lstEventi, Function(e) e.strTipo = "NUMPRO1_N:" & nProt)
+    Assert.Equal(nProt, h.oPrin.nNumpro1)
     Assert.False(h.oPrin.TestPresalva("N"))
     Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
     Assert.True(h.oPrin.Salva("N"), h.Messaggi())
@@ -96,10 +102,14 @@ Public Class IvaTests
       Assert.Equal(1000D, CDec(.Item("mi_imponib")))
       Assert.Equal(220D, CDec(.Item("mi_importo")))
       Assert.Equal(12001, CInt(.Item("mi_contocf")))
-      Assert.Equal(1, CInt(.Item("mi_numpro")))
+      Assert.Equal(nProt, CInt(.Item("mi_numpro")))
     End With
     Assert.Equal(1220D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
-    Assert.Equal(1, h.oPrin.nNumpro1)
+    Assert.Equal(nProt, h.oPrin.nNumpro1)
+    ' Reopened as saved, the VAT grid is unchanged until a cell is.
+    Assert.False(h.oPrin.CastellettoIvaCambiato())
+    ds.Tables("MOVIVA").Rows(0)("mi_imponib") = 900D
+    Assert.True(h.oPrin.CastellettoIvaCambiato())
   End Sub
 
   <Fact>
@@ -111,6 +121,12 @@ Public Class IvaTests
     Assert.True(h.oPrin.GetDichint(dsDic, 12002, "20/01/2027"))
     Assert.Equal(0, dsDic.Tables("DICHINT").Rows.Count)
     Assert.False(h.oPrin.IsSoggettoconDichiarazioni(12001))
+    Dim lProgr As Integer = -1
+    Assert.False(h.oPrin.GetIntrac("20/01/2026", 77, lProgr))
+    fx.Esegui("INSERT INTO intrac (codditt, ic_progr, ic_datreg, ic_numreg) VALUES ('PROVA', 5, '2026-01-20', 77)")
+    Assert.True(h.oPrin.GetIntrac("20/01/2026", 77, lProgr))
+    Assert.Equal(5, lProgr)
+    fx.Esegui("DELETE FROM intrac WHERE ic_progr = 5")
     h.oPrin.bModDII = True
     Dim ds As DataSet = NuovaFattura(h, 101, 12002, 6000D)
     Assert.Equal(6000D, CDec(RigaIva(ds, 8)("mi_imponib")))
@@ -159,8 +175,8 @@ Public Class IvaTests
       NuovaFattura(h, 102, 12501, 122D)
       Dim strDesatti As String = ""
       Dim bBloccaNumpro, bBloccaNumregiva As Boolean
-      ' The only purchase register of the year is locked; a register without activity is cleared.
-      Assert.True(h.oPrin.edRegiva1_Validated(1, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
+      ' The only purchase register of a year is locked; a register without activity is cleared.
+      Assert.True(h.oPrin.edRegiva1_Validated(1, 2025, strDesatti, bBloccaNumpro, bBloccaNumregiva))
       Assert.True(bBloccaNumregiva)
       Assert.Equal("Commercio all'ingrosso", strDesatti)
       Assert.False(h.oPrin.edRegiva1_Validated(4, 2026, strDesatti, bBloccaNumpro, bBloccaNumregiva))
@@ -189,9 +205,12 @@ Public Class IvaTests
     Dim h As New Host(fx)
     Dim ds As DataSet = NuovaFattura(h, 103, 12501, 1000D)
     Dim strDesatti As String = ""
+    Assert.False(h.oPrin.edRegiva2_Validated(0, 2026, strDesatti, False, False))
+    Assert.Contains("numero reg. IVA 2 obbligatorio", h.lstEventi.Last.strMessage)
     h.lstEventi.Clear()
     Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
     Assert.Equal("RC", h.oPrin.strAlfpro2)
+    Assert.True(h.oPrin.edAlfpro2_Validated("RC"))
     Assert.Contains(h.lstEventi, Function(e) e.strTipo = "ALFPROT_2:RC")
     Assert.True(h.oPrin.edNumpro2_Validated(h.oPrin.RitornaNumPro(h.oPrin.strTregiva2, h.oPrin.strAlfpro2, h.oPrin.nRegiva2, 2), 0), h.Messaggi())
     Assert.Equal(220D, CDec(RigaIva(ds, 41, 1000D)("mi_importo")))
@@ -216,13 +235,7 @@ Public Class IvaTests
   <Fact>
   Public Sub IvaDifferitaFatturaEIncassoCollegato()
     Dim h As New Host(fx)
-    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
-    Assert.Equal(1, h.oPrin.nIvaDiff)
-    RigaIva(ds, 22)
-    AggiungiRiga(ds, 2200, 0, 1000D)
-    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
-    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
-    Dim lFattura As Integer = h.oPrin.lNumeroReg
+    Dim lFattura As Integer = FatturaIvaDifferita(h)
     ' The collection: the customer's line is linked to the invoice picked among its open ones.
     Dim h2 As New Host(fx)
     Dim dsInc As DataSet = Nothing
@@ -236,21 +249,17 @@ Public Class IvaTests
     AggiungiRiga(dsInc, 1010, 500D, 0)
     Assert.False(h2.oPrin.TestPreSalvaIvadiff())
     Assert.Contains("non ha saldato nessuna fattura", h2.lstEventi.Last.strMessage)
-    Dim dResiduo As Decimal = -1
-    h2.dicRisposte("VISSELIVA:") = Function(e)
-                                     Dim dtrS As DataRow = h2.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
-                                     dResiduo = CDec(dtrS("rx_residuo"))
-                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
-                                   End Function
+    Dim dResiduo(0) As Decimal
+    ScegliFattura(h2, lFattura, dResiduo)
     h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
-    Assert.Equal(1220D, dResiduo)
+    Assert.Equal(1220D, dResiduo(0))
     Assert.Equal(lFattura, CInt(dtr("pn_iednumregr")))
     Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
     Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
     ' What is left to collect shrinks; the invoice, reopened, has its VAT locked.
     h2.oPrin.IncassoIvaDiff(12001, "", CInt(dtr("pn_riga")), 500D, "A", False, dtr)
-    Assert.Equal(720D, dResiduo)
-    ds = Nothing
+    Assert.Equal(720D, dResiduo(0))
+    Dim ds As DataSet = Nothing
     Assert.True(h.oPrin.Apri("20/01/2026", lFattura, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.True(h.oPrin.bBloccaIva)
   End Sub
@@ -304,5 +313,113 @@ Public Class IvaTests
     Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
     Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
     Assert.True(h.oPrin.CastellettoIvaCambiato())
+  End Sub
+
+  ''' <summary>A deferred-VAT invoice (causal 104) to customer 12001 of 1000 + 22% VAT, saved; its number.</summary>
+  Private Shared Function FatturaIvaDifferita(ByVal h As Host) As Integer
+    Dim ds As DataSet = NuovaFattura(h, 104, 12001, 1220D)
+    Assert.Equal(1, h.oPrin.nIvaDiff)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.TestPreSalvaIvadiff(), h.Messaggi())
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Return h.oPrin.lNumeroReg
+  End Function
+
+  ''' <summary>Answers the VISSELIVA: request with invoice lFattura of the SALDI table, keeping its rest in dResiduo.</summary>
+  Private Shared Sub ScegliFattura(ByVal h As Host, ByVal lFattura As Integer, ByVal dResiduo As Decimal())
+    h.dicRisposte("VISSELIVA:") = Function(e)
+                                     Dim dtrS As DataRow = h.oPrin.dsShared.Tables("SALDI").Select("rx_numreg = " & lFattura)(0)
+                                     dResiduo(0) = CDec(dtrS("rx_residuo"))
+                                     Return "20/01/2026|" & lFattura & "|" & CInt(dtrS("rx_rigareg"))
+                                   End Function
+  End Sub
+
+  <Fact>
+  Public Sub NotaDiCreditoIvaDifferitaSoloConICodiciDellaFattura()
+    Dim h As New Host(fx)
+    Dim lFattura As Integer = FatturaIvaDifferita(h)
+    Dim h2 As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h2, 108, 12001, 122D)
+    Assert.Equal(2, h2.oPrin.nIvaDiff)
+    Dim dtr As DataRow = RigaIva(ds, 10, 100D)
+    AggiungiRiga(ds, 2200, 100D, 0)
+    Dim dResiduo(0) As Decimal
+    ScegliFattura(h2, lFattura, dResiduo)
+    ' The invoice has only code 22: the link is refused and cleared.
+    h2.oPrin.IncassoIvaDiff(12001, "", 0, 122D, "A", True, Nothing)
+    Assert.Contains("codici IVA diversi da quelli utilizzati nella fattura", h2.lstEventi.Last.strMessage)
+    Assert.Equal(0, h2.oPrin.lIvadifNumregr)
+    Assert.False(h2.oPrin.TestPreSalvaIvadiff())
+    dtr("mi_codiva") = 22
+    dtr("mi_imponib") = 100D
+    h2.oPrin.IncassoIvaDiff(12001, "", 0, 122D, "A", True, Nothing)
+    Assert.Equal(lFattura, h2.oPrin.lIvadifNumregr)
+    Assert.True(h2.oPrin.TestPreSalvaIvadiff(), h2.Messaggi())
+    Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
+    ' Reopened, the credit note takes the invoice's codes again and refuses any other.
+    Dim lNumreg As Integer = h2.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h2.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h2.Messaggi())
+    Assert.Equal(22, h2.oPrin.nCodIvaOk(0))
+    ds.Tables("MOVIVA").Rows(0)("mi_codiva") = 10
+    Assert.Contains("non è presente nella fattura richiamata", h2.Messaggi())
+    Assert.Equal(0, CInt(ds.Tables("MOVIVA").Rows(0)("mi_codiva")))
+  End Sub
+
+  <Fact>
+  Public Sub IvaPerCassaGiaIncassataChiedePrimaDiCancellare()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 109, 12001, 1220D)
+    RigaIva(ds, 22)
+    AggiungiRiga(ds, 2200, 0, 1000D)
+    Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+    Dim lNumreg As Integer = h.oPrin.lNumeroReg
+    ds = Nothing
+    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
+    h.strRisposta = "NO"
+    Assert.True(h.oPrin.TestPreCancella(), h.Messaggi())
+    ' A collection line of another registration that refers to the invoice.
+    fx.Esegui("INSERT INTO prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_conto, pn_avere, pn_ieddatregr, pn_iednumregr, pn_iedrigaregr) " &
+              "VALUES ('PROVA', '2026-02-10', 901, 1, 12001, 500, '2026-01-20', " & lNumreg & ", 1)")
+    Try
+      Assert.False(h.oPrin.TestPreCancella())
+      Assert.Contains("Iva di cassa: Attenzione, la registrazione risulta essere già incassata", h.lstEventi.Last.strMessage)
+    Finally
+      fx.Esegui("DELETE FROM prinot WHERE pn_numreg = 901")
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AutotrasportoConProRataIndetraibileEDataDiCompetenza()
+    Dim h As New Host(fx)
+    Dim ds As DataSet = NuovaFattura(h, 110, 12501, 1220D)
+    ' The register's activity has 20% pro-rata: of the 60% left deductible a fifth is not.
+    Assert.Equal(52D, CDec(RigaIva(ds, 40, 1000D)("mi_indetr")))
+    Assert.Equal(20D, CDec(RigaIva(ds, 22, 0D)("mi_indetr")))
+    ' Quarterly settlement: the VAT accrues at the end of the next quarter.
+    Assert.Equal("30/06/2026", h.oPrin.CalcolaDtcomiva())
+  End Sub
+
+  <Fact>
+  Public Sub ProtocolloDelSecondoRegistroGiaUsatoSegnalato()
+    Dim h As New Host(fx)
+    fx.Esegui("INSERT INTO moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_tregiva, mi_nregiva, mi_alfpro, mi_numpro) " &
+              "VALUES ('PROVA', '2026-01-10', 902, 1, 'V', 1, 'RC', 40)")
+    Try
+      ' Protocols not mandatory for the causal: register 1 has none, register 2 gets one.
+      NuovaFattura(h, 111, 12501, 1000D)
+      Assert.Equal(0, h.oPrin.nNumpro1)
+      Dim strDesatti As String = ""
+      Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
+      Assert.True(h.oPrin.edNumpro2_Validated(40, 0))
+      Assert.Contains("40/RC| (registro tipo |'V'|) è già stato utilizzato".Replace("|", ""), h.Messaggi())
+      ' A second register of another activity than the first's is questioned.
+      h.strRisposta = "NO"
+      Assert.True(h.oPrin.edRegiva2_Validated(2, 2026, strDesatti, False, False))
+      Assert.Contains("attività diversa da quello del registro IVA 1", String.Join("|", h.lstEventi.Select(Function(e) e.strMessage)))
+    Finally
+      fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 902")
+    End Try
   End Sub
 End Class
