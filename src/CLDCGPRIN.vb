@@ -157,6 +157,14 @@ Partial Public Class CLDCGPRIN
           strAlfpro2 = dtr("mi_alfpro").ToString : nNumpro2 = NTSCInt(dtr("mi_numpro"))
         End If
       Next
+      ' The second register's rows are the copies that DoubleIva makes at each save (of every row, or of
+      ' the reverse-charge ones for a foreign credit note): the grid holds the first register's only.
+      If strTregiva2.Trim <> "" AndAlso nRegiva2 <> 0 Then
+        For Each dtr As DataRow In dttMoviva.Select("mi_tregiva = " & CStrSQL(strTregiva2) & " AND mi_nregiva = " & nRegiva2 & _
+                                                    If(dttTabcauc.Rows(0)("tb_tipmov").ToString = "E", " AND xx_revcharge <> 'N'", ""))
+          dttMoviva.Rows.Remove(dtr)
+        Next
+      End If
     End If
     Return True
   End Function

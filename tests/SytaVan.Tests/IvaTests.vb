@@ -220,13 +220,20 @@ Public Class IvaTests
     Assert.True(h.oPrin.Salva("N"), h.Messaggi())
     Dim lNumreg As Integer = h.oPrin.lNumeroReg
     ds = Nothing
+    ' Reopened, the grid holds the first register's row and the copy's protocol; saved again, the
+    ' copy is made anew.
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
-    Assert.Equal(2, ds.Tables("MOVIVA").Rows.Count)
-    With ds.Tables("MOVIVA").Rows(1)
+    Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
+    Assert.Equal("RC", h.oPrin.strAlfpro2)
+    Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
+    Assert.True(h.oPrin.Salva("M"), h.Messaggi())
+    Dim dttCopia As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM moviva WHERE codditt = 'PROVA' AND mi_datreg = @p0 AND " & _
+                                                                "mi_numreg = @p1 AND mi_tregiva = 'V'", CDate("20/01/2026"), lNumreg)
+    Assert.Equal(1, dttCopia.Rows.Count)
+    With dttCopia.Rows(0)
       Assert.Equal(2, CInt(.Item("mi_riga")))
       Assert.Equal(2120, CInt(.Item("mi_conto")))
       Assert.Equal("A", CStr(.Item("mi_darave")))
-      Assert.Equal("V", CStr(.Item("mi_tregiva")))
       Assert.Equal("RC", CStr(.Item("mi_alfpro")))
       Assert.Equal(220D, CDec(.Item("mi_importo")))
     End With
@@ -279,9 +286,9 @@ Public Class IvaTests
     Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
     Assert.True(h.oPrin.Salva("N"), h.Messaggi())
     Dim lNumreg As Integer = h.oPrin.lNumeroReg
-    ds = Nothing
-    Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
-    Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, ds.Tables("MOVIVA").Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
+    Dim dttIva As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM moviva WHERE codditt = 'PROVA' AND mi_datreg = @p0 AND " & _
+                                                               "mi_numreg = @p1 ORDER BY mi_riga", CDate("20/01/2026"), lNumreg)
+    Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, dttIva.Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
   End Sub
 
   <Fact>
