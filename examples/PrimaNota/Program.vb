@@ -2,8 +2,8 @@ Imports System.Globalization
 
 ''' <summary>
 ''' Plays the host's part: opens the demo company with the journal-entry entity, prints every
-''' event it raises (answering questions with YES), changes and saves the saved registration,
-''' then enters a new one and a collection of an invoice's first instalment, and shows what
+''' event it raises (answering questions with YES), changes and saves the saved registration, opens
+''' the saved VAT invoice, then enters a new one and a collection of an invoice's first instalment, and shows what
 ''' TestPresalva says of them.
 ''' </summary>
 Module Program
@@ -35,6 +35,15 @@ Module Program
     Console.WriteLine("Salva: " & oPrin.Salva("M"))
     If Not Apri("15/01/2026", lNumreg, ds) Then Return
     Stampa(ds, "Registrazione riaperta")
+
+    ' The demo VAT invoice 20/01/2026 n. 201, opened with its VAT rows and protocol.
+    lNumreg = 201
+    If Not Apri("20/01/2026", lNumreg, ds) Then Return
+    Stampa(ds, "Fattura 20/01/2026 n. 201, protocollo " & oPrin.nNumpro1)
+    For Each dtr As DataRow In ds.Tables("MOVIVA").Rows
+      Console.WriteLine(String.Format("  IVA {0} {1,6} cod. {2,3} {3,10:N2} {4,10:N2}  registro {5}{6} protocollo {7}", dtr("mi_riga"), dtr("mi_conto"),
+                                      dtr("mi_codiva"), dtr("mi_imponib"), dtr("mi_importo"), dtr("mi_tregiva"), dtr("mi_nregiva"), dtr("mi_numpro")))
+    Next
 
     ' A new registration with causal 2 and two lines: the licence refuses its save.
     lNumreg = 0
