@@ -267,6 +267,10 @@ Public Class RitenuteTests
     Assert.True(h.oPrin.edTotdoc_Validated(1300D), h.Messaggi())
     Assert.False(h.oPrin.TestPreSalvaRitenute("N"))
     Assert.Contains("sono stati modificati dopo aver compilato la finestra", h.Messaggi())
+    ' Saved, the note moves to the invoice.
+    Assert.True(h.oPrin.edTotdoc_Validated(1220D), h.Messaggi())
+    Salva(h, "N")
+    Assert.Equal(CDate("30/03/2026"), CDate(h.oPrin.oCldPrin.GetValue("SELECT rt_datreg FROM ritenut WHERE codditt = 'PROVA' AND rt_progr = @p0", lProgr)))
   End Sub
 
   <Fact>
