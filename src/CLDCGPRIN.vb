@@ -147,6 +147,13 @@ Partial Public Class CLDCGPRIN
           nRegiva1 = NTSCInt(.Item("tb_numregi"))
           strTregiva2 = .Item("tb_tipreg2").ToString
           nRegiva2 = NTSCInt(.Item("tb_numregi2"))
+          ' Line 1 of a VAT registration is the customer's or supplier's, made anew at each save from
+          ' the header (CompilaPrimaRigaPrinot): it stays first, for the header's fields, but out of
+          ' the grid's lines (pn_riga > 0), as in a new registration.
+          For Each dtr As DataRow In dttPrinot.Select("pn_riga = 1")
+            dtr("pn_riga") = -1
+          Next
+          dttPrinot.AcceptChanges()
         End If
       End With
       ' The protocols are those of the VAT rows of each register.
@@ -218,7 +225,7 @@ Partial Public Class CLDCGPRIN
         Dim dtt As DataTable = dsShared.Tables(aTabelleReg(i, 0)).Copy
         dtt.AcceptChanges()
         If aTabelleReg(i, 0) = "PRINOT" Then
-          For Each dtr As DataRow In dtt.Select("pn_riga = 0" & If(bRegistrazIva, " OR pn_riga = 1", ""))
+          For Each dtr As DataRow In dtt.Select("pn_riga = 0" & If(bRegistrazIva, " OR pn_riga = 1 OR pn_riga = -1", ""))
             dtt.Rows.Remove(dtr)
           Next
           If bRegistrazIva AndAlso dttPrinot.Rows.Count > 0 Then dtt.ImportRow(dttPrinot.Rows(0))

@@ -2,7 +2,7 @@ Imports System.Globalization
 
 ''' <summary>
 ''' Plays the host's part: opens the demo company with the journal-entry entity, prints every
-''' event it raises (answering questions with YES), changes and saves the saved registration, opens
+''' event it raises (answering questions with YES), changes and saves the saved registration and
 ''' the saved VAT invoice, then enters a new one and a collection of an invoice's first instalment, and shows what
 ''' TestPresalva says of them.
 ''' </summary>
@@ -36,10 +36,18 @@ Module Program
     If Not Apri("15/01/2026", lNumreg, ds) Then Return
     Stampa(ds, "Registrazione riaperta")
 
-    ' The demo VAT invoice 20/01/2026 n. 201, opened with its VAT rows and protocol.
+    ' The demo VAT invoice 20/01/2026 n. 201: the header shows its total (line 1, the customer's), the
+    ' description of its lines is changed, it is saved and reopened with its VAT rows and protocol.
     lNumreg = 201
     If Not Apri("20/01/2026", lNumreg, ds) Then Return
-    Stampa(ds, "Fattura 20/01/2026 n. 201, protocollo " & oPrin.nNumpro1)
+    oPrin.edTotdoc_Validated(CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
+    For Each dtr As DataRow In ds.Tables("PRINOT").Select("pn_riga > 0")
+      dtr("pn_descr") = "Fattura 1 del 20/01/2026, vendita merci"
+    Next
+    Console.WriteLine("TestPresalva: " & oPrin.TestPresalva("M"))
+    Console.WriteLine("Salva: " & oPrin.Salva("M"))
+    If Not Apri("20/01/2026", lNumreg, ds) Then Return
+    Stampa(ds, "Fattura 20/01/2026 n. 201 riaperta, protocollo " & oPrin.nNumpro1)
     For Each dtr As DataRow In ds.Tables("MOVIVA").Rows
       Console.WriteLine(String.Format("  IVA {0} {1,6} cod. {2,3} {3,10:N2} {4,10:N2}  registro {5}{6} protocollo {7}", dtr("mi_riga"), dtr("mi_conto"),
                                       dtr("mi_codiva"), dtr("mi_imponib"), dtr("mi_importo"), dtr("mi_tregiva"), dtr("mi_nregiva"), dtr("mi_numpro")))
@@ -88,8 +96,8 @@ Module Program
   Private Sub Stampa(ByVal ds As DataSet, ByVal strTitolo As String)
     Console.WriteLine(strTitolo & ":")
     For Each dtr As DataRow In ds.Tables("PRINOT").Rows
-      Console.WriteLine(String.Format("  {0,2} {1,6} {2,-20} {3,10:N2} {4,10:N2}", dtr("pn_riga"), dtr("pn_conto"), dtr("xx_conto"),
-                                      dtr("pn_dare"), dtr("pn_avere")))
+      Console.WriteLine(String.Format("  {0,2} {1,6} {2,-20} {3,10:N2} {4,10:N2} {5}", dtr("pn_riga"), dtr("pn_conto"), dtr("xx_conto"),
+                                      dtr("pn_dare"), dtr("pn_avere"), dtr("pn_descr")))
     Next
   End Sub
 

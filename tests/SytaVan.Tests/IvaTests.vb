@@ -139,7 +139,8 @@ Public Class IvaTests
     ds = Nothing
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.Equal(1, h.oPrin.lNumDic)
-    ' (Reopened, the header total is not validated: its question is confirmed.)
+    ' Reopened, the header shows the document's total, which the host validates.
+    h.oPrin.edTotdoc_Validated(6000D)
     h.dicRisposte("MSG_YESNO") = Function(e) If(e.strMessage.Contains("Dichiarazione"), "NO", "YES")
     h.strRisposta = "NO"
     Assert.False(h.oPrin.TestPresalva("M"))
@@ -225,6 +226,7 @@ Public Class IvaTests
     Assert.True(h.oPrin.Apri("20/01/2026", lNumreg, False, 0, 0, "A", ds, False, 2026), h.Messaggi())
     Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
     Assert.Equal("RC", h.oPrin.strAlfpro2)
+    h.oPrin.edTotdoc_Validated(1000D)
     Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
     Assert.True(h.oPrin.Salva("M"), h.Messaggi())
     Dim dttCopia As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM moviva WHERE codditt = 'PROVA' AND mi_datreg = @p0 AND " & _

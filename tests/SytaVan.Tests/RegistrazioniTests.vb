@@ -236,11 +236,17 @@ Public Class RegistrazioniTests
     Assert.Equal(11001, CInt(ds.Tables("MOVIVA").Rows(0)("mi_contocf")))
     Assert.Equal(CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'P' and tb_numserie = 'V 010' and tb_numanno = 2026")), h.oPrin.nNumpro1)
     Assert.Equal(31, CInt(Valore("select tb_numprog from tabnuma where tb_numtipo = 'A' and tb_numserie = ' ' and tb_numanno = 2026")))
-    ' Changed and saved again, row 1 is rewritten from the header, not doubled.
+    ' Changed in another session (the host validates the header's total, on line 1, which is out of
+    ' the grid's lines) and saved again, line 1 is rewritten from the header, not doubled.
+    h = New Host(fx)
+    ds = Apri(h, "12/02/2026", lNumreg)
+    Assert.Equal(-1, CInt(ds.Tables("PRINOT").Rows(0)("pn_riga")))
+    h.oPrin.edTotdoc_Validated(CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
     ds.Tables("PRINOT").Rows(1)("pn_descr") = "Modificata"
     Assert.True(h.oPrin.TestPresalva("M") And h.oPrin.Salva("M"), h.Messaggi())
     ds = Apri(h, "12/02/2026", lNumreg)
-    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
+    Assert.Equal({11001, 1400}, ds.Tables("PRINOT").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pn_conto"))).ToArray)
+    Assert.Equal(122D, CDec(ds.Tables("PRINOT").Rows(0)("pn_dare")))
     Assert.Equal("Modificata", CStr(ds.Tables("PRINOT").Rows(1)("pn_descr")))
   End Sub
 

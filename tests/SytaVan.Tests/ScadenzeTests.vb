@@ -451,6 +451,7 @@ Public Class ScadenzeTests
     Try
       Dim h As New Host(fx)
       Dim ds As DataSet = Apri(h, "20/01/2026", 201)
+      h.oPrin.edTotdoc_Validated(1220D)
       Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
       ' The host drops the settled instalment: the user is asked before it is reopened.
       ds.Tables("SCADEN").Select("sc_numrata = 1")(0).Delete()
