@@ -34,16 +34,6 @@ Public Class CespitiTests
     Return ds
   End Function
 
-  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
-  Private Shared Function Riga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
-    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
-    ds.Tables("PRINOT").Rows.Add(dtr)
-    dtr("pn_conto") = lConto
-    If dDare <> 0 Then dtr("pn_dare") = dDare
-    If dAvere <> 0 Then dtr("pn_avere") = dAvere
-    Return dtr
-  End Function
-
   ''' <summary>The last message for the user.</summary>
   Private Shared Function Ultimo(ByVal h As Host) As String
     Return h.lstEventi.Last(Function(ev) ev.strTipo = "").strMessage
@@ -73,7 +63,7 @@ Public Class CespitiTests
     Dim h As Host = HostCespiti()
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "10/02/2026", lNumreg)
-    Dim dtrCesp As DataRow = Riga(ds, 5000, 0, 0)
+    Dim dtrCesp As DataRow = AggiungiRiga(ds, 5000, 0, 0)
     Assert.Equal(1, CInt(dtrCesp("pn_tipmovc")))
     FinestraCespiti(h, 1, Sub(dtt)
                             Dim dtr As DataRow = NuovaRiga(dtt)
@@ -96,7 +86,7 @@ Public Class CespitiTests
     ' The window's total goes to the line's debit.
     Assert.Equal(12000D, CDec(dtrCesp("pn_dare")))
     Assert.Equal(2, ds.Tables("MOVCESP").Rows.Count)
-    Riga(ds, 5001, 0, 12000D)
+    AggiungiRiga(ds, 5001, 0, 12000D)
     Assert.False(h.oPrin.TestPresalva("N"))
     Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
     Assert.True(h.oPrin.TestPreSalvaCespiti("N"), h.Messaggi())
@@ -125,8 +115,8 @@ Public Class CespitiTests
     Dim h As Host = HostCespiti()
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "11/02/2026", lNumreg)
-    Dim dtrCesp As DataRow = Riga(ds, 5000, 500D, 0)
-    Riga(ds, 5001, 0, 500D)
+    Dim dtrCesp As DataRow = AggiungiRiga(ds, 5000, 500D, 0)
+    AggiungiRiga(ds, 5001, 0, 500D)
     Assert.False(h.oPrin.TestPreSalvaCespiti("N"))
     Assert.Contains("occorre compilare la finestra per la gestione del cespite", h.Messaggi())
     ' The purchase row proposes the line's amount.
@@ -152,7 +142,7 @@ Public Class CespitiTests
     h.oPrin.strRilevplus = "F"
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "12/02/2026", lNumreg)
-    Dim dtrCesp As DataRow = Riga(ds, 5000, 0, 0)
+    Dim dtrCesp As DataRow = AggiungiRiga(ds, 5000, 0, 0)
     FinestraCespiti(h, 3, Sub(dtt)
                             Dim dtr As DataRow = NuovaRiga(dtt)
                             dtr("me_codcesp") = 2
@@ -181,7 +171,7 @@ Public Class CespitiTests
     Dim lNumreg As Integer
     Dim strDes As String = ""
     Dim ds As DataSet = NuovaGiroconto(h, "13/02/2026", lNumreg)
-    Dim dtrCesp As DataRow = Riga(ds, 5000, 100D, 0)
+    Dim dtrCesp As DataRow = AggiungiRiga(ds, 5000, 100D, 0)
     Assert.False(h.oPrin.edCausaleCESPITI_Validated(5, strDes))
     Assert.Contains("Non è possibile selezionare causali di tipo 'Ammortamento'", h.Messaggi())
     Assert.False(h.oPrin.edCausaleCESPITI_Validated(99, strDes))
@@ -222,7 +212,7 @@ Public Class CespitiTests
     ds.Tables("MOVIVA").Rows.Add(dtrIva)
     dtrIva("mi_codiva") = 40
     dtrIva("mi_imponib") = 1000D
-    Dim dtrCesp As DataRow = Riga(ds, 5000, 1000D, 0)
+    Dim dtrCesp As DataRow = AggiungiRiga(ds, 5000, 1000D, 0)
     Assert.False(h.oPrin.TestPreSalvaCespiti("N"))
     Assert.Contains("non è possibile utilizzare la funzione di giroconto IVA indetr. automatico", h.Messaggi())
     dtrCesp("pn_conto") = 2210
@@ -246,8 +236,8 @@ Public Class CespitiTests
     ' Under the margin scheme the whole total is proposed as taxable; the user types the margin.
     Assert.Equal(1220D, CDec(dtrIva("mi_imponib")))
     dtrIva("mi_imponib") = 1000D
-    Riga(ds, 5002, 0, 1000D)
-    Riga(ds, 5006, 0, 220D)
+    AggiungiRiga(ds, 5002, 0, 1000D)
+    AggiungiRiga(ds, 5006, 0, 220D)
     Return ds
   End Function
 
@@ -369,9 +359,9 @@ Public Class CespitiTests
     h.oPrin.bModCI = True
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "16/02/2026", lNumreg)
-    Dim dtrCosto As DataRow = Riga(ds, 5004, 300D, 0)
+    Dim dtrCosto As DataRow = AggiungiRiga(ds, 5004, 300D, 0)
     dtrCosto("pn_codstsa") = 1
-    Riga(ds, 5001, 0, 300D)
+    AggiungiRiga(ds, 5001, 0, 300D)
     Dim nRiga As Integer = CInt(dtrCosto("pn_riga"))
     RigaAnalitica(ds.Tables("PRIANA"), "pa_riga", nRiga, "pa_rigaa", 1, "pa_contocg", 5004, "pa_importo", 200D)
     Assert.False(h.oPrin.TestPresalva("N"))
@@ -397,9 +387,9 @@ Public Class CespitiTests
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "17/02/2026", lNumreg, 128)
     Assert.True(h.oPrin.bCa2)
-    Dim dtrCosto As DataRow = Riga(ds, 5004, 300D, 0)
+    Dim dtrCosto As DataRow = AggiungiRiga(ds, 5004, 300D, 0)
     dtrCosto("pn_codstsa") = 1
-    Riga(ds, 5001, 0, 300D)
+    AggiungiRiga(ds, 5001, 0, 300D)
     Dim nRiga As Integer = CInt(dtrCosto("pn_riga"))
     ' A debit line is compared with its side-2 rows, whose amounts are signed the other way.
     Dim dtrAna As DataRow = RigaAnalitica(ds.Tables("PRIANA2"), "pa2_riga", nRiga, "pa2_rigarg", 1, "pa2_rigaa", 1, "pa2_contocg", 5004, "pa2_importo", -300D)
@@ -422,8 +412,8 @@ Public Class CespitiTests
     Dim ds As DataSet = NuovaGiroconto(h, "18/02/2026", lNumreg)
     ' ANADITACE of 2026 asks for the activity point (ae_stutpass) without the company flag.
     Assert.Equal("AS", h.oPrin.strGestPunto)
-    Dim dtrCosto As DataRow = Riga(ds, 5004, 300D, 0)
-    Riga(ds, 5001, 0, 300D)
+    Dim dtrCosto As DataRow = AggiungiRiga(ds, 5004, 300D, 0)
+    AggiungiRiga(ds, 5001, 0, 300D)
     Assert.False(h.oPrin.TestPreSalvaStudi())
     Assert.Contains("Sul conto 'Spese di manutenzione' (5004) di importo 300", h.Messaggi())
     Assert.Contains("non è stato indicato il codice punto attività", h.Messaggi())

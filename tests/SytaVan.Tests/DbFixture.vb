@@ -93,3 +93,16 @@ Public Class Host
     Return String.Join(vbLf, lstEventi.Where(Function(e) e.strTipo = "").Select(Function(e) e.strMessage))
   End Function
 End Class
+
+''' <summary>What the host's grids do.</summary>
+Public Module Griglie
+  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
+  Public Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
+    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtr)
+    If lConto <> 0 Then dtr("pn_conto") = lConto
+    If dDare <> 0 Then dtr("pn_dare") = dDare
+    If dAvere <> 0 Then dtr("pn_avere") = dAvere
+    Return dtr
+  End Function
+End Module

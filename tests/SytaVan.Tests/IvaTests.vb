@@ -69,16 +69,6 @@ Public Class IvaTests
     Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
   End Sub
 
-  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
-  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
-    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
-    ds.Tables("PRINOT").Rows.Add(dtr)
-    dtr("pn_conto") = lConto
-    If dDare <> 0 Then dtr("pn_dare") = dDare
-    If dAvere <> 0 Then dtr("pn_avere") = dAvere
-    Return dtr
-  End Function
-
   <Fact>
   Public Sub FatturaClienteSalvataERiapertaConRigheIvaEProtocollo()
     Dim h As New Host(fx)

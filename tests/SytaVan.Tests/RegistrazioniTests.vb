@@ -81,16 +81,6 @@ Public Class RegistrazioniTests
     Assert.Equal(-650D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
   End Sub
 
-  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
-  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
-    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
-    ds.Tables("PRINOT").Rows.Add(dtr)
-    dtr("pn_conto") = lConto
-    If dDare <> 0 Then dtr("pn_dare") = dDare
-    If dAvere <> 0 Then dtr("pn_avere") = dAvere
-    Return dtr
-  End Function
-
   <Fact>
   Public Sub SalvaNuovaDopoIlRifiutoDellaLicenzaERiapre()
     Dim h As New Host(fx)

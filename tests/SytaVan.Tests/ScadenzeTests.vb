@@ -98,16 +98,6 @@ Public Class ScadenzeTests
     End Try
   End Sub
 
-  ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
-  Private Shared Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
-    Dim dtr As DataRow = ds.Tables("PRINOT").NewRow
-    ds.Tables("PRINOT").Rows.Add(dtr)
-    If lConto <> 0 Then dtr("pn_conto") = lConto
-    If dDare <> 0 Then dtr("pn_dare") = dDare
-    If dAvere <> 0 Then dtr("pn_avere") = dAvere
-    Return dtr
-  End Function
-
   ''' <summary>Writes instalment nRata of partita 2026/ /nNumpar of Rossi as the host's instalment grid does.</summary>
   Private Shared Function Rata(ByVal h As Host, ByVal nNumpar As Integer, ByVal nRata As Integer, ByVal dImporto As Decimal) As DataRow
     Dim dtr As DataRow = h.oPrin.dsShared.Tables("SCADEN").NewRow
