@@ -94,8 +94,15 @@ Public Class Host
   End Function
 End Class
 
-''' <summary>What the host's grids do.</summary>
+''' <summary>What the host's screen does.</summary>
 Public Module Griglie
+  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg of 2026; the DataSet, or Nothing when refused.</summary>
+  Public Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As DataSet
+    Dim ds As DataSet = Nothing
+    If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, False, 2026) Then Return Nothing
+    Return ds
+  End Function
+
   ''' <summary>Adds a journal line as the grid does: a new row, then its cells.</summary>
   Public Function AggiungiRiga(ByVal ds As DataSet, ByVal lConto As Integer, ByVal dDare As Decimal, ByVal dAvere As Decimal) As DataRow
     Dim dtr As DataRow = ds.Tables("PRINOT").NewRow

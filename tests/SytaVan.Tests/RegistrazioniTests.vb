@@ -7,15 +7,6 @@ Public Class RegistrazioniTests
     fx = fixture
   End Sub
 
-  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg as the screen does; the DataSet, or Nothing when refused.</summary>
-  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As DataSet
-    Dim ds As DataSet = Nothing
-    Dim bCausale99 As Boolean
-    Dim nEscomp As Integer = 2026
-    If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, bCausale99, nEscomp) Then Return Nothing
-    Return ds
-  End Function
-
   <Fact>
   Public Sub ApriNuovaRegistrazioneDaUnNumeroETutteLeTabelle()
     Dim h As New Host(fx)

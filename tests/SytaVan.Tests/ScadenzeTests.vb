@@ -9,14 +9,6 @@ Public Class ScadenzeTests
     fx = fixture
   End Sub
 
-  ''' <summary>Opens registration lNumreg (0 = new) of strDatreg as the screen does; the DataSet, or Nothing when refused.</summary>
-  Private Shared Function Apri(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As DataSet
-    Dim ds As DataSet = Nothing
-    Dim nEscomp As Integer = 2026
-    If Not h.oPrin.Apri(strDatreg, lNumreg, False, 0, 0, "A", ds, False, nEscomp) Then Return Nothing
-    Return ds
-  End Function
-
   ''' <summary>
   ''' Runs the selection of open items from a payment file as the screen does: SelezScadFase1 asks
   ''' the file through strEvento, the host answers with the path of a file holding the lines given.
