@@ -3,7 +3,8 @@ Option Explicit On
 
 ''' <summary>
 ''' The application context that the host creates and hands to every entity: the database
-''' connection, the user, the global options, the amount formats and the activation key.
+''' connection, the user, the global options, the amount formats and the activation key (a
+''' stand-in, CLEACTKEY, that grants nothing).
 ''' </summary>
 Public Class CLE__APP
 
