@@ -47,7 +47,7 @@ Public Class CLD__BASE
     Esegui(strSQL, aParams, Function(cmd) New NpgsqlDataAdapter(cmd).Fill(dtt))
     For Each dtc As DataColumn In dtt.Columns
       If dtc.DataType Is GetType(String) Then
-        Dim dtrCol() As DataRow = ColonneTabella("").Select("column_name = " & CStrSQL(dtc.ColumnName) & " AND character_maximum_length > 0")
+        Dim dtrCol() As DataRow = ColonneTabella("").Select("column_name = " & CStrSQL(dtc.ColumnName) & " AND character_maximum_length > 0", "character_maximum_length DESC")
         If dtrCol.Length > 0 Then dtc.MaxLength = NTSCInt(dtrCol(0)("character_maximum_length"))
       End If
     Next
