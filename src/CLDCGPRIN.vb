@@ -272,6 +272,12 @@ Partial Public Class CLDCGPRIN
       ' Open items: those settled by the registration are reopened, those it created removed; then the current ones are written.
       Execute("UPDATE scaden SET sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0 WHERE codditt = @p0 AND sc_dtsaldato = @p1 AND sc_rgsaldato = @p2", _
               strDitta, dtData, lNumeroReg)
+      ' Deleted, its instalments that another registration settled are reopened as that one's advances.
+      If strState = "D" Then
+        Execute("UPDATE scaden SET sc_datreg = sc_dtsaldato, sc_numreg = sc_rgsaldato, sc_darave = CASE sc_darave WHEN 'D' THEN 'A' ELSE 'D' END, " & _
+                "sc_importo = -sc_importo, sc_impval = -sc_impval, sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0 " & _
+                "WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2 AND sc_flsaldato = 'S' AND sc_rgsaldato <> 0", strDitta, dtData, lNumeroReg)
+      End If
       Execute("DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2", strDitta, dtData, lNumeroReg)
       For i As Integer = 0 To aTabelleReg.GetUpperBound(0)
         Execute("DELETE FROM " & aTabelleReg(i, 1) & " WHERE codditt = @p0 AND " & aTabelleReg(i, 2) & " = @p1 AND " & aTabelleReg(i, 3) & " = @p2", _

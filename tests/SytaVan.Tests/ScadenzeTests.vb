@@ -135,6 +135,21 @@ Public Class ScadenzeTests
     ds = Apri(h, "10/02/2026", lNumreg)
     Assert.Equal(2, ds.Tables("SCADEN").Rows.Count)
     Assert.Equal(1220D, ds.Tables("SCADEN").AsEnumerable.Sum(Function(r) CDec(r("sc_importo"))))
+    ' Deleted after another registration settled its first instalment, that one is reopened as the
+    ' other's advance and the second removed.
+    fx.Esegui("UPDATE scaden SET sc_flsaldato = 'S', sc_dtsaldato = '2026-02-27', sc_rgsaldato = 297 WHERE codditt = 'PROVA' AND sc_conto = 13001 AND " & _
+              "sc_numpar = 2 AND sc_numrata = 1")
+    ds = Apri(h, "10/02/2026", lNumreg)
+    Assert.True(h.oPrin.Salva("D"), h.Messaggi())
+    Assert.Contains(h.lstEventi, Function(e) e.strTipo = "MSG_CANCOK")
+    Dim dttRate As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM scaden WHERE codditt = 'PROVA' AND sc_conto = 13001 AND sc_numpar = 2")
+    Assert.Equal(1, dttRate.Rows.Count)
+    With dttRate.Rows(0)
+      Assert.Equal(297, CInt(.Item("sc_numreg")))
+      Assert.Equal("N", CStr(.Item("sc_flsaldato")))
+      Assert.Equal("A", CStr(.Item("sc_darave")))
+      Assert.Equal(-610D, CDec(.Item("sc_importo")))
+    End With
   End Sub
 
   <Fact>
