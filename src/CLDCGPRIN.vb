@@ -386,8 +386,8 @@ Partial Public Class CLDCGPRIN
                                          strDitta, lConto, lNumdoc, If(strAlfdoc = "", " ", strAlfdoc), nAnno, NTSCDate(strDatreg), lNumreg)
     strMsg = ""
     If dtt.Rows.Count = 0 Then Return True
-    strMsg = "Il documento numero |" & lNumdoc.ToString & "/" & strAlfdoc.Trim & "| del conto |" & lConto.ToString & "| è già stato registrato " & _
-             "con la registrazione del |" & NTSCDate(dtt.Rows(0)("pn_datreg")).ToShortDateString & "| numero |" & dtt.Rows(0)("pn_numreg").ToString & "|"
+    strMsg = oApp.Tr(Me, 0, "Il documento numero |" & lNumdoc.ToString & "/" & strAlfdoc.Trim & "| del conto |" & lConto.ToString & "| è già stato registrato " & _
+             "con la registrazione del |" & NTSCDate(dtt.Rows(0)("pn_datreg")).ToShortDateString & "| numero |" & dtt.Rows(0)("pn_numreg").ToString & "|")
     Return False
   End Function
 
@@ -520,20 +520,20 @@ Partial Public Class CLDCGPRIN
     Dim dtt As New DataTable
     strMsg = ""
     If Not ValCodiceDb(strConto, strDitta, "ANAGRA", "N", "", dtt) Then
-      strMsg = "Conto |" & strConto & "| inesistente"
+      strMsg = oApp.Tr(Me, 0, "Conto |" & strConto & "| inesistente")
       Return False
     End If
     With dtt.Rows(0)
       If strTipoConto.Trim <> "" AndAlso .Item("an_tipo").ToString <> strTipoConto Then
-        strMsg = "Il conto |" & strConto & "| non è del tipo richiesto dalla causale (|" & strTipoConto & "|)"
+        strMsg = oApp.Tr(Me, 0, "Il conto |" & strConto & "| non è del tipo richiesto dalla causale (|" & strTipoConto & "|)")
         Return False
       End If
       If strPropobb = "M" AndAlso nMastro <> 0 AndAlso NTSCInt(.Item("an_mastro")) <> nMastro Then
-        strMsg = "Il conto |" & strConto & "| non appartiene al mastro |" & nMastro.ToString & "| richiesto dalla causale"
+        strMsg = oApp.Tr(Me, 0, "Il conto |" & strConto & "| non appartiene al mastro |" & nMastro.ToString & "| richiesto dalla causale")
         Return False
       End If
       If NTSCInt(.Item("an_valuta")) <> 0 AndAlso NTSCInt(.Item("an_valuta")) <> nValuta Then
-        strMsg = "Il conto |" & strConto & "| ha codice valuta |" & .Item("an_valuta").ToString & "| diverso da quello della registrazione: confermi ugualmente?"
+        strMsg = oApp.Tr(Me, 0, "Il conto |" & strConto & "| ha codice valuta |" & .Item("an_valuta").ToString & "| diverso da quello della registrazione: confermi ugualmente?")
       End If
     End With
     Return True

@@ -143,6 +143,7 @@ ControlloRegistro:
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759031046420000, "Attenzione: il registro IVA 2 impostato è diverso da quello associato alla serie del documento indicato nella tabella delle numerazioni nell'anno |" & NTSCDate(Me.strDatreg).Year.ToString & "| per le fatture emesse!")))
                 End If
             End If
+            Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, , oApp.InfoError, , False))
             Me.ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, , oApp.InfoError, , False)))

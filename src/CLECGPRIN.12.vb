@@ -276,20 +276,6 @@ Partial Public Class CLECGPRIN
                 End With
 
             End If
-            ' strMsgDescr stays " " when no account was read. "1" forces debit and "2" forces
-            ' credit. " " and "0" keep the template side, and any other value leaves pn_darave
-            ' unchanged.
-            Select Case strMsgDescr
-                Case " "
-                    dtrRigaC.Item("pn_darave") = rLastar.Item("cs_darave")
-                Case "0"
-                    dtrRigaC.Item("pn_darave") = rLastar.Item("cs_darave")
-                Case "1"
-                    dtrRigaC.Item("pn_darave") = "D"
-                Case "2"
-                    dtrRigaC.Item("pn_darave") = "A"
-            End Select
-
             dtrRigaC.Item("xx_daraved") = rLastar.Item("cs_darave")
             dtrRigaC.Item("pn_tipmovc") = "0"
 
@@ -323,6 +309,20 @@ Partial Public Class CLECGPRIN
                 dtrRigaC.Item("pn_codvalu") = nValuta
                 dtrRigaC.Item("pn_conto") = lConto
             End If
+
+            ' strMsgDescr stays " " when no account was read. "1" forces debit and "2" forces
+            ' credit. " " and "0" keep the template side, and any other value leaves pn_darave
+            ' unchanged.
+            Select Case strMsgDescr
+                Case " "
+                    dtrRigaC.Item("pn_darave") = rLastar.Item("cs_darave")
+                Case "0"
+                    dtrRigaC.Item("pn_darave") = rLastar.Item("cs_darave")
+                Case "1"
+                    dtrRigaC.Item("pn_darave") = "D"
+                Case "2"
+                    dtrRigaC.Item("pn_darave") = "A"
+            End Select
 
             ' Clears the shown account name when no account is set.
             If lConto = 0 Then

@@ -181,8 +181,8 @@ Partial Public Class CLECGPRIN
                                 ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_rgsaldato") = lNumeroReg
                                 ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_importo") = dImportoIncassato
                                 ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_impval") = dImportoValutaIncassato
-                                ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("xx_importoda") = dImportoIncassato
-                                ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("xx_impvalda") = dImportoValutaIncassato
+                                ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_importoda") = dImportoIncassato
+                                ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_impvalda") = dImportoValutaIncassato
                                 ' This is a partial collection, so the remainder is added as a new
                                 ' open instalment. For example, with 500.00 due and 195.00
                                 ' collected, the paid row carries 195.00 and the new row carries
@@ -196,8 +196,8 @@ Partial Public Class CLECGPRIN
                                     ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_numrata") = NTSCInt(ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_numrata")) + 10
                                     ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_importo") = dImportoIncassato
                                     ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_impval") = dImportoValutaIncassato
-                                    ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("xx_importoda") = dImportoIncassato
-                                    ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("xx_impvalda") = dImportoValutaIncassato
+                                    ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_importoda") = dImportoIncassato
+                                    ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_impvalda") = dImportoValutaIncassato
                                 End If
                                 ' The query table is emptied so the next record starts from a
                                 ' clean DataSet.

@@ -119,7 +119,11 @@ Public Class RegistrazioniTests
       h.oPrin.CompilaRigaDaCaucset(False, dtr)
       Assert.Equal(lConto, CInt(dtr("pn_conto")))
     Next
-    Assert.Equal("A", CStr(ds.Tables("PRINOT").Rows(1)("xx_daraved")))
+    ' The credit line keeps its template side, so its amount goes to credit.
+    Dim dtrAvere As DataRow = ds.Tables("PRINOT").Rows(1)
+    Assert.Equal({"A", "A"}, {CStr(dtrAvere("xx_daraved")), CStr(dtrAvere("pn_darave"))})
+    dtrAvere("xx_importoda") = 300D
+    Assert.Equal({0D, 300D}, {CDec(dtrAvere("pn_dare")), CDec(dtrAvere("pn_avere"))})
   End Sub
 
   <Fact>
@@ -129,7 +133,7 @@ Public Class RegistrazioniTests
     Dim ds As DataSet = Apri(h, "23/01/2026", lNumreg)
     Dim dtr As DataRow = ds.Tables("PRINOT").Rows(0)
     dtr("pn_conto") = 1999
-    Assert.Contains("inesistente", h.Messaggi())
+    Assert.Contains("Conto 1999 inesistente", h.Messaggi())
     Assert.Equal(1010, CInt(dtr("pn_conto")))
     dtr("pn_conto") = 1020
     Assert.Equal("Spese generali", CStr(dtr("xx_conto")))

@@ -61,6 +61,32 @@ Public Class ScadenzeTests
   End Sub
 
   <Fact>
+  Public Sub FilePvrParzialeSalvaIlResiduoDaIncassareCheUnSecondoFileSalda()
+    fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_darave, sc_importo, sc_importoda) " & _
+              "VALUES ('PROVA', 13001, 2026, ' ', 94, 2, '2026-01-20', 294, 'D', 610, 610)")
+    Try
+      ' Layout 1, partita 2026/ /94 of Rossi: 400.00 of instalment 2, then 210.00 of its remainder 12.
+      Dim strRec As String = "01" & New String("0"c, 3) & "1" & New String("0"c, 17) & "000013001" & "26" & "00" & "00094" & "{0}" & "0" & "EUR" & "{1}"
+      For Each aFile() As String In {New String() {"02", "000000040000"}, New String() {"12", "000000021000"}}
+        Dim h As New Host(fx)
+        Dim ds As DataSet = Apri(h, "28/02/2026", 0)
+        Assert.True(h.oPrin.edCausale_Validated(202, ""), h.Messaggi())
+        Dim dtrCurr As DataRow = AggiungiRiga(ds, 0, 0, 0)
+        Dim dsTmp As DataSet = DaFile(h, dtrCurr, "VISSELPVR:", False, False, True, String.Format(strRec, aFile(0), aFile(1)))
+        Assert.Equal(If(aFile(0) = "02", 2, 1), dsTmp.Tables("SCADEN").Rows.Count)
+        Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, 0, 0, -1, dsTmp, "", "", 3001, 0, False, False, 0, 0D), h.Messaggi())
+        Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+      Next
+      Dim dttRate As DataTable = New Host(fx).oPrin.oCldPrin.OpenRecordset("SELECT sc_numrata, sc_importo, sc_importoda, sc_flsaldato FROM scaden " & _
+                                                                             "WHERE sc_conto = 13001 AND sc_numpar = 94 ORDER BY sc_numrata")
+      Assert.Equal({"2 400 400 S", "12 210 210 S"}, dttRate.AsEnumerable.Select(Function(r) String.Join(" ", r("sc_numrata"), CDec(r("sc_importo")).ToString("0"), _
+                                                                                                       CDec(r("sc_importoda")).ToString("0"), r("sc_flsaldato"))).ToArray)
+    Finally
+      fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 94")
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub FileBancopostaConPrefissoAnnoEFileMavTrovanoLaRata()
     fx.Esegui("INSERT INTO scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_darave, sc_importo, sc_importoda) " & _
               "VALUES ('PROVA', 13001, 2026, ' ', 202600001, 1, 'D', 250, 250);" & _
