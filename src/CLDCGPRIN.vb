@@ -57,7 +57,7 @@ Partial Public Class CLDCGPRIN
     strDittaReg = strDitta
     strImpBollo = ""
     bRegistrazIva = False
-    bGiroAutom = True
+    bGiroAutom = CBool(GetSettingBusDitt(strDitta, "BSCGPRIN", "OPZIONI", ".", "GiroIvaIndetrAutom", "-1", " ", "-1"))
     bAutoDoubleIvaSTD = True
     bCausaleSpecifica = False
     bRegNonModifCanc = False
@@ -152,6 +152,10 @@ Partial Public Class CLDCGPRIN
           ' the grid's lines (pn_riga > 0), as in a new registration.
           For Each dtr As DataRow In dttPrinot.Select("pn_riga = 1")
             dtr("pn_riga") = -1
+          Next
+          ' So are the lines of the VAT rows (AggiungiRigheIva): they are left out.
+          For Each dtr As DataRow In dttPrinot.Select("pn_rigaiva <> 0")
+            dttPrinot.Rows.Remove(dtr)
           Next
           dttPrinot.AcceptChanges()
         End If
@@ -249,6 +253,7 @@ Partial Public Class CLDCGPRIN
             dtr("mi_alfdoc") = dtrCF(0)("pn_alfdoc")
           End If
         Next
+        If dtrCF.Length > 0 Then AggiungiRigheIva(dicTab("PRINOT"), dicTab("MOVIVA"), dtrCF(0), nRegiva2, bGiroAutom)
       End If
     End If
 
@@ -310,6 +315,49 @@ Partial Public Class CLDCGPRIN
     dsShared.AcceptChanges()
     Return True
   End Function
+
+  ''' <summary>
+  ''' Adds to dttPrinot, after the grid's lines, a line for each VAT row that the entity counts in the
+  ''' journal's totals (TotDarave), register-2 copies included: account mi_conto, side mi_darave,
+  ''' amount mi_importo (mi_impval in currency), pn_rigaiva = mi_riga and the row's VAT fields; a
+  ''' reverse-charge row of a foreign credit note (causal "E") counts only with its register-2 copy.
+  ''' With bGiroAutom the non-deductible share of a debit row, rounded as CalcolaTotGriIVA rounds it,
+  ''' goes to the account of the first counter line, on a line with the same pn_rigaiva.
+  ''' </summary>
+  Protected Sub AggiungiRigheIva(ByVal dttPrinot As DataTable, ByVal dttMoviva As DataTable, ByVal dtrCF As DataRow, _
+                                 ByVal nRegiva2 As Integer, ByVal bGiroAutom As Boolean)
+    Dim dtrControp() As DataRow = dttPrinot.Select("pn_riga > 1 AND pn_conto <> 0", "pn_riga")
+    Dim lRiga As Integer = NTSCInt(dttPrinot.Compute("MAX(pn_riga)", ""))
+    For Each dtrIva As DataRow In dttMoviva.Select("mi_darave IN ('D', 'A')", "mi_riga")
+      If nRegiva2 = 0 AndAlso dtrCF("xx_tipmov").ToString = "E" AndAlso dtrIva("xx_revcharge").ToString <> "N" Then Continue For
+      Dim dIndetr As Decimal = 0
+      Dim dIndetrVal As Decimal = 0
+      If bGiroAutom AndAlso dtrControp.Length > 0 AndAlso dtrIva("mi_darave").ToString = "D" Then
+        dIndetr = ArrDblEcc(NTSCDec(dtrIva("mi_importo")) * NTSCDec(dtrIva("mi_indetr")) / 100, TrovaNdec(0))
+        dIndetrVal = ArrDblEcc(NTSCDec(dtrIva("mi_impval")) * NTSCDec(dtrIva("mi_indetr")) / 100, TrovaNdec(NTSCInt(dtrCF("pn_codvalu"))))
+      End If
+      lRiga += 1
+      AggiungiRigaIva(dttPrinot, dtrCF, dtrIva, lRiga, dtrIva("mi_conto"), NTSCDec(dtrIva("mi_importo")) - dIndetr, NTSCDec(dtrIva("mi_impval")) - dIndetrVal)
+      If dIndetr <> 0 OrElse dIndetrVal <> 0 Then
+        lRiga += 1
+        AggiungiRigaIva(dttPrinot, dtrCF, dtrIva, lRiga, dtrControp(0)("pn_conto"), dIndetr, dIndetrVal)
+      End If
+    Next
+  End Sub
+
+  ''' <summary>Adds line lRiga of VAT row dtrIva on account lConto, side mi_darave, from the header's line dtrCF, with no partita.</summary>
+  Private Sub AggiungiRigaIva(ByVal dttPrinot As DataTable, ByVal dtrCF As DataRow, ByVal dtrIva As DataRow, ByVal lRiga As Integer, _
+                              ByVal lConto As Integer, ByVal dImporto As Decimal, ByVal dImpval As Decimal)
+    Dim dtr As DataRow = dttPrinot.Rows.Add(dtrCF.ItemArray)
+    Dim nSegno As Integer = If(dtrIva("mi_darave").ToString = "D", 1, -1)
+    dtr("pn_riga") = lRiga : dtr("pn_conto") = lConto : dtr("pn_controp") = dtrCF("pn_conto") : dtr("pn_darave") = dtrIva("mi_darave")
+    dtr("pn_dare") = If(nSegno = 1, dImporto, 0) : dtr("pn_avere") = If(nSegno = 1, 0, dImporto) : dtr("pn_importo") = dImporto * nSegno
+    dtr("pn_dareval") = If(nSegno = 1, dImpval, 0) : dtr("pn_avereval") = If(nSegno = 1, 0, dImpval) : dtr("pn_impval") = dImpval * nSegno
+    dtr("pn_rigaiva") = dtrIva("mi_riga") : dtr("pn_codiva") = dtrIva("mi_codiva") : dtr("pn_aliqiva") = dtrIva("mi_aliqiva")
+    dtr("pn_indetr") = dtrIva("mi_indetr") : dtr("pn_imponib") = dtrIva("mi_imponib") : dtr("pn_imponibval") = dtrIva("mi_imponibval")
+    dtr("pn_tipacq") = dtrIva("mi_tipacq") : dtr("pn_tregiva") = dtrIva("mi_tregiva") : dtr("pn_nregiva") = dtrIva("mi_nregiva")
+    dtr("pn_annpar") = 0 : dtr("pn_alfpar") = " " : dtr("pn_numpar") = 0 : dtr("pn_partite") = "N" : dtr("pn_scadenz") = "N" : dtr("pn_csriga") = 0
+  End Sub
 
   ''' <summary>Writes every row of dtt into strTabella, replacing the rows with the same primary key (a withholding note, used good or asset movement of another registration taken over by this one, an open item of another registration's partita).</summary>
   Protected Sub RiscriviRighe(ByVal dtt As DataTable, ByVal strTabella As String)

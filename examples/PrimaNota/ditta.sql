@@ -189,6 +189,11 @@ insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causal
 insert into moviva (codditt, mi_datreg, mi_numreg, mi_riga, mi_conto, mi_contocf, mi_controp, mi_darave, mi_codiva, mi_aliqiva,
                     mi_imponib, mi_importo, mi_tregiva, mi_nregiva, mi_numpro, mi_datdoc, mi_numdoc, mi_datreg3, mi_flcee, mi_flrsm1, mi_flrsm2) values
   ('PROVA', '2026-01-20', 201, 1, 3020, 13001, 3010, 'A', 50, 22, 1000, 220, 'V', 5, 1, '2026-01-20', 1, '2026-01-20', 'M', 'O', 'N');
+-- Its VAT row's journal line (made anew at each save, out of the grid), so the invoice balances.
+insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_descauc, pn_descr, pn_conto, pn_controp,
+                    pn_darave, pn_dare, pn_avere, pn_importo, pn_datdoc, pn_numdoc, pn_tregiva, pn_nregiva, pn_numpro, pn_contocf,
+                    pn_rigaiva, pn_codiva, pn_aliqiva, pn_imponib) values
+  ('PROVA', '2026-01-20', 201, 3, 2026, 201, 'Fattura di vendita', 'Fattura 1 del 20/01/2026', 3020, 13001, 'A', 0, 220, -220, '2026-01-20', 1, 'V', 5, 1, 13001, 1, 50, 22, 1000);
 insert into scaden (codditt, sc_conto, sc_annpar, sc_alfpar, sc_numpar, sc_numrata, sc_datreg, sc_numreg, sc_datsca, sc_causale,
                     sc_darave, sc_importo, sc_importoda, sc_impfat, sc_datdoc, sc_numdoc, sc_codpaga, sc_tippaga, sc_codstpg) values
   ('PROVA', 13001, 2026, ' ', 1, 1, '2026-01-20', 201, '2026-02-28', 201, 'D', 610, 610, 1220, '2026-01-20', 1, 201, 3, 1),

@@ -281,6 +281,22 @@ Public Class IvaTests
     Dim dttIva As DataTable = h.oPrin.oCldPrin.OpenRecordset("SELECT * FROM moviva WHERE codditt = 'PROVA' AND mi_datreg = @p0 AND " & _
                                                                "mi_numreg = @p1 ORDER BY mi_riga", CDate("20/01/2026"), lNumreg)
     Assert.Equal({"1 2110 41", "2 2110 22", "3 2120 41"}, dttIva.Rows.Cast(Of DataRow).Select(Function(r) r("mi_riga").ToString & " " & r("mi_conto").ToString & " " & r("mi_codiva").ToString).ToArray)
+    ' The reverse-charge row and its copy both have their journal lines, so the journal balances.
+    Assert.Equal({"12501 -1122.00 0", "2210 1100.00 0", "2110 220.00 1", "2110 22.00 2", "2120 -220.00 3"}, Righe(h, lNumreg))
+    ' A causal of type E with no second register: the reverse-charge row, out of the totals, has no line.
+    fx.Esegui("INSERT INTO tabcauc (codditt, tb_codcauc, tb_descauc, tb_tipmov, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) VALUES " & _
+              "('PROVA', 112, 'Acquisto estero senza integrazione', 'E', 'A', 1, 2110, 'D') ON CONFLICT DO NOTHING; " & _
+              "INSERT INTO caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) VALUES " & _
+              "('PROVA', 112, 1, 1, 'F', 0, 'A'), ('PROVA', 112, 2, 2, 'S', 2210, 'D') ON CONFLICT DO NOTHING")
+    Dim h2 As New Host(fx)
+    ds = NuovaFattura(h2, 112, 12501, 1122D)
+    RigaIva(ds, 41, 1000D)
+    RigaIva(ds, 22, 100D)
+    AggiungiRiga(ds, 2210, 1100D, 0)
+    Assert.False(h2.oPrin.TestPresalva("N"))
+    Assert.Contains("chiave di attivazione", h2.lstEventi.Last.strMessage)
+    Assert.True(h2.oPrin.Salva("N"), h2.Messaggi())
+    Assert.Equal({"12501 -1122.00 0", "2210 1100.00 0", "2110 22.00 2"}, Righe(h2, h2.oPrin.lNumeroReg))
   End Sub
 
   <Fact>
@@ -312,6 +328,45 @@ Public Class IvaTests
     Assert.Equal(1, ds.Tables("MOVIVA").Rows.Count)
     Assert.True(h.oPrin.TestPreSalvaRigaIva(), h.Messaggi())
     Assert.True(h.oPrin.CastellettoIvaCambiato())
+  End Sub
+
+  ''' <summary>The saved journal lines of registration lNumreg of 20/01/2026: account, signed amount and VAT row, in order.</summary>
+  Private Shared Function Righe(ByVal h As Host, ByVal lNumreg As Integer) As String()
+    Return h.oPrin.oCldPrin.OpenRecordset("SELECT pn_conto || ' ' || pn_importo || ' ' || pn_rigaiva AS riga FROM prinot WHERE codditt = 'PROVA' AND " & _
+                                          "pn_datreg = '2026-01-20' AND pn_numreg = @p0 ORDER BY pn_riga", lNumreg).AsEnumerable.Select(Function(r) CStr(r(0))).ToArray
+  End Function
+
+  <Fact>
+  Public Sub AcquistoConIvaIndetraibileSalvaLeRigheIvaQuadrateConESenzaGirocontoERisalvaUguale()
+    Try
+      For Each bGiro As Boolean In {True, False}
+        If Not bGiro Then fx.Esegui("INSERT INTO settings (codditt, st_prog, st_sezione, st_sottosez, st_chiave, st_valore) VALUES " & _
+                                    "('PROVA', 'BSCGPRIN', 'OPZIONI', '.', 'GiroIvaIndetrAutom', '0')")
+        Dim h As New Host(fx)
+        Dim ds As DataSet = NuovaFattura(h, 102, 12501, 1342D)
+        Assert.Equal(bGiro, h.oPrin.bGiroAutom)
+        RigaIva(ds, 22, 800D)
+        RigaIva(ds, 40, 300D)
+        AggiungiRiga(ds, 2210, 1100D, 0)
+        Assert.False(h.oPrin.TestPresalva("N"))
+        Assert.Contains("chiave di attivazione", h.lstEventi.Last.strMessage)
+        Assert.True(h.oPrin.Salva("N"), h.Messaggi())
+        Dim lNumreg As Integer = h.oPrin.lNumeroReg
+        ' VAT 176 + 66 on the VAT account; with the giro, 40% of 66 (26.40) goes on to the cost account.
+        Dim aRighe() As String = Righe(h, lNumreg)
+        Assert.Equal(If(bGiro, {"12501 -1342.00 0", "2210 1100.00 0", "2110 176.00 1", "2110 39.60 2", "2210 26.40 2"}, _
+                               {"12501 -1342.00 0", "2210 1100.00 0", "2110 176.00 1", "2110 66.00 2"}), aRighe)
+        ' Reopened, the grid holds its own line only; saved again, the lines are the same.
+        ds = Apri(h, "20/01/2026", lNumreg)
+        Assert.Equal(1, ds.Tables("PRINOT").Select("pn_riga > 0").Length)
+        h.oPrin.edTotdoc_Validated(1342D)
+        Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
+        Assert.True(h.oPrin.Salva("M"), h.Messaggi())
+        Assert.Equal(aRighe, Righe(h, lNumreg))
+      Next
+    Finally
+      fx.Esegui("DELETE FROM settings WHERE st_chiave = 'GiroIvaIndetrAutom'")
+    End Try
   End Sub
 
   ''' <summary>A deferred-VAT invoice (causal 104) to customer 12001 of 1000 + 22% VAT, saved; its number.</summary>
