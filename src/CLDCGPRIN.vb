@@ -328,13 +328,15 @@ Partial Public Class CLDCGPRIN
                                  ByVal nRegiva2 As Integer, ByVal bGiroAutom As Boolean)
     Dim dtrControp() As DataRow = dttPrinot.Select("pn_riga > 1 AND pn_conto <> 0", "pn_riga")
     Dim lRiga As Integer = NTSCInt(dttPrinot.Compute("MAX(pn_riga)", ""))
+    Dim nDec As Integer = TrovaNdec(0)
+    Dim nDecVal As Integer = TrovaNdec(NTSCInt(dtrCF("pn_codvalu")))
     For Each dtrIva As DataRow In dttMoviva.Select("mi_darave IN ('D', 'A')", "mi_riga")
       If nRegiva2 = 0 AndAlso dtrCF("xx_tipmov").ToString = "E" AndAlso dtrIva("xx_revcharge").ToString <> "N" Then Continue For
       Dim dIndetr As Decimal = 0
       Dim dIndetrVal As Decimal = 0
       If bGiroAutom AndAlso dtrControp.Length > 0 AndAlso dtrIva("mi_darave").ToString = "D" Then
-        dIndetr = ArrDblEcc(NTSCDec(dtrIva("mi_importo")) * NTSCDec(dtrIva("mi_indetr")) / 100, TrovaNdec(0))
-        dIndetrVal = ArrDblEcc(NTSCDec(dtrIva("mi_impval")) * NTSCDec(dtrIva("mi_indetr")) / 100, TrovaNdec(NTSCInt(dtrCF("pn_codvalu"))))
+        dIndetr = ArrDblEcc(NTSCDec(dtrIva("mi_importo")) * NTSCDec(dtrIva("mi_indetr")) / 100, nDec)
+        dIndetrVal = ArrDblEcc(NTSCDec(dtrIva("mi_impval")) * NTSCDec(dtrIva("mi_indetr")) / 100, nDecVal)
       End If
       lRiga += 1
       AggiungiRigaIva(dttPrinot, dtrCF, dtrIva, lRiga, dtrIva("mi_conto"), NTSCDec(dtrIva("mi_importo")) - dIndetr, NTSCDec(dtrIva("mi_impval")) - dIndetrVal)
