@@ -252,7 +252,7 @@ Partial Public Class CLECGPRIN
                 If dtPrinot.Select("pn_riga > 0").Length < 2 And lConto = 0 And bRegistrazIva And strTipoContoCf <> "S" And bRegIvaProponiControp Then
 
                     'propongo sempre l'ultimo conto di contropartita utilizzato con questo causale+cf indicato
-                    If NTSCInt(dtPrinot.Select("pn_riga > 0")(lCont).Item("pn_csriga")) = 0 Or (NTSCInt(rLastar.Item("cs_autconto")) = -1) Or (NTSCInt(rLastar.Item("cs_autconto")) = 1) Then
+                    If NTSCInt(dtPrinot.Select("pn_riga > 0")(0).Item("pn_csriga")) = 0 Or (NTSCInt(rLastar.Item("cs_autconto")) = -1) Or (NTSCInt(rLastar.Item("cs_autconto")) = 1) Then
                         lConto = oCldPrin.RegIvaGetLastContropUsata(strDittaCorrente, lContoCF, NTSCInt(dttTabcauc.Rows(0).Item("tb_codcauc")))
                     End If
                 End If

@@ -98,7 +98,7 @@ Partial Public Class CLECGPRIN
 					vRows(IndR).Delete()
 				Next
 				
-				vRows = dsShared.Tables("RITENUT").Select("rt_datreg = " & CLN__STD.CDataSQL(strDatreg) & " AND rt_numreg = " & lNumeroReg.ToString & " AND rt_rigareg = 1")
+				vRows = dsShared.Tables("RITENUT").Select("rt_datreg = " & CLN__STD.CDataSQL(strDatreg) & " AND rt_numreg = " & lNumeroReg.ToString & " AND rt_rigareg = " & nPnriga.ToString)
 				For IndR = 0 To vRows.Length - 1
 					vRows(IndR).Delete()
 				Next

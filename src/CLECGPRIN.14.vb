@@ -92,6 +92,7 @@ Partial Public Class CLECGPRIN
                 strObbnpro = dttTabcauc.Rows(0).Item("tb_obbnpro").ToString
                 strGestdtciva = dttTabcauc.Rows(0).Item("tb_gestdtciva").ToString
                 strTipoDocIva = dttTabcauc.Rows(0).Item("tb_tdociva").ToString
+                bCausaleSpecifica = False
                 If dttTabcauc.Rows(0).Item("tb_codpcon").ToString.Trim <> "" Then
                     If dttTabcauc.Rows(0).Item("tb_codpcon").ToString.Trim.ToUpper <> strCodpcon.ToUpper Then
                         ThrowRemoteEvent(New NTSEventArgs("", _

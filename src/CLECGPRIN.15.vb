@@ -377,6 +377,7 @@ Partial Public Class CLECGPRIN
                                         strSerieProt2 = " "
                                         strSerieProt3 = " "
                                         bIvaAgricola = False
+                                        Return False
                                     Else
                                         movimento = True
                                     End If

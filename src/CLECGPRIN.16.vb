@@ -77,8 +77,8 @@ Partial Public Class CLECGPRIN
               Dim evnt As New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127982285774218750, _
                 "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è associato ad una attività diversa da quello del registro IVA 1: proseguo?"))
               ThrowRemoteEvent(evnt)
-              ' If the user answers NO, the second-register fields are cleared and the activity
-              ' data is left as it was.
+              ' If the user answers NO, the second-register fields are cleared, the activity
+              ' data is left as it was and the register is refused.
               If evnt.RetValue = "NO" Then
                 nRegiva2 = 0
                 nNumpro2 = 0
@@ -89,6 +89,7 @@ Partial Public Class CLECGPRIN
                 strSerieProt22 = " "
                 strSerieProt23 = " "
                 bIvaAgricola = False
+                Return False
               Else
                 bRefreshauz = True
               End If

@@ -172,11 +172,11 @@ Partial Public Class CLECGPRIN
 
 	Public Overridable Sub TestSetControp()
 		Try
-		If dsShared.Tables("PRINOT").Select("pn_riga > 0 AND pn_conto <> 0 and pn_importo <> 0").Length = 2 Then
-			' This uses the first two rows of the table, not necessarily the two rows counted by
-			' the filter.
-			dsShared.Tables("PRINOT").Rows(0)("pn_controp") = dsShared.Tables("PRINOT").Rows(1)("pn_conto")
-			dsShared.Tables("PRINOT").Rows(1)("pn_controp") = dsShared.Tables("PRINOT").Rows(0)("pn_conto")
+		Dim dtrRighe() As DataRow = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND pn_conto <> 0 and pn_importo <> 0")
+		If dtrRighe.Length = 2 Then
+			' Each of the two rows counted by the filter takes the other's account.
+			dtrRighe(0)("pn_controp") = dtrRighe(1)("pn_conto")
+			dtrRighe(1)("pn_controp") = dtrRighe(0)("pn_conto")
 			dsShared.Tables("PRINOT").AcceptChanges()
 		End If
 

@@ -294,7 +294,7 @@ Partial Public Class CLECGPRIN
             If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";") > -1 Then
                 ' Consumes the marker that BeforeColUpdate_MOVIVA leaves when the value did not
                 ' change, so the column's After handler is skipped for that edit.
-                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length - 1)
+                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length + 1)
                 Exit Sub
             End If
 

@@ -137,9 +137,10 @@ Partial Public Class CLECGPRIN
                 ' current line.
                 ds1.Tables.Clear()
 
-                ' If loading fails, the log is closed and processing stops, so rows already
-                ' matched are left in ds.
+                ' If loading fails, the file and the log are closed and processing stops, so rows
+                ' already matched are left in ds.
                 If oCldPrin.Apri_Carica_Scaden(ds1, strDittaCorrente, "", 0, True, 0, strPnint, strCriteri) = False Then
+                    Sr.Close()
                     LogStop()
                     Return False
                 End If
@@ -246,7 +247,7 @@ NextRecord:
                     'Leggo il record con il tipo record = "59" che contiene le modalità di pagamento
                     Do
                         strRiga = Sr.ReadLine
-                    Loop Until Left(strRiga, 3) = " 59"
+                    Loop Until strRiga Is Nothing OrElse Left(strRiga, 3) = " 59"
                     ' If the account field is not numeric, a warning is raised and only this
                     ' record is skipped.
                     If Not IsNumeric(Mid(strRiga, 66, 9)) Then
@@ -267,8 +268,8 @@ NextRecord:
 
                         ds1.Tables.Clear()
 
-                        ' If loading fails, this returns False without closing the reader.
-                        If oCldPrin.Apri_Carica_Scaden(ds1, strDittaCorrente, "", 0, True, 0, strPnint, strCriteri) = False Then Return False
+                        ' If loading fails, the reader is closed and this returns False.
+                        If oCldPrin.Apri_Carica_Scaden(ds1, strDittaCorrente, "", 0, True, 0, strPnint, strCriteri) = False Then Sr.Close() : Return False
 
                         'Se non esiste lo scadenzario
                         If ds1.Tables(0).Rows.Count = 0 Then

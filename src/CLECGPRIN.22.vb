@@ -134,9 +134,10 @@ Partial Public Class CLECGPRIN
                         ' instalments (sc_flsaldato = 'N', sc_codincdiff = 0) can match.
                         strWhere = "sc_conto = " + lNumPar.ToString + "§" + "sc_annpar = " + iAnnoPar.ToString + "§" + "sc_alfpar = '" + strNumPar.Replace("'", "''") + "'" + "§" + "sc_numpar = " + nNumRat.ToString + "§" + "sc_numrata = " + nRigaDiSelezione.ToString + "§" + "sc_codincdiff = 0§sc_flsaldato = 'N'"
                         myTable.Tables.Clear()
-                        ' A load failure ends the whole import with False. Rows already added to
-                        ' ds for earlier records stay there.
+                        ' A load failure closes the file and ends the whole import with False. Rows
+                        ' already added to ds for earlier records stay there.
                         If Not oCldPrin.Apri_Carica_Scaden(myTable, strDittaCorrente, "", 0, True, 0, strPnint, strWhere) Then
+                            oSR.Close()
                             SelezScadFase1_PVR = False
                             Exit Function
                         End If

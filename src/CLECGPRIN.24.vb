@@ -310,9 +310,9 @@ Partial Public Class CLECGPRIN
                     .Item("pn_conto") = lContoCassa
 
                     If bValuta Then
-                        ' The test reads pn_codvalu of the row just added, so it depends on that
-                        ' column's default. The currency line is kept only when nValuta and
-                        ' dCambio are both non-zero and that code matches nValuta.
+                        ' The test reads pn_codvalu of the row just added, which OnAddNewRowPRINOT
+                        ' set to nValuta when pn_datreg was written. The currency line is kept only
+                        ' when nValuta and dCambio are both non-zero and that code matches nValuta.
                         If nValuta = 0 Or dCambio = 0 Or NTSCInt(.Item("pn_codvalu")) <> nValuta Then bValuta = False
                     End If
 

@@ -1091,7 +1091,8 @@ Partial Public Class CLECGPRIN
 						nTotDocControlla = nTotDocCG + nTotImpControlla
 
 						' Test di sforamento
-						nPercImportoUtilizzato = ArrDbl(nTotDocControlla / nDecMaxDoc * 100, 2)
+						' A declaration with no ceiling (0) has no share of it to use.
+						If nDecMaxDoc <> 0 Then nPercImportoUtilizzato = ArrDbl(nTotDocControlla / nDecMaxDoc * 100, 2)
 						If nPercImportoUtilizzato > dPercControlloImportoDich Then
 							If nPercImportoUtilizzato > 100 Then
 								MsgConfirmDic = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130433199329532511, "ATTENZIONE" & vbCrLf & "Il presente documento provoca uno SFORAMENTO nel plafond della dichiarazione di intento." & vbCrLf & "Plafond dichiarazione:  " & CStr(nDecMaxDoc) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(nDecMaxDoc - nTotDocControlla) & vbCrLf & "Confermare comunque l'inserimento del documento?"))

@@ -132,7 +132,7 @@ Partial Public Class CLECGPRIN
 				For nIndice = 0 To dsShared.Tables("PRINOT").Rows.Count() - 1
 					' Rows with a non-positive pn_riga are skipped here and in every filter, which
 					' all require pn_riga > 0.
-					If NTSCInt(dsShared.Tables("PRINOT").Rows(nIndice)("pn_riga")) < 0 Then Continue For
+					If NTSCInt(dsShared.Tables("PRINOT").Rows(nIndice)("pn_riga")) <= 0 Then Continue For
 
 					Dim drTestaPartita As DataRow = dsShared.Tables("PRINOT").Rows(nIndice)
 

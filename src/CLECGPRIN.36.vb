@@ -121,7 +121,7 @@ Partial Public Class CLECGPRIN
           If e.RetValue <> "YES" Then
             Exit Sub
           End If
-          ThrowRemoteEvent(New NTSEventArgs("VISPEANPE:", lCodClifor.ToString))
+          ThrowRemoteEvent(New NTSEventArgs("VISPEANPE:", lConto.ToString))
         Loop
 
         '-- VERIFICA SE ESISTE GIA' LA RITENUTA/PERCIPIENTE
@@ -284,13 +284,10 @@ Partial Public Class CLECGPRIN
                   ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032685976000, "Codice tributo |" & .Item("rt_7cdtri").ToString & "| inesistente")))
                   .Item("rt_7cdtri") = ""
                   AdoAssStats.Clear()
-                  ' Unlike a bad compensation reason, a bad tax code ends the method.
-                  ' RitenuteCalcolaTotali, the final AcceptChanges and the VISRITFAT totals event
-                  ' are all skipped.
-                  Exit Sub
+                Else
+                  .Item("xx_7cdtri") = AdoAssStats.Rows(0).Item("tb_destrib").ToString
+                  AdoAssStats.Clear()
                 End If
-                .Item("xx_7cdtri") = AdoAssStats.Rows(0).Item("tb_destrib").ToString
-                AdoAssStats.Clear()
               End If
               RitenuteCalcolaTotali(dsShared.Tables("RITENUT").Rows(dsShared.Tables("RITENUT").Rows.Count - 1), 0)
             End With

@@ -21,7 +21,7 @@ Partial Public Class CLECGPRIN
             ' current one, so an edit that changed nothing is consumed here without setting the
             ' change flag or raising GRIAGG.
             If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";") > -1 Then
-                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length - 1)
+                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length + 1)
                 Exit Sub
             End If
             bPrinHasChanges = True
@@ -317,11 +317,13 @@ Partial Public Class CLECGPRIN
 
         Dim dttRitTrac As New DataTable
         Try
-            ' Code "0" means no withholding type: description and both percentages are cleared.
+            ' Code "0" means no withholding type: description and both percentages are cleared,
+            ' and the amounts are worked out again.
             If e.ProposedValue.ToString = "0" Then
                 e.Row("xx_codrtac") = ""
                 e.Row("rx_percomp") = 0
                 e.Row("rx_perrite") = 0
+                frmPrftCalcolaImporti(e.Row)
                 Exit Sub
             Else
                 oCldPrin.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABRTAC", "N", String.Empty, dttRitTrac, "", "", "")

@@ -49,7 +49,7 @@ Partial Public Class CLECGPRIN
             ' A marker for this column means the edit kept the same value. The marker is consumed,
             ' the document is not flagged as changed, and no per-column handler runs.
             If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";") > -1 Then
-                strPrevCelValue = strPrevCelValue.Remove(Me.strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length - 1)
+                strPrevCelValue = strPrevCelValue.Remove(Me.strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length + 1)
                 Exit Sub
             Else
                 bPrinHasChanges = True
@@ -384,7 +384,7 @@ Partial Public Class CLECGPRIN
         Try
 
             If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";") > -1 Then
-                strPrevCelValue = strPrevCelValue.Remove(Me.strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length - 1)
+                strPrevCelValue = strPrevCelValue.Remove(Me.strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper + ";"), e.Column.ColumnName.ToUpper.Length + 1)
                 Exit Sub
             Else
                 bPrinHasChanges = True

@@ -341,7 +341,7 @@ Partial Public Class CLECGPRIN
             If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";") > -1 Then
                 ' A column already marked as unchanged in the before handler has its marker
                 ' removed, and no change is flagged for it.
-                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length - 1)
+                strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length + 1)
                 Exit Sub
             End If
 

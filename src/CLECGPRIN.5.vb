@@ -45,7 +45,9 @@ Partial Public Class CLECGPRIN
 		Catch ex As Exception
 			' GestErrorCallThrow decides whether the error is rethrown to the caller or only sent
 			' to the interface as a remote event. Here and in every other handler, the row change
-			' goes ahead when the error is not rethrown.
+			' goes ahead when the error is not rethrown. Validation suspended for the new rate is
+			' resumed.
+			bNonValidare = False
 			If CLN__STD.GestErrorCallThrow() Then
 				Throw New NTSException(CLN__STD.GestError(ex, Me, "", oApp.InfoError, "", False))
 			Else
@@ -174,7 +176,7 @@ Partial Public Class CLECGPRIN
 			' A column whose upper-case name followed by ";" is listed in strPrevCelValue skips
 			' all processing for this one change, and its entry is then removed from the list.
 			If strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";") > -1 Then
-				strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length - 1)
+				strPrevCelValue = strPrevCelValue.Remove(strPrevCelValue.IndexOf(e.Column.ColumnName.ToUpper & ";"), e.Column.ColumnName.ToUpper.Length + 1)
 				Exit Sub
 			End If
 

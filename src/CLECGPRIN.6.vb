@@ -162,7 +162,7 @@ Partial Public Class CLECGPRIN
                 If NTSCDec(e.Row.Item("pn_avere")) <> dTmp Then
                     e.Row.Item("pn_avere") = dTmp
                 End If
-                If e.Row.Item("pn_darave").ToString <> "D" Then e.Row.Item("pn_darave") = "A"
+                If e.Row.Item("pn_darave").ToString <> "A" Then e.Row.Item("pn_darave") = "A"
             End If
 
             If NTSCDec(e.ProposedValue) <> 0 Then

@@ -24,9 +24,9 @@ Partial Public Class CLECGPRIN
         Try
 
             'personalizzazioni contabilità generale
-            bSaldaESpezzaAutScadenzaUnica = oCldPrin.GetSettingBusDitt(strDittaCorrente, "BSCGPRIN", "OPZIONI", ".", "SaldaESpezzaAutScadenzaUnica", "0", " ", "0")
+            bSaldaESpezzaAutScadenzaUnica = oCldPrin.GetSettingBusDitt(strDitta, "BSCGPRIN", "OPZIONI", ".", "SaldaESpezzaAutScadenzaUnica", "0", " ", "0")
 
-            oCldPrin.ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttAnadita, "", "", "")
+            oCldPrin.ValCodiceDb("1", strDitta, "TABPECG", "N", "", dttAnadita, "", "", "")
             If dttAnadita.Rows.Count = 0 Then
                 Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 100000000000000000, "Non è stata configurata la tabella 'Personalizzazioni Contabilità Generale'. Impossibile continuare.")))
                 Return False
@@ -42,7 +42,7 @@ Partial Public Class CLECGPRIN
                     ' when no account is set.
                     lContrcontoIVA = NTSCInt(dttAnadita.Rows(0)("tb_contrivasplit"))
                     If lContrcontoIVA <> 0 Then
-                        lContoIVASplitPayment = oCldPrin.TrovaContoDaCodcontr(strDittaCorrente, lContrcontoIVA)
+                        lContoIVASplitPayment = oCldPrin.TrovaContoDaCodcontr(strDitta, lContrcontoIVA)
                     End If
                 End If
             Else

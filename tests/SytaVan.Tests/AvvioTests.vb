@@ -24,8 +24,8 @@ Public Class AvvioTests
 
   <Fact>
   Public Sub LeggiDatiDittaSenzaPersonalizzazioniRifiuta()
+    ' Read after the demo company, whose settings it must not take.
     Dim h As New Host(fx)
-    h.oPrin.strDittaCorrente = "NESSUNA"
     Assert.False(h.oPrin.LeggiDatiDitta("NESSUNA", Nothing))
     Assert.Contains("Personalizzazioni Contabilità Generale", h.Messaggi())
   End Sub

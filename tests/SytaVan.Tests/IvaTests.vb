@@ -136,6 +136,13 @@ Public Class IvaTests
     Assert.False(h.oPrin.TestPresalva("M"))
     Assert.Contains("SFORAMENTO", h.lstEventi.Last.strMessage)
     Assert.Contains("Plafond utilizzato:     6000", h.lstEventi.Last.strMessage)
+    ' A declaration with no ceiling has none to go over.
+    fx.Esegui("UPDATE dichint SET di_impmaxplaf = 0 WHERE di_conto = 12002")
+    Try
+      Assert.True(h.oPrin.TestPresalva("M"), h.Messaggi())
+    Finally
+      fx.Esegui("UPDATE dichint SET di_impmaxplaf = 5000 WHERE di_conto = 12002")
+    End Try
     ' A declaration that does not exist is refused; with none attached the user is asked.
     h.oPrin.lNumDic = 2
     Assert.False(h.oPrin.TestPresalva("M"))
@@ -468,10 +475,16 @@ Public Class IvaTests
       Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
       Assert.True(h.oPrin.edNumpro2_Validated(40, 0))
       Assert.Contains("40/RC| (registro tipo |'V'|) è già stato utilizzato".Replace("|", ""), h.Messaggi())
-      ' A second register of another activity than the first's is questioned.
+      ' A second register of another activity than the first's is questioned; NO refuses it.
       h.strRisposta = "NO"
-      Assert.True(h.oPrin.edRegiva2_Validated(2, 2026, strDesatti, False, False))
+      Assert.False(h.oPrin.edRegiva2_Validated(2, 2026, strDesatti, False, False))
       Assert.Contains("attività diversa da quello del registro IVA 1", String.Join("|", h.lstEventi.Select(Function(e) e.strMessage)))
+      Assert.Equal(0, h.oPrin.nRegiva2)
+      ' So is a first register of another activity than the second's.
+      h.oPrin.nRegiva2 = 1
+      Assert.False(h.oPrin.edRegiva1_Validated(3, 2026, strDesatti, False, False))
+      Assert.Contains("attività diversa da quello del registro IVA 2", h.lstEventi.Last.strMessage)
+      Assert.Equal(0, h.oPrin.nRegiva1)
     Finally
       fx.Esegui("DELETE FROM moviva WHERE mi_numreg = 902")
     End Try

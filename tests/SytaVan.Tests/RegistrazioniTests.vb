@@ -124,6 +124,17 @@ Public Class RegistrazioniTests
     Assert.Equal({"A", "A"}, {CStr(dtrAvere("xx_daraved")), CStr(dtrAvere("pn_darave"))})
     dtrAvere("xx_importoda") = 300D
     Assert.Equal({0D, 300D}, {CDec(dtrAvere("pn_dare")), CDec(dtrAvere("pn_avere"))})
+    ' After that chart-specific causal, an ordinary one finds its line's account through the
+    ' contract (10, split payment: 2702), not in the code 5 of the line.
+    fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc) values ('PROVA', 3, 'Giroconto da contratto') on conflict do nothing; " & _
+              "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_ccd, cs_cd, cs_darave) values ('PROVA', 3, 1, 1, 'S', 10, 5, 'D') on conflict do nothing")
+    ds = Apri(h, "20/01/2026", 0)
+    Assert.True(h.oPrin.edCausale_Validated(2, ""), h.Messaggi())
+    Assert.True(h.oPrin.edCausale_Validated(3, ""), h.Messaggi())
+    Dim dtrContr As DataRow = ds.Tables("PRINOT").NewRow
+    ds.Tables("PRINOT").Rows.Add(dtrContr)
+    h.oPrin.CompilaRigaDaCaucset(False, dtrContr)
+    Assert.Equal(2702, CInt(dtrContr("pn_conto")))
   End Sub
 
   <Fact>

@@ -87,6 +87,11 @@ Public Class RitenuteTests
     Assert.Equal(200D, CDec(dtr("rt_ritenut")))
     Assert.Equal(800D, CDec(dtr("rt_totdoc")))
     Assert.Equal("1040", CStr(dtr("rt_7cdtri")))
+    ' The note's withholding goes with its line 1, not with the cost line.
+    h.oPrin.grvContrCancellaRigheCollegate(2)
+    Assert.Equal(1, ds.Tables("RITENUT").Rows.Count)
+    h.oPrin.grvContrCancellaRigheCollegate(1)
+    Assert.Empty(ds.Tables("RITENUT").Rows)
   End Sub
 
   <Fact>
@@ -226,6 +231,7 @@ Public Class RitenuteTests
       Dim dtr As DataRow = h.oPrin.dsShared.Tables("RITENUT").Rows(0)
       Assert.Equal(2, CInt(dtr("rt_conto")))
       Assert.Equal(100D, CDec(dtr("rt_ritenut")))
+      Assert.Equal("14002", h.lstEventi.First(Function(e) e.strTipo = "VISPEANPE:").strMessage)
     Finally
       fx.Esegui("DELETE FROM percip WHERE codditt = 'PROVA' AND pe_codper = 2")
     End Try
@@ -493,6 +499,7 @@ Public Class RitenuteTests
     Assert.Equal(200D, CDec(dtr("rx_ritenut")))
     ' An issued invoice needs its subjection type; a received one with a withholding asks.
     dtr("rx_codrtac") = 0
+    Assert.Equal({0D, 1220D}, {CDec(dtr("rx_ritenut")), CDec(dtr("rx_netto"))})
     Assert.False(h.oPrin.frmPrftTestPreUnload(True, "1", dtr))
     dtr("rx_ritenut") = 100D
     h.strRisposta = "NO"

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading.Tasks
 
 ''' <summary>J12-J13: open items of an invoice, their settlement, payment files (PT, MAV, PVR).</summary>
 <Collection("db")>
@@ -111,6 +112,15 @@ Public Class ScadenzeTests
       ds = DaFile(h, Nothing, "VISSELMAV:", False, True, False, " IM", str14, str59)
       Assert.Equal(2, CInt(ds.Tables("SCADEN").Rows(0)("sc_numrata")))
       Assert.Equal("S", CStr(ds.Tables("SCADEN").Rows(0)("sc_flsaldato")))
+      ' A 14 record that the file ends before its 59 record is discarded.
+      Dim strFile As String = Path.GetTempFileName()
+      File.WriteAllLines(strFile, {" IM", str14})
+      h.dicRisposte("VISSELMAV:") = Function(e) strFile
+      Dim tsk As Task(Of Boolean) = Task.Run(Function() h.oPrin.SelezScadFase1(Nothing, False, False, True, False, 0, 0, 0, New DataSet, "", ""))
+      Assert.True(tsk.Wait(10000))
+      Assert.False(tsk.Result)
+      Assert.Contains("non contiene gli estremi", h.Messaggi())
+      File.Delete(strFile)
     Finally
       fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 202600001; DELETE FROM settings WHERE st_chiave LIKE 'BancopostaAdd%'")
     End Try
@@ -375,6 +385,9 @@ Public Class ScadenzeTests
       Assert.True(h.oPrin.SelezScadFase2(dtrCurr, False, lAbbAtt, lAbbPas, nRigaAbbuono, dsTmp, strTipoCF, strErr, 3001, 0, False, False, 0, 0D), strErr & h.Messaggi())
       Assert.Equal({125D, 100D}, {CDec(dtrCurr("pn_avere")), CDec(dtrCurr("pn_avereval"))})
       Assert.Equal(5D, CDec(ds.Tables("PRINOT").Select("pn_conto = 3041")(0)("pn_dare")))
+      ' The cash line is in the collection's currency.
+      Dim dtrCassa As DataRow = ds.Tables("PRINOT").Select("pn_conto = 3001")(0)
+      Assert.Equal({59D, 100D, 120D}, {CDec(dtrCassa("pn_codvalu")), CDec(dtrCassa("pn_dareval")), CDec(dtrCassa("pn_dare"))})
     Finally
       fx.Esegui("DELETE FROM scaden WHERE sc_numpar = 92; DELETE FROM tabvalu WHERE tb_codvalu = 59")
     End Try
