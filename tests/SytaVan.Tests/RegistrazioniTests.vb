@@ -80,6 +80,8 @@ Public Class RegistrazioniTests
     Dim strDes As String = ""
     Assert.True(h.oPrin.edCausale_Validated(2, strDes), h.Messaggi())
     Assert.Equal("Versamento in banca", strDes)
+    ' A line of no amount first: the contra accounts go to the two lines that have one.
+    AggiungiRiga(ds, 1020, 0, 0)
     AggiungiRiga(ds, 1010, 80D, 0)
     AggiungiRiga(ds, 1000, 0, 80D)
     Assert.False(h.oPrin.TestPresalva("N"))
@@ -88,9 +90,10 @@ Public Class RegistrazioniTests
     Dim lNuovo As Integer = lNumreg
     ds = Apri(h, "21/01/2026", lNumreg)
     Assert.Equal(lNuovo, lNumreg)
-    Assert.Equal(2, ds.Tables("PRINOT").Rows.Count)
-    Assert.Equal("Cassa", CStr(ds.Tables("PRINOT").Rows(1)("xx_conto")))
-    Assert.Equal(-80D, CDec(ds.Tables("PRINOT").Rows(1)("pn_importo")))
+    Assert.Equal(3, ds.Tables("PRINOT").Rows.Count)
+    Assert.Equal("Cassa", CStr(ds.Tables("PRINOT").Rows(2)("xx_conto")))
+    Assert.Equal(-80D, CDec(ds.Tables("PRINOT").Rows(2)("pn_importo")))
+    Assert.Equal({1000, 1010}, {CInt(ds.Tables("PRINOT").Rows(1)("pn_controp")), CInt(ds.Tables("PRINOT").Rows(2)("pn_controp"))})
   End Sub
 
   ''' <summary>Saves a new registration of causal 2 (debit 1010, credit 1000) on strDatreg, as after the licence's refusal; its number.</summary>
@@ -302,7 +305,7 @@ Public Class RegistrazioniTests
     fx.Esegui("insert into tabcauc (codditt, tb_codcauc, tb_descauc, tb_codpcon, tb_tipreg, tb_numregi, tb_contiva, tb_segnoiva) " & _
               "values ('PROVA', 11, 'Fattura senza ricavo', 'PCON', 'V', 1, 1300, 'A') on conflict do nothing; " & _
               "insert into caucset (codditt, cs_codcauc, cs_riga, cs_order, cs_tcd, cs_cd, cs_darave) values ('PROVA', 11, 1, 1, 'C', 0, 'D'), " & _
-              "('PROVA', 11, 2, 2, 'S', 0, 'A') on conflict do nothing; " & _
+              "('PROVA', 11, 2, 2, 'S', 0, 'A'), ('PROVA', 11, 3, 3, 'S', 0, 'A') on conflict do nothing; " & _
               "insert into prinot (codditt, pn_datreg, pn_numreg, pn_riga, pn_escomp, pn_causale, pn_conto) values " & _
               "('PROVA', '2026-01-02', 91, 1, 2026, 11, 11001), ('PROVA', '2026-01-02', 91, 2, 2026, 11, 1400) on conflict do nothing")
     Dim h As New Host(fx)
@@ -313,6 +316,9 @@ Public Class RegistrazioniTests
     ds.Tables("PRINOT").Rows.Add(dtr)
     h.oPrin.CompilaRigaDaCaucset(False, dtr)
     Assert.Equal(1400, CInt(dtr("pn_conto")))
+    ' A change of sequence on that only line moves it to the next template line.
+    h.oPrin.CompilaRigaDaCaucset(True, dtr)
+    Assert.Equal(3, CInt(dtr("pn_csriga")))
   End Sub
 
   <Fact>
