@@ -120,7 +120,7 @@ Public Class RitenuteTests
     h.oPrin.RitenutePag(14001, "Avv. Mario Rossi", 2, 1, 800D, "D", False, dtrF, False, False)
     Assert.Equal(800D, dResiduo)
     Assert.Equal(200D, h.oPrin.dTotRitenuta770)
-    ' The Enasarco total answered by the payment window is the one the causal's line takes (12.vb:521).
+    ' The Enasarco total answered by the payment window is the one the causal's line takes (CLECGPRIN.CompilaRigaDaCaucset.vb).
     Assert.Equal(15D, h.oPrin.dTotEnasarco)
     Riga(h, 4003, 0, 800D)
     Salva(h, "N")
