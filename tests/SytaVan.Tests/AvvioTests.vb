@@ -1,4 +1,4 @@
-''' <summary>J1: Init and the company settings.</summary>
+''' <summary>Init and the company settings.</summary>
 <Collection("db")>
 Public Class AvvioTests
   Private ReadOnly fx As DbFixture

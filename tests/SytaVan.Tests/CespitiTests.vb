@@ -1,4 +1,4 @@
-''' <summary>J17 fixed assets, J18 used goods (margin scheme), J20 analytic and sector checks.</summary>
+''' <summary>Fixed assets, used goods (margin scheme), analytic and sector checks.</summary>
 <Collection("db")>
 Public Class CespitiTests
   Private ReadOnly fx As DbFixture
@@ -59,7 +59,7 @@ Public Class CespitiTests
   End Sub
 
   <Fact>
-  Public Sub J17AcquistoCespitiDallaFinestraSalvatoERiaperto()
+  Public Sub AcquistoCespitiDallaFinestraSalvatoERiaperto()
     Dim h As Host = HostCespiti()
     Dim lNumreg As Integer
     Dim ds As DataSet = NuovaGiroconto(h, "10/02/2026", lNumreg)
@@ -254,7 +254,7 @@ Public Class CespitiTests
   End Function
 
   <Fact>
-  Public Sub J18VenditaBeneUsatoRifiutaIlGiaVendutoEDSalvataConLaRegistrazione()
+  Public Sub VenditaBeneUsatoRifiutaIlGiaVendutoEDSalvataConLaRegistrazione()
     Dim h As New Host(fx)
     Dim ds As DataSet = NuovaVenditaUsato(h)
     Assert.Equal("A", h.oPrin.strMargine)
@@ -354,7 +354,7 @@ Public Class CespitiTests
   End Function
 
   <Fact>
-  Public Sub J20AnaliticaRifiutaRigaNonQuadrataESalvaLeRighe()
+  Public Sub AnaliticaRifiutaRigaNonQuadrataESalvaLeRighe()
     Dim h As New Host(fx)
     h.oPrin.bModCI = True
     Dim lNumreg As Integer

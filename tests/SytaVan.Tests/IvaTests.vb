@@ -1,4 +1,4 @@
-''' <summary>J9, J10, J14, J19: VAT rows, registers and protocols, deferred VAT, intent declarations.</summary>
+''' <summary>VAT rows, registers and protocols, deferred VAT, intent declarations.</summary>
 <Collection("db")>
 Public Class IvaTests
   Private ReadOnly fx As DbFixture

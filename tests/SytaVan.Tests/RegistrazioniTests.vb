@@ -1,4 +1,4 @@
-''' <summary>J2-J8: registrations of the demo company (open, causal, lines, header, save, delete, lookups).</summary>
+''' <summary>Registrations of the demo company (open, causal, lines, header, save, delete, lookups).</summary>
 <Collection("db")>
 Public Class RegistrazioniTests
   Private ReadOnly fx As DbFixture

@@ -1,4 +1,4 @@
-''' <summary>J13: settlement of the instalments of a Ri.Ba. bank list (closing of the customers' c/RB account).</summary>
+''' <summary>Settlement of the instalments of a Ri.Ba. bank list (closing of the customers' c/RB account).</summary>
 <Collection("db")>
 Public Class RibaTests
   Private ReadOnly fx As DbFixture

@@ -1,4 +1,4 @@
-''' <summary>J15 withholding taxes and J16 professionals.</summary>
+''' <summary>Withholding taxes and professionals.</summary>
 <Collection("db")>
 Public Class RitenuteTests
   Private ReadOnly fx As DbFixture
@@ -55,7 +55,7 @@ Public Class RitenuteTests
     Assert.True(h.oPrin.Salva(strState), h.Messaggi())
   End Sub
 
-  ''' <summary>J15: a fee note of 1000 from the payee supplier, its withholding window confirmed; the saved note's rt_progr.</summary>
+  ''' <summary>A fee note of 1000 from the payee supplier, its withholding window confirmed; the saved note's rt_progr.</summary>
   Private Shared Function RegistraNotula(ByVal h As Host, ByVal strDatreg As String, ByRef lNumreg As Integer) As Integer
     lNumreg = 0
     Apri(h, strDatreg, lNumreg, 300)
@@ -73,7 +73,7 @@ Public Class RitenuteTests
   End Function
 
   <Fact>
-  Public Sub J15NotulaDelPercipienteRegistraLaRitenuta()
+  Public Sub NotulaDelPercipienteRegistraLaRitenuta()
     Dim h As New Host(fx)
     Dim lNumreg As Integer
     Dim lProgr As Integer = RegistraNotula(h, "10/03/2026", lNumreg)
@@ -95,7 +95,7 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
-  Public Sub J15PagamentoDellaNotulaScriveLaQuotaEBloccaLaCancellazione()
+  Public Sub PagamentoDellaNotulaScriveLaQuotaEBloccaLaCancellazione()
     Dim h As New Host(fx)
     Dim lNotula As Integer
     Dim lProgr As Integer = RegistraNotula(h, "11/03/2026", lNotula)
@@ -143,7 +143,7 @@ Public Class RitenuteTests
     Assert.Contains("la fattura è stata parzialmente o totalmente pagata", h.Messaggi())
   End Sub
 
-  ''' <summary>J15: a payment registration of dImporto on the payee's note lProgr, linked in the selection window; its number.</summary>
+  ''' <summary>A payment registration of dImporto on the payee's note lProgr, linked in the selection window; its number.</summary>
   Private Shared Function PagaNotula(ByVal h As Host, ByVal strDatreg As String, ByVal dImporto As Decimal, ByVal lProgr As Integer, _
                                      ByRef dResiduo As Decimal) As Integer
     Dim lNumreg As Integer = 0
@@ -280,7 +280,7 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
-  Public Sub J15FinestraRitenutaCalcolaLaRitenutaEChiedeCausaleETributo()
+  Public Sub FinestraRitenutaCalcolaLaRitenutaEChiedeCausaleETributo()
     Dim h As New Host(fx)
     Assert.Equal(1, h.oPrin.GetCodPercipiente("PROVA", 14001, False))
     Assert.Equal(0, h.oPrin.GetCodPercipiente("PROVA", 14002, False))
@@ -329,7 +329,7 @@ Public Class RitenuteTests
     Assert.Equal(0D, CDec(dtr("rt_compens")))
   End Sub
 
-  ''' <summary>J16: a fee invoice of 1000 + VAT 220 to the studio's customer, its invoice window confirmed; the registration number.</summary>
+  ''' <summary>A fee invoice of 1000 + VAT 220 to the studio's customer, its invoice window confirmed; the registration number.</summary>
   Private Shared Function RegistraParcella(ByVal h As Host, ByVal strDatreg As String) As Integer
     Dim lNumreg As Integer = 0
     Dim ds As DataSet = Apri(h, strDatreg, lNumreg, 310, 8192)
@@ -354,7 +354,7 @@ Public Class RitenuteTests
   End Function
 
   <Fact>
-  Public Sub J16ParcellaEIncassoConBancaEFatturaScelta()
+  Public Sub ParcellaEIncassoConBancaEFatturaScelta()
     Dim h As New Host(fx, "STUDIO")
     Dim lFattura As Integer = RegistraParcella(h, "12/03/2026")
     Assert.Equal(-200D, h.oPrin.dTotRitenutaProf)
@@ -445,7 +445,7 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
-  Public Sub J16DittaProfessionistaLeggeIContiSospesi()
+  Public Sub DittaProfessionistaLeggeIContiSospesi()
     Dim h As New Host(fx, "STUDIO")
     Assert.True(h.oPrin.bProfessionista)
     Assert.False(h.oPrin.bRitenute)
@@ -478,7 +478,7 @@ Public Class RitenuteTests
   End Sub
 
   <Fact>
-  Public Sub J16FinestraParcellaCalcolaRitenutaENetto()
+  Public Sub FinestraParcellaCalcolaRitenutaENetto()
     Dim h As New Host(fx, "STUDIO")
     Dim dtt As DataTable = TabellaFinestra(h, "prfatt", "xx_codrtac", "xx_imponrit")
     Dim dtr As DataRow = dtt.Rows(0)

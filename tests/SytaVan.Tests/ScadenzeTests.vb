@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Threading.Tasks
 
-''' <summary>J12-J13: open items of an invoice, their settlement, payment files (PT, MAV, PVR).</summary>
+''' <summary>Open items of an invoice, their settlement, payment files (PT, MAV, PVR).</summary>
 <Collection("db")>
 Public Class ScadenzeTests
   Private ReadOnly fx As DbFixture

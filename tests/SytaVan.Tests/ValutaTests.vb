@@ -1,4 +1,4 @@
-''' <summary>J11: registrations in a foreign currency and exchange rates.</summary>
+''' <summary>Registrations in a foreign currency and exchange rates.</summary>
 <Collection("db")>
 Public Class ValutaTests
   Private ReadOnly fx As DbFixture
