@@ -12,12 +12,10 @@ Partial Public Class CLECGPRIN
 
     Public Overridable Sub AfterColUpdate_MOVIVA_mi_imponibval(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
 
-        Dim bEcc As Boolean
         Try
             ' Convert to the base-currency taxable amount only for a foreign currency with a
             ' non-zero rate. Otherwise mi_imponib keeps its current value.
-            bEcc = (nValuta > 0) And (dCambio <> 0)
-            If bEcc Then
+            If (nValuta > 0) And (dCambio <> 0) Then
                 e.Row("mi_imponib") = oCldPrin.ConvImpValuta(strDittaCorrente, False, _
                     CLN__STD.NTSCDec(e.Row("mi_imponibval")), nValuta, _
                     CLN__STD.NTSCDate(strDatreg), dCambio, False)
@@ -25,19 +23,17 @@ Partial Public Class CLECGPRIN
 
             ' VAT is computed only when strMargine is "N", rounded to the decimals of nValuta. Any
             ' other margin flag forces the VAT amount to 0.
-            bEcc = strMargine = "N"
-            If bEcc Then
+            If strMargine = "N" Then
                 e.Row("mi_impval") = oCldPrin.CalcolaIva(NTSCDec(e.Row("mi_imponibval")), _
                     NTSCInt(e.Row("mi_codiva")), oCldPrin.TrovaNdec(nValuta))
             Else
                 e.Row("mi_impval") = 0
             End If
-        Catch Exception As Exception
-            bEcc = GestErrorCallThrow()
-            If bEcc Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+        Catch ex As Exception
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
         End Try
 
@@ -45,28 +41,24 @@ Partial Public Class CLECGPRIN
 
 	Public Overridable Sub AfterColUpdate_MOVIVA_mi_rivend(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
 		
-        Dim bEcc As Boolean
 		Try
 			' Assign only when the value differs, since every DataRow assignment raises another
 			' column change. Only "R" is reset to "N" when resale is cleared; other purchase types
 			' are kept.
 			If e.ProposedValue.ToString = "S" Then
-				bEcc = (e.Row("mi_tipacq").ToString <> "R")
-				If bEcc Then
+				If e.Row("mi_tipacq").ToString <> "R" Then
 					e.Row("mi_tipacq") = "R"
 				End If
 			Else
-				bEcc = (e.Row("mi_tipacq").ToString = "R")
-				If bEcc Then
+				If e.Row("mi_tipacq").ToString = "R" Then
 					e.Row("mi_tipacq") = "N"
 				End If
 			End If
-		Catch Exception As Exception
-            bEcc = GestErrorCallThrow()
-            If bEcc Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+		Catch ex As Exception
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
 		End Try
 
@@ -74,7 +66,6 @@ Partial Public Class CLECGPRIN
 	
 	Public Overridable Sub AfterColUpdate_MOVIVA_mi_flcee(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
 		
-        Dim bEcc As Boolean
 		Try
 			' The flag becomes "S" only when strTipsogContoCf is "R", strTregiva1 is not "A", and
 			' the incoming mi_flcee is "M". Every other case gives "N".
@@ -87,12 +78,11 @@ Partial Public Class CLECGPRIN
 			Else
 				e.Row("xx_rsmvidim") = "N"
 			End If
-		Catch Exception As Exception
-            bEcc = GestErrorCallThrow()
-            If bEcc Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+		Catch ex As Exception
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
 		End Try
 
@@ -177,11 +167,11 @@ Partial Public Class CLECGPRIN
             dt.Columns("xx_tpsogiva").DefaultValue = ""
             dt.Columns("xx_tipo").DefaultValue = ""
             dt = Nothing
-        Catch Exception As Exception
+        Catch ex As Exception
             If (GestErrorCallThrow()) Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
         End Try
 
@@ -205,16 +195,13 @@ Partial Public Class CLECGPRIN
     ''' </summary>
     Public Overridable Sub OnAddNewRowPRINOT(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
 
-        Dim bEcc As Boolean
         Try
-            bEcc = e.Row("pn_riga") Is Nothing
-            If bEcc Then
+            If e.Row("pn_riga") Is Nothing Then
                 Exit Sub
             End If
             ' In a VAT registration the first new row skips number 1. For example, with gnCrighe 0
             ' the row gets pn_riga 2; without VAT it gets 1.
-            bEcc = (gnCrighe = 0) And bRegistrazIva
-            If bEcc Then
+            If (gnCrighe = 0) And bRegistrazIva Then
                 gnCrighe += 1
             End If
             gnCrighe += 1
@@ -274,14 +261,13 @@ Partial Public Class CLECGPRIN
             e.Row("pn_scadenz") = "N"
             e.Row("pn_partite") = "N"
             e.Row("xx_tipmov") = dttTabcauc.Rows(0)("tb_tipmov")
-        Catch Exception As Exception
+        Catch ex As Exception
             ' Cleared so that later edits are validated again after a failure.
             bNonValidare = False
-            bEcc = GestErrorCallThrow()
-            If bEcc Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
         End Try
 
@@ -293,35 +279,29 @@ Partial Public Class CLECGPRIN
     ''' </summary>
     Public Overridable Sub BeforeColUpdate_PRINOT(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
 
-        Dim bEcc As Boolean
         Dim strErrore As String = ""
         Dim mi As System.Reflection.MethodInfo
         Dim strFuncName As String
         Try
-            bEcc = bNonValidare
-            If bEcc Then
+            If bNonValidare Then
                 Exit Sub
             End If
             ' pn_riga is excluded and set early, so once it is non-zero, later column changes on
             ' the row never re-run initialisation.
-            bEcc = e.Column.ColumnName <> "pn_riga"
-            If bEcc Then
-                bEcc = e.Row("pn_riga").ToString = "0"
-                If bEcc Then
+            If e.Column.ColumnName <> "pn_riga" Then
+                If e.Row("pn_riga").ToString = "0" Then
                     OnAddNewRowPRINOT(sender, e)
                 End If
             End If
             ' An unchanged value only records the column name in strPrevCelValue. Cell checks and
             ' the column hook are skipped.
-            bEcc = ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString)
-            If bEcc Then
+            If ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString) Then
                 strPrevCelValue = e.Column.ColumnName.ToUpper & ";"
                 Exit Sub
             End If
             ' A failed cell check is raised with its message and handled by the common error path
             ' below.
-            bEcc = Not CheckCellaShort(e, strErrore)
-            If bEcc Then
+            If Not CheckCellaShort(e, strErrore) Then
                 Throw New NTSException(strErrore)
             End If
             ' The hook is looked up as BeforeColUpdate_PRINOT_ plus the lowercase column name,
@@ -329,18 +309,16 @@ Partial Public Class CLECGPRIN
             ' including those declared in derived classes.
             strFuncName = "BeforeColUpdate_PRINOT_" & e.Column.ColumnName.ToLower
             mi = Me.GetType().GetMethod(strFuncName)
-            bEcc = Not (mi Is Nothing)
-            If bEcc Then
+            If Not mi Is Nothing Then
                 ' Exceptions thrown by the hook reach the catch wrapped in a
                 ' TargetInvocationException.
                 mi.Invoke(Me, New Object() {sender, e})
             End If
-        Catch Exception As Exception
-            bEcc = GestErrorCallThrow()
-            If bEcc Then
-                Throw New NTSException(GestError(Exception, Me, "", oApp.InfoError))
+        Catch ex As Exception
+            If GestErrorCallThrow() Then
+                Throw New NTSException(GestError(ex, Me, "", oApp.InfoError))
             Else
-                ThrowRemoteEvent(New NTSEventArgs("", GestError(Exception, Me, "", oApp.InfoError)))
+                ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError)))
             End If
         End Try
 
