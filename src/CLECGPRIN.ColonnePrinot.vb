@@ -13,7 +13,7 @@ Partial Public Class CLECGPRIN
 	Inherits CLE__BASN
 
 	Public Overridable Sub BeforeColUpdate_PRINOT_pn_codvalu(ByVal sender As System.Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim strErr As String = ""
+		Dim strDesvalu As String = ""
 
 		Try
 			' A zero code means no currency, so the rate and all foreign-currency amounts are
@@ -26,14 +26,14 @@ Partial Public Class CLECGPRIN
 				e.Row("xx_impvalda") = 0
 			Else
 				If Not oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), _
-												  strDittaCorrente, "TABVALU", "N", strErr, Nothing, "", "", "") Then
+												  strDittaCorrente, "TABVALU", "N", strDesvalu, Nothing, "", "", "") Then
 					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129040465776822740, "Codice valuta |'" & e.ProposedValue.ToString() & "'| inesistente")))
 					' An unknown code puts the current value back, so the column keeps its
 					' previous currency.
 					e.ProposedValue = e.Row("pn_codvalu")
 				Else
-					' On success, ValCodiceDb returns the description through strErr.
-					e.Row("xx_desvalu") = strErr
+					' On success, ValCodiceDb returns the description through strDesvalu.
+					e.Row("xx_desvalu") = strDesvalu
 					' The new rate is written with validation suspended, so AfterColUpdate_PRINOT
 					' does not rebalance amounts or run the pn_cambio handler during the currency
 					' change.
@@ -92,18 +92,18 @@ Partial Public Class CLECGPRIN
 	End Sub
 
 	Public Overridable Sub BeforeColUpdate_PRINOT_pn_codstsa(ByVal sender As System.Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim strErr As String = ""
+		Dim strDescss As String = ""
 
 		Try
 			If CLN__STD.NTSCInt(e.ProposedValue) = 0 Then
 				e.Row("xx_descss") = ""
 			Else
 				' The lookup is scoped to the current company and nEscompCorr.
-				If Not oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "ANADITASD", "N", strErr, Nothing, nEscompCorr.ToString(), "", "") Then
+				If Not oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "ANADITASD", "N", strDescss, Nothing, nEscompCorr.ToString(), "", "") Then
 					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127995256278593750, "Codice punto attività di settore non presente in tabella")))
 					e.ProposedValue = e.Row("pn_codstsa")
 				Else
-					e.Row("xx_descss") = strErr
+					e.Row("xx_descss") = strDescss
 				End If
 			End If
 		Catch ex As Exception
@@ -116,14 +116,14 @@ Partial Public Class CLECGPRIN
 	End Sub
 
 	Public Overridable Sub BeforeColUpdate_PRINOT_xpn_alfdoc(ByVal sender As System.Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim strErr As String = ""
+		Dim strSerie As String = ""
 
 		Try
-			strErr = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
+			strSerie = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
 			' When TestSerieMaxLen returns a different string, that string replaces the typed
 			' value.
-			If strErr <> CLN__STD.NTSCStr(e.ProposedValue) Then
-				e.ProposedValue = strErr
+			If strSerie <> CLN__STD.NTSCStr(e.ProposedValue) Then
+				e.ProposedValue = strSerie
 			End If
 		Catch ex As Exception
 			If CLN__STD.GestErrorCallThrow() Then
@@ -135,12 +135,12 @@ Partial Public Class CLECGPRIN
 	End Sub
 
 	Public Overridable Sub BeforeColUpdate_PRINOT_xpn_alfpar(ByVal sender As System.Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim strErr As String = ""
+		Dim strSerie As String = ""
 
 		Try
-			strErr = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
-			If strErr <> CLN__STD.NTSCStr(e.ProposedValue) Then
-				e.ProposedValue = strErr
+			strSerie = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
+			If strSerie <> CLN__STD.NTSCStr(e.ProposedValue) Then
+				e.ProposedValue = strSerie
 			End If
 		Catch ex As Exception
 			If CLN__STD.GestErrorCallThrow() Then
@@ -152,12 +152,12 @@ Partial Public Class CLECGPRIN
 	End Sub
 
 	Public Overridable Sub BeforeColUpdate_PRINOT_xpn_alfpro(ByVal sender As System.Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-		Dim strErr As String = ""
+		Dim strSerie As String = ""
 
 		Try
-			strErr = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
-			If strErr <> CLN__STD.NTSCStr(e.ProposedValue) Then
-				e.ProposedValue = strErr
+			strSerie = CLN__STD.TestSerieMaxLen(CLN__STD.NTSCStr(e.ProposedValue), False)
+			If strSerie <> CLN__STD.NTSCStr(e.ProposedValue) Then
+				e.ProposedValue = strSerie
 			End If
 		Catch ex As Exception
 			If CLN__STD.GestErrorCallThrow() Then
