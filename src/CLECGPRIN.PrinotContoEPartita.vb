@@ -21,14 +21,14 @@ Partial Public Class CLECGPRIN
 
         Dim dttAna As DataTable = New DataTable
         Dim nConto As Int32 = 0
-        Dim stmpok As String = ""
+        Dim strErrore As String = ""
         Dim ev As NTSEventArgs = Nothing
 
         Dim nI As Integer = 0
         Dim aCess() As DataRow = Nothing
         ' The setting is read once per account change and decides whether accrual dates follow the
         ' document date.
-        Dim bEvaluate As Boolean = CBool(oCldPrin.GetSettingBus("BSCGPRIN", "OPZIONI", ".", "PropDataDocPerContiComp", "0", " ", "0"))
+        Dim bPropDataDocPerContiComp As Boolean = CBool(oCldPrin.GetSettingBus("BSCGPRIN", "OPZIONI", ".", "PropDataDocPerContiComp", "0", " ", "0"))
 
         Try
             If NTSCInt(e.ProposedValue) = 0 Then
@@ -52,8 +52,8 @@ Partial Public Class CLECGPRIN
                 bNonValidare = False
             Else
                 nConto = NTSCInt(e.ProposedValue)
-                If Not oCldPrin.ValContoCG(strDittaCorrente, nConto.ToString, NTSCInt(e.Row.Item("xx_mastrod")), e.Row.Item("xx_propobb").ToString, e.Row.Item("xx_tcd").ToString, nValuta, stmpok) Then
-                    ThrowRemoteEvent(New NTSEventArgs("", stmpok))
+                If Not oCldPrin.ValContoCG(strDittaCorrente, nConto.ToString, NTSCInt(e.Row.Item("xx_mastrod")), e.Row.Item("xx_propobb").ToString, e.Row.Item("xx_tcd").ToString, nValuta, strErrore) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", strErrore))
                     ' Putting the current pn_conto back into ProposedValue makes the change keep
                     ' the old account.
                     e.ProposedValue = e.Row.Item("pn_conto")
@@ -251,7 +251,7 @@ Partial Public Class CLECGPRIN
                     ' This tests an_accperi from the account, not the xx_accperi set above. A "D"
                     ' or "S" account therefore takes the document date even when bGestRatei is
                     ' off. ToUpper makes "d" and "s" match too.
-                    If bEvaluate And dttAna.Rows.Count > 0 And IsDate(strDatdoc) Then
+                    If bPropDataDocPerContiComp And dttAna.Rows.Count > 0 And IsDate(strDatdoc) Then
                         Select Case NTSCStr(dttAna.Rows(0).Item("an_accperi")).ToUpper
                             Case "D", "S"
                                 e.Row.Item("pn_datini") = strDatdoc
@@ -283,13 +283,13 @@ Partial Public Class CLECGPRIN
     Public Overridable Sub BeforeColUpdate_PRINOT_pn_alfpar(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Const PROCEDURE_NAME As String = ".BeforeColUpdate_pn_alfpar"
 
-        Dim strmpcod As String = ""
+        Dim strSerie As String = ""
 
         Try
             ' TestSerieMaxLen may return a shortened series, which replaces the proposed one.
-            strmpcod = TestSerieMaxLen(NTSCStr(e.ProposedValue), False)
-            If strmpcod <> NTSCStr(e.ProposedValue) Then
-                e.ProposedValue = strmpcod
+            strSerie = TestSerieMaxLen(NTSCStr(e.ProposedValue), False)
+            If strSerie <> NTSCStr(e.ProposedValue) Then
+                e.ProposedValue = strSerie
             End If
             ' An empty series is stored as a single blank, the same rule xx_conto keeps below.
             If e.ProposedValue.ToString = "" Then
@@ -351,8 +351,8 @@ Partial Public Class CLECGPRIN
     Public Overridable Sub BeforeColUpdate_PRINOT_pn_controp(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Const PROCEDURE_NAME As String = ".BeforeColUpdate_pn_controp"
 
-        Dim stmpok As String = ""
-        Dim stmpdes As String = ""
+        Dim strErrore As String = ""
+        Dim strDescontrop As String = ""
 
         Try
             ' A zero counter-account clears only its description.
@@ -364,16 +364,16 @@ Partial Public Class CLECGPRIN
             Else
                 ' The counter-account is checked as type "P" with no currency. A refused code
                 ' restores the current pn_controp.
-                If Not oCldPrin.ValContoCG(strDittaCorrente, e.ProposedValue.ToString(), 0, "P", "", 0, stmpok) Then
-                    ThrowRemoteEvent(New NTSEventArgs("", stmpok))
+                If Not oCldPrin.ValContoCG(strDittaCorrente, e.ProposedValue.ToString(), 0, "P", "", 0, strErrore) Then
+                    ThrowRemoteEvent(New NTSEventArgs("", strErrore))
                     e.ProposedValue = e.Row.Item("pn_controp")
                 Else
                     'if è solo di tipo partitario ricerco nella tabella dei partitari
-                    oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "ANAGRA", "N", stmpdes, Nothing, "", "", "")
+                    oCldPrin.ValCodiceDb(e.ProposedValue.ToString(), strDittaCorrente, "ANAGRA", "N", strDescontrop, Nothing, "", "", "")
                     '-------------------------------------------------------------'
                     ' Memorizzo la descrizione del conto partitario corrispondente'
                     '-------------------------------------------------------------'
-                    e.Row.Item("xx_descontrop") = stmpdes
+                    e.Row.Item("xx_descontrop") = strDescontrop
                 End If
             End If
 
