@@ -341,10 +341,10 @@ Partial Public Class CLECGPRIN
     ''' <remarks>
     ''' </remarks>
     Public Overridable Sub AfterColUpdate_MOVIVA_mi_codiva(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim nImpo As Decimal = 0
-        Dim nImpoVal As Decimal = 0
-        Dim nImpoVal1 As Decimal = 0
-        Dim nImpoFpr1 As Decimal = 0
+        Dim dImpo As Decimal = 0
+        Dim dImpoVal As Decimal = 0
+        Dim dImponibVal As Decimal = 0
+        Dim dIva As Decimal = 0
 
 
         Try
@@ -353,11 +353,11 @@ Partial Public Class CLECGPRIN
             'SE IL TALBACK SCATTA MOLTE VOLTE FAREI DEL CASINO SULL'IMPORTO PRIMA CHECK SULL'IMPORTO SE NON
             'E' VALORIZZATO POTREBBE GIA' AVERE IL VALORE NON VALORIZZATO
             If CLN__STD.NTSCDec(e.Row("mi_imponib")) = 0 Then
-                ' With no taxable amount yet, CalcolaImponibile fills both amounts. Its nImpoFpr1
+                ' With no taxable amount yet, CalcolaImponibile fills both amounts. Its dIva
                 ' is written to mi_importo further down.
-                CalcolaImponibile(CLN__STD.NTSCInt(e.ProposedValue), nImpoFpr1, nImpo, nImpoVal)
-                e.Row("mi_imponib") = nImpo
-                e.Row("mi_imponibval") = nImpoVal
+                CalcolaImponibile(CLN__STD.NTSCInt(e.ProposedValue), dIva, dImpo, dImpoVal)
+                e.Row("mi_imponib") = dImpo
+                e.Row("mi_imponibval") = dImpoVal
 
             ElseIf strMargine = "N" Then
                 ' With nRegiva2 set, the taxable amount is kept and only the tax is recalculated
@@ -366,25 +366,25 @@ Partial Public Class CLECGPRIN
                     e.Row("mi_importo") = oCldPrin.CalcolaIva(CLN__STD.NTSCDec(e.Row("mi_imponib")), CLN__STD.NTSCInt(e.Row("mi_codiva")), oCldPrin.TrovaNdec(0))
                 Else
                     'IL CG NON SA IL CONCETTO DI REG RILEV, E' ASSOLUTAMENTE MUTO A RIGUARDO
-                    nImpo = CLN__STD.NTSCDec(e.Row("mi_imponib")) + CLN__STD.NTSCDec(e.Row("mi_importo"))
-                    nImpoVal = CLN__STD.NTSCDec(e.Row("mi_imponibval")) + CLN__STD.NTSCDec(e.Row("mi_impval"))
+                    dImpo = CLN__STD.NTSCDec(e.Row("mi_imponib")) + CLN__STD.NTSCDec(e.Row("mi_importo"))
+                    dImpoVal = CLN__STD.NTSCDec(e.Row("mi_imponibval")) + CLN__STD.NTSCDec(e.Row("mi_impval"))
                     ' The foreign-currency split is done only when a currency is set and there is
                     ' a foreign amount to split.
-                    If nValuta <> 0 And nImpoVal <> 0 Then
-                        oCldPrin.Scorporo(nImpoVal, CLN__STD.NTSCInt(e.ProposedValue), nImpoVal1, nImpoFpr1, oApp.NDecImporti)
-                        e.Row("mi_imponibval") = nImpoVal1
+                    If nValuta <> 0 And dImpoVal <> 0 Then
+                        oCldPrin.Scorporo(dImpoVal, CLN__STD.NTSCInt(e.ProposedValue), dImponibVal, dIva, oApp.NDecImporti)
+                        e.Row("mi_imponibval") = dImponibVal
                     End If
-                    ' nImpoVal is reused here as the output for the local-currency taxable amount.
-                    ' nImpoFpr1 from this call replaces the value from the foreign-currency split
+                    ' dImpoVal is reused here as the output for the local-currency taxable amount.
+                    ' dIva from this call replaces the value from the foreign-currency split
                     ' above.
-                    oCldPrin.Scorporo(nImpo, CLN__STD.NTSCInt(e.ProposedValue), nImpoVal, nImpoFpr1, oApp.NDecImporti)
-                    e.Row("mi_imponib") = nImpoVal
+                    oCldPrin.Scorporo(dImpo, CLN__STD.NTSCInt(e.ProposedValue), dImpoVal, dIva, oApp.NDecImporti)
+                    e.Row("mi_imponib") = dImpoVal
                 End If
             End If
             ' The tax is taken from the split only in local currency and outside the margin
             ' scheme. With a foreign currency set, mi_importo is left as it was.
-            If nValuta = 0 And nImpoFpr1 <> 0 And strMargine = "N" Then
-                e.Row("mi_importo") = nImpoFpr1
+            If nValuta = 0 And dIva <> 0 And strMargine = "N" Then
+                e.Row("mi_importo") = dIva
             End If
 
         Catch ex As Exception
