@@ -82,7 +82,7 @@ Partial Public Class CLECGPRIN
             ' Assumes TABANAZ returned a row. An empty result throws and ends in the Catch,
             ' which returns False.
             strCodpcon = dttDitta.Rows(0)("tb_azcodpcon").ToString
-            If CType(dttOut.Rows(0)("tb_azprofes").ToString, String) = "S" Then
+            If dttOut.Rows(0)("tb_azprofes").ToString = "S" Then
                 bProfessionista = True
             Else
                 bProfessionista = False
@@ -208,7 +208,6 @@ Partial Public Class CLECGPRIN
     ''' returns the default False.
     ''' </summary>
     Public Overridable Function ValidaEsComp(ByVal nEscomp As Integer, ByRef strDesEscomp As String) As Boolean
-        Dim dttEscomp As DataTable
         Try
             If nEscomp > 0 Then
                 If Not oCldPrin.ValCodiceDb(nEscomp.ToString, strDittaCorrente, "TABESCO", "N", strDesEscomp, Nothing, "", "", "") Then
