@@ -52,7 +52,6 @@ Partial Public Class CLECGPRIN
         Dim dttPrinot As New DataTable
         Dim dttTabduri As New DataTable
         Dim szErr As String = ""
-        Dim Ev As NTSEventArgs = Nothing
         Dim nLegnuma As Integer = 0
 
         Try
@@ -254,7 +253,6 @@ Partial Public Class CLECGPRIN
                             dIvaNoDetrVal = ArrDbl(dIvaNoDetrVal + ArrDblEcc((CLN__STD.NTSCDec(rd("mi_IMPVAL")) * CLN__STD.NTSCDec(rd("mi_INDETR"))) / 100, oCldPrin.TrovaNdec(nValuta)), oCldPrin.TrovaNdec(nValuta))
                         End If
 
-                    Else
                     End If
                 End If
             Next i
@@ -295,18 +293,17 @@ Partial Public Class CLECGPRIN
 
     End Sub
     Public Overridable Sub AggiornaTotalizzatori()
-        Dim nSegnoStr As Integer = 0
         Dim nSegnoDare As Integer = 0
-        Dim nNumConto1 As Integer = 0
+        Dim nColonna As Integer = 0
 
 
         Try
 
             ' Columns 11 to 30 are rebuilt from scratch each time, so arTot and arTotval need at
             ' least 31 elements.
-            For nNumConto1 = 11 To 30
-                arTot(nNumConto1) = 0
-                arTotval(nNumConto1) = 0
+            For nColonna = 11 To 30
+                arTot(nColonna) = 0
+                arTotval(nColonna) = 0
             Next
 
             ' SCORRO I MOVIMENTI DI CONTROPARTITA PER POPOLARE I TOTALIZZATORI ALFA
@@ -325,16 +322,16 @@ Partial Public Class CLECGPRIN
                         If CLN__STD.NTSCInt(.Item("xx_incrtot1")) <> 0 Then
                             ' Column numbers come from the row and must fall within the bounds of
                             ' arTot.
-                            nNumConto1 = NTSCInt(.Item("xx_incrtot1"))
-                            arTot(nNumConto1) += NTSCDec(.Item("xx_importoda")) * nSegnoDare
-                            arTotval(nNumConto1) += NTSCDec(.Item("xx_impvalda")) * nSegnoDare
+                            nColonna = NTSCInt(.Item("xx_incrtot1"))
+                            arTot(nColonna) += NTSCDec(.Item("xx_importoda")) * nSegnoDare
+                            arTotval(nColonna) += NTSCDec(.Item("xx_impvalda")) * nSegnoDare
                         End If
                         ' ELABORO SULLA COLONNA MANCANTE I VALORI DELLA COLONNA CALCOLATA
                         ' L'OPERAZIONE VIENE EFFETTUATA SOLO PER LE COLONNE SUPERIORI
                         If CLN__STD.NTSCInt(.Item("xx_incrtot2")) <> 0 And CLN__STD.NTSCInt(.Item("xx_incrtot2")) <> CLN__STD.NTSCInt(.Item("xx_incrtot1")) Then
-                            nNumConto1 = CLN__STD.NTSCInt(.Item("xx_incrtot2"))
-                            arTot(nNumConto1) += CLN__STD.NTSCDec(.Item("xx_importoda")) * nSegnoDare
-                            arTotval(nNumConto1) += CLN__STD.NTSCDec(.Item("xx_impvalda")) * nSegnoDare
+                            nColonna = CLN__STD.NTSCInt(.Item("xx_incrtot2"))
+                            arTot(nColonna) += CLN__STD.NTSCDec(.Item("xx_importoda")) * nSegnoDare
+                            arTotval(nColonna) += CLN__STD.NTSCDec(.Item("xx_impvalda")) * nSegnoDare
                         End If
                     End If
 
