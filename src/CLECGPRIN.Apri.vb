@@ -175,9 +175,8 @@ Partial Public Class CLECGPRIN
         End If
 
         Dim bRc As Boolean = False
-        Dim nRc As Integer
 
-        Dim riaArr() As System.Data.DataRow
+        Dim adrIva() As System.Data.DataRow
         Dim dttAppoggio As DataTable
         Dim i As Integer = 0
         dttAppoggio = New DataTable
@@ -273,7 +272,7 @@ Partial Public Class CLECGPRIN
 
             ' VAT master data is read by the year of the registration date. dttAppoggio is reused
             ' for a second lookup, so it is cleared after each read.
-            nRc = oCldPrin.ValCodiceDb(CStr(NTSCDate(strDatreg).Year), strDittaCorrente, "ANAZIVA", "N", , dttAppoggio)
+            oCldPrin.ValCodiceDb(CStr(NTSCDate(strDatreg).Year), strDittaCorrente, "ANAZIVA", "N", , dttAppoggio)
             If dttAppoggio.Rows.Count > 0 Then
                 nVerDocIva = NTSCInt(dttAppoggio.Rows(0).Item("ai_verdociva"))
             End If
@@ -368,11 +367,11 @@ Partial Public Class CLECGPRIN
 
 
                     'prende il primo numero riga disponibile 
-                    riaArr = dsPrin.Tables("MOVIVA").Select("mi_riga <> 0", "mi_riga DESC")
+                    adrIva = dsPrin.Tables("MOVIVA").Select("mi_riga <> 0", "mi_riga DESC")
                     ' Rows with mi_riga = 0 are excluded. With no numbered rows, gnCrigheiva keeps
                     ' the 0 set by ResetVar.
-                    If riaArr.Length > 0 Then
-                        gnCrigheiva = NTSCInt(riaArr(0).Item("mi_riga"))
+                    If adrIva.Length > 0 Then
+                        gnCrigheiva = NTSCInt(adrIva(0).Item("mi_riga"))
                     End If
 
                     'Prende il numero partita
@@ -414,9 +413,9 @@ Partial Public Class CLECGPRIN
                 ' "Q" gives 2, and any other value leaves it at 0.
                 If nIvaDiff <> -1 Then
                     'Se non è stato già impostato, lo setto a seconda della causale: "Normale", "Differita", "Immediata"
-                    Dim TipMov As String = dttTabcauc.Rows(0).Item("tb_tipmov").ToString
-                    If TipMov = "O" Then nIvaDiff = 1
-                    If TipMov = "Q" Then nIvaDiff = 2
+                    Dim strTipmov As String = dttTabcauc.Rows(0).Item("tb_tipmov").ToString
+                    If strTipmov = "O" Then nIvaDiff = 1
+                    If strTipmov = "Q" Then nIvaDiff = 2
                 End If
 
                 If (nIvaDiff = 2) Then
@@ -520,7 +519,7 @@ Partial Public Class CLECGPRIN
                 strGestPunto = "PA"
             End If
 
-            nRc = oCldPrin.ValCodiceDb(CStr(nEscomp), strDittaCorrente, "ANADITACE", "S", , dttAppoggio)
+            oCldPrin.ValCodiceDb(CStr(nEscomp), strDittaCorrente, "ANADITACE", "S", , dttAppoggio)
             If dttAppoggio.Rows.Count > 0 Then
                 If dttAppoggio.Rows(0).Item("ae_stutpass").ToString = "S" Then
                     If strGestPunto = "NO" Then
