@@ -27,7 +27,6 @@ Partial Public Class CLECGPRIN
 		Dim lConto As Integer = 0
 
 		Dim strMsgDescr As String = ""
-		Dim cNTSOldFunc_ValCodiceDb As CLDCGPRIN
 		Dim strBuild As String
 
 		bBuildRowSintetica = False
@@ -205,8 +204,7 @@ Partial Public Class CLECGPRIN
                             lConto = lContoCF
                         Else
                             If lContoCF > 0 Then
-                                cNTSOldFunc_ValCodiceDb = oCldPrin
-                                With cNTSOldFunc_ValCodiceDb
+                                With oCldPrin
                                     .ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dtTmp, "", "", "")
                                     lConto = NTSCInt(dtTmp.Rows(0).Item("an_controp"))
                                 End With
@@ -218,8 +216,7 @@ Partial Public Class CLECGPRIN
                                 lConto = NTSCInt(dtPrinot.Select("pn_riga > 0")(0).Item("pn_conto"))
                             Else
                                 If (NTSCInt(dtPrinot.Select("pn_riga > 0")(0).Item("pn_conto")) > 0) Then
-                                    cNTSOldFunc_ValCodiceDb = oCldPrin
-                                    With cNTSOldFunc_ValCodiceDb
+                                    With oCldPrin
                                         .ValCodiceDb(dtPrinot.Select("pn_riga > 0")(0).Item("pn_conto").ToString, strDittaCorrente, "ANAGRA", "N", "", dtTmp, "", "", "")
                                         lConto = NTSCInt(dtTmp.Rows(0).Item("an_controp"))
                                     End With
@@ -262,8 +259,7 @@ Partial Public Class CLECGPRIN
 
             If lConto > 0 Then
 
-                cNTSOldFunc_ValCodiceDb = oCldPrin
-                With cNTSOldFunc_ValCodiceDb
+                With oCldPrin
                     If .ValCodiceDb(lConto.ToString, strDittaCorrente, "ANAGRA", "N", "", dtTmp, "", "", "") Then
                         strMsgDescr = dtTmp.Rows(0).Item("an_cksegno").ToString
                         dtrRigaC.Item("xx_cksegno") = dtTmp.Rows(0).Item("an_cksegno").ToString
