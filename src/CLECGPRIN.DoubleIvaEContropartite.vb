@@ -97,7 +97,7 @@ Partial Public Class CLECGPRIN
 	''' xx_revcharge is not "N" are copied.
 	''' </summary>
 	Public Overridable Function DoubleIva() As Boolean
-		Dim srtFiltri() As DataRow = Nothing
+		Dim dtrRigheIva() As DataRow = Nothing
 		Dim dttOrig As New DataTable
 		Dim nCont As Integer = 0
 		Dim nConOld As Integer = 0
@@ -112,9 +112,9 @@ Partial Public Class CLECGPRIN
 				' Descending order puts the highest mi_riga first, so the copies are numbered
 				' after every existing row. For example, with rows 1, 2 and 3, the copy of 3
 				' becomes 4, the copy of 2 becomes 5 and the copy of 1 becomes 6.
-				srtFiltri = dsShared.Tables("MOVIVA").Select("", "mi_riga DESC")
+				dtrRigheIva = dsShared.Tables("MOVIVA").Select("", "mi_riga DESC")
 			ElseIf NTSCStr(dttTabcauc.Rows(0)("tb_tipmov")) = "E" And dsShared.Tables("MOVIVA").Select("xx_revcharge <> 'N'").Length > 0 Then
-				srtFiltri = dsShared.Tables("MOVIVA").Select("xx_revcharge <> 'N'", "mi_riga DESC")
+				dtrRigheIva = dsShared.Tables("MOVIVA").Select("xx_revcharge <> 'N'", "mi_riga DESC")
 			Else
 				Return True
 			End If
@@ -123,7 +123,7 @@ Partial Public Class CLECGPRIN
 			Return True
 		End If
 
-		If srtFiltri.Length = 0 Then
+		If dtrRigheIva.Length = 0 Then
 			Return True
 		Else
 			nConOld = NTSCInt(dsShared.Tables("MOVIVA").Compute("MAX(mi_riga)", ""))
@@ -133,10 +133,10 @@ Partial Public Class CLECGPRIN
 		' never changed. The Select result is captured earlier, so the new rows are not looped
 		' over.
 		dttOrig = dsShared.Tables("MOVIVA").Clone()
-		For nCont = 0 To srtFiltri.Length - 1
+		For nCont = 0 To dtrRigheIva.Length - 1
 				' A source row already carrying the second register's sign aborts the whole call.
 				' Any copies already added are rolled back and the call returns False.
-				If srtFiltri(nCont)("mi_darave").ToString = strSegnoContiva2 Then
+				If dtrRigheIva(nCont)("mi_darave").ToString = strSegnoContiva2 Then
 					dsShared.Tables("MOVIVA").RejectChanges()
 					ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128000234650162512, "Con generazione automatica righe su reg. vendite per le registrazioni di fatture intracomunitarie / RSM / Reverse charge acquisti italia, " & vbCrLf & _
 					"non bisogna inserire righe in griglia Iva relative alle vendite !!!")))
@@ -144,7 +144,7 @@ Partial Public Class CLECGPRIN
 			End If
 			nConOld += 1
 			dttOrig.Clear()
-			dttOrig.ImportRow(srtFiltri(nCont))
+			dttOrig.ImportRow(dtrRigheIva(nCont))
 			dttOrig.Rows(0)("mi_riga") = nConOld
 			dttOrig.Rows(0)("mi_conto") = lCurContiva2
 			dttOrig.Rows(0)("mi_darave") = strSegnoContiva2
