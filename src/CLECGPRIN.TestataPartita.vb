@@ -46,8 +46,8 @@ Partial Public Class CLECGPRIN
                                                 ByRef nCodbanc As Integer) As Boolean
 
     Dim nConto As Integer = 0
-    Dim cldCliFor As New DataTable
-    Dim cldScad As New DataTable
+    Dim dttCliFor As New DataTable
+    Dim dttScad As New DataTable
     Dim strErrMsg As String = ""
     Dim strMsg As String = ""
     Dim strParamsVC As String = ""
@@ -124,25 +124,25 @@ Partial Public Class CLECGPRIN
       lContoCF = nConto
 
       '-- Legge il conto selezionato 
-      oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", cldCliFor, "", "", "")
+      oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttCliFor, "", "", "")
 
       '-- Verifica delle date 
-      If (NTSCDate(strDatreg) < NTSCDate(cldCliFor.Rows(0).Item("an_datini")) _
-          Or NTSCDate(strDatreg) > NTSCDate(cldCliFor.Rows(0).Item("an_datfin"))) _
-          And NTSCDate(cldCliFor.Rows(0).Item("an_datfin")) <> CType(IntSetDate("01/01/1900"), Date) Then
+      If (NTSCDate(strDatreg) < NTSCDate(dttCliFor.Rows(0).Item("an_datini")) _
+          Or NTSCDate(strDatreg) > NTSCDate(dttCliFor.Rows(0).Item("an_datfin"))) _
+          And NTSCDate(dttCliFor.Rows(0).Item("an_datfin")) <> CType(IntSetDate("01/01/1900"), Date) Then
 
         ThrowRemoteEvent(New NTSEventArgs("", oApp.tr(Me, 127985540431562500, "Il conto selezionato può essere " & _
                                                                               "utilizzato solo nelle registrazioni " & _
                                                                               "comprese tra il " & _
-                                                                               "|" & NTSCDate(cldCliFor.Rows(0).Item("an_datini")).ToShortDateString & _
+                                                                               "|" & NTSCDate(dttCliFor.Rows(0).Item("an_datini")).ToShortDateString & _
                                                                               "| ed il " & _
-                                                                              "|" & NTSCDate(cldCliFor.Rows(0).Item("an_datfin")).ToShortDateString & _
+                                                                              "|" & NTSCDate(dttCliFor.Rows(0).Item("an_datfin")).ToShortDateString & _
                                                                               "|")))
         Return False
       End If
 
 
-      With cldCliFor.Rows(0)
+      With dttCliFor.Rows(0)
 
         '-- Se sto inserendo una nuova registrazione 
         If bNew And NTSCStr(.Item("an_tipo")) <> "S" And NTSCStr(.Item("an_blocco")) = "B" Then
@@ -167,24 +167,24 @@ Partial Public Class CLECGPRIN
 
 
       '-- Se non è un cliente con dati singoli 
-      If cldCliFor.Rows(0).Item("an_tipo").ToString <> "S" Then
+      If dttCliFor.Rows(0).Item("an_tipo").ToString <> "S" Then
         '-- Dati Anagrafici ridefiniti 
-        strContoCF = cldCliFor.Rows(0).Item("an_descr1").ToString
-        strDesconto = cldCliFor.Rows(0).Item("an_descr1").ToString & " " & _
-                  cldCliFor.Rows(0).Item("an_descr2").ToString & " - " & _
-                         cldCliFor.Rows(0).Item("an_indir").ToString & " - " & _
-                         cldCliFor.Rows(0).Item("an_cap").ToString & " " & _
-                         cldCliFor.Rows(0).Item("an_citta").ToString & " " & _
-                         cldCliFor.Rows(0).Item("an_prov").ToString & " - " & _
-                         cldCliFor.Rows(0).Item("an_pariva").ToString & " - " & _
-                         cldCliFor.Rows(0).Item("an_codfis").ToString
+        strContoCF = dttCliFor.Rows(0).Item("an_descr1").ToString
+        strDesconto = dttCliFor.Rows(0).Item("an_descr1").ToString & " " & _
+                  dttCliFor.Rows(0).Item("an_descr2").ToString & " - " & _
+                         dttCliFor.Rows(0).Item("an_indir").ToString & " - " & _
+                         dttCliFor.Rows(0).Item("an_cap").ToString & " " & _
+                         dttCliFor.Rows(0).Item("an_citta").ToString & " " & _
+                         dttCliFor.Rows(0).Item("an_prov").ToString & " - " & _
+                         dttCliFor.Rows(0).Item("an_pariva").ToString & " - " & _
+                         dttCliFor.Rows(0).Item("an_codfis").ToString
 
       Else
-        strDesconto = cldCliFor.Rows(0).Item("an_descr1").ToString
+        strDesconto = dttCliFor.Rows(0).Item("an_descr1").ToString
       End If
 
-      strPartiteCF = cldCliFor.Rows(0).Item("an_partite").ToString
-      strScadenCF = cldCliFor.Rows(0).Item("an_scaden").ToString
+      strPartiteCF = dttCliFor.Rows(0).Item("an_partite").ToString
+      strScadenCF = dttCliFor.Rows(0).Item("an_scaden").ToString
 
       'Se la gestione scadenze è attiva provo ad aggiungere una scadenza
       If strScadenCF = "S" Then
@@ -192,20 +192,20 @@ Partial Public Class CLECGPRIN
       End If
 
       '-- Valorizza codice pagamento e codice banca 
-      nCodpaga = NTSCInt(cldCliFor.Rows(0).Item("an_codpag"))
-      nCodbanc = NTSCInt(cldCliFor.Rows(0).Item("an_codbanc"))
+      nCodpaga = NTSCInt(dttCliFor.Rows(0).Item("an_codpag"))
+      nCodbanc = NTSCInt(dttCliFor.Rows(0).Item("an_codbanc"))
 
       '-- Se la valuta è impostata sul c/f
-      If NTSCInt(cldCliFor.Rows(0).Item("an_valuta")) <> 0 Then
+      If NTSCInt(dttCliFor.Rows(0).Item("an_valuta")) <> 0 Then
         '-- Se è diversa da quella di registrazione 
-        If nValuta <> NTSCInt(cldCliFor.Rows(0).Item("an_valuta")) Then
+        If nValuta <> NTSCInt(dttCliFor.Rows(0).Item("an_valuta")) Then
           '-- Chiede conferma all'utente 
           Dim rpMsg As New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 127985543523125000, _
                                                           "Conto " & _
                                                           "|" & lContoCF.ToString & _
                                                           "|" & _
                                                           " con codice valuta " & _
-                                                          "|" & cldCliFor.Rows(0).Item("an_valuta").ToString & _
+                                                          "|" & dttCliFor.Rows(0).Item("an_valuta").ToString & _
                                                           "|" & _
                                                           " diverso da cod. " & _
                                                           "valuta registrazione : confermi ugualmente ?"))
@@ -220,12 +220,12 @@ Partial Public Class CLECGPRIN
       End If
 
       '-- Tipo soggetto iva del conto
-      strTipsogContoCf = cldCliFor.Rows(0).Item("an_tpsogiva").ToString
+      strTipsogContoCf = dttCliFor.Rows(0).Item("an_tpsogiva").ToString
 
       '-- Note del conto 
       strNoteConto = ""
-      If cldCliFor.Rows(0).Item("an_tipo").ToString <> "S" Then
-        strNoteConto = NTSCStr(cldCliFor.Rows(0).Item("an_note2"))
+      If dttCliFor.Rows(0).Item("an_tipo").ToString <> "S" Then
+        strNoteConto = NTSCStr(dttCliFor.Rows(0).Item("an_note2"))
       End If
 
       '-- Svuoto le variabili dell'iva differita 
@@ -280,7 +280,7 @@ Partial Public Class CLECGPRIN
 
             '-- Compensa con scadenze Inc/Pag Anticipati o Acconti 
             '   ... se ci sono scadenze da compensare
-            If CheckAccontiNoteAccred(lContoCF, strSegnoContoCf, cldScad) Then
+            If CheckAccontiNoteAccred(lContoCF, strSegnoContoCf, dttScad) Then
 
               strParamsVC = oApp.Tr(Me, 129198610980810547, _
                                "Per il cliente/fornitore indicato sono presenti scadenze di Acconti " & _
@@ -293,7 +293,7 @@ Partial Public Class CLECGPRIN
                                "Scadenza - partita - importo")
 
 
-              For Each rsScad As DataRow In cldScad.Rows
+              For Each rsScad As DataRow In dttScad.Rows
                 strParamsVC &= ControlChars.NewLine & _
                           NTSCDate(rsScad("sc_datsca")).ToShortDateString & _
                           " - " & _
@@ -304,7 +304,7 @@ Partial Public Class CLECGPRIN
 
               ' The due dates table is emptied after building the message. Finally clears it again
               ' on every exit path.
-              cldScad.Clear()
+              dttScad.Clear()
 
               ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", strParamsVC))
 
@@ -332,8 +332,8 @@ Partial Public Class CLECGPRIN
     Finally
       ' This runs even after an early Return. If an exception is reported and not rethrown, the
       ' function returns False by default.
-      cldCliFor.Clear()
-      cldScad.Clear()
+      dttCliFor.Clear()
+      dttScad.Clear()
     End Try
 
   End Function
