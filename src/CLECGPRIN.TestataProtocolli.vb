@@ -221,7 +221,7 @@ Partial Public Class CLECGPRIN
     Dim nRegnumco As Integer = 0
     Dim strAux1 As String = ""
 
-    Dim dDatReg As String = ""
+    Dim strDatregUsato As String = ""
     lNumRegUsato = 0
 
     Try
@@ -236,7 +236,7 @@ Partial Public Class CLECGPRIN
       ' These checks run only for new entries with a non-zero protocol.
       If nNumpro1 <> 0 And bNew Then
         If oCldPrin.ProtocolloUsatoNellAnno(strDittaCorrente, strTregiva1, nRegiva1, _
-        nAnno, nNumpro1, strAlfpro1, dDatReg, lNumRegUsato) Then
+        nAnno, nNumpro1, strAlfpro1, strDatregUsato, lNumRegUsato) Then
           ' Warnings are suppressed when the 33554432 bit is set in lModuliAbilitatiDitt.
           If (lModuliAbilitatiDitt And 33554432) = 0 Then
             ThrowRemoteEvent(New NTSEventArgs("", _
@@ -244,7 +244,7 @@ Partial Public Class CLECGPRIN
               nNumpro1.ToString & IIf(strAlfpro1 <> " ", "/", "").ToString & strAlfpro1 & "| (registro tipo |'" & strTregiva1 & _
               "'|) è già stato utilizzato nella registrazione: " & vbCrLf & _
               "Numero |" & _
-              lNumRegUsato & "| in data |" & NTSCDate(dDatReg).ToShortDateString & "|")))
+              lNumRegUsato & "| in data |" & NTSCDate(strDatregUsato).ToShortDateString & "|")))
           End If
         Else
           ' Progression is checked only when the protocol was not already used and dTiporelProtNum
@@ -276,14 +276,14 @@ Partial Public Class CLECGPRIN
           End If
         End If
 
-        ' dDatReg is reset to the registration date before the call, and the message shows the
+        ' strDatregUsato is reset to the registration date before the call, and the message shows the
         ' value it holds afterwards.
-        dDatReg = strDatreg
-        If oCldPrin.ProtEDatregInProgressione(strDittaCorrente, strTregiva1, nRegiva1, nAnno, strAlfpro1, dDatReg) Then
+        strDatregUsato = strDatreg
+        If oCldPrin.ProtEDatregInProgressione(strDittaCorrente, strTregiva1, nRegiva1, nAnno, strAlfpro1, strDatregUsato) Then
           If (lModuliAbilitatiDitt And 33554432) = 0 Then
             ThrowRemoteEvent(New NTSEventArgs("", _
               oApp.Tr(Me, 127984868795937500, "Attenzione: si sta inserendo una registrazione con data precedente a quella utilizzata per registrare un documento con stesso numero di registro IVA e serie protocollo (|" & _
-                NTSCDate(dDatReg).ToShortDateString() & "|)")))
+                NTSCDate(strDatregUsato).ToShortDateString() & "|)")))
           End If
         End If
       End If
@@ -309,7 +309,7 @@ Partial Public Class CLECGPRIN
     Dim nRegnumco As Integer = 0
     Dim strAux1 As String = ""
 
-    Dim dDatReg As String = ""
+    Dim strDatregUsato As String = ""
     lNumRegUsato = 0
 
     Try
@@ -322,14 +322,14 @@ Partial Public Class CLECGPRIN
       ' These checks run only for new entries with a non-zero protocol on this register.
       If nNumpro2 <> 0 And bNew Then
         If oCldPrin.ProtocolloUsatoNellAnno(strDittaCorrente, strTregiva2, nRegiva2, _
-        nAnno, nNumpro2, strAlfpro2, dDatReg, lNumRegUsato) Then
+        nAnno, nNumpro2, strAlfpro2, strDatregUsato, lNumRegUsato) Then
           If (lModuliAbilitatiDitt And 33554432) = 0 Then
             ThrowRemoteEvent(New NTSEventArgs("", _
               oApp.Tr(Me, 127984863669687500, "Attenzione: il numero di protocollo |" & _
               nNumpro2.ToString & IIf(strAlfpro2 <> " ", "/", "").ToString & strAlfpro2 & "| (registro tipo |'" & strTregiva2 & _
               "'|) è già stato utilizzato nella registrazione: " & vbCrLf & _
               "Numero |" & _
-              lNumRegUsato & "| in data |" & NTSCDate(dDatReg).ToShortDateString & "|")))
+              lNumRegUsato & "| in data |" & NTSCDate(strDatregUsato).ToShortDateString & "|")))
           End If
         Else
           If dTiporelProtNum = 0 Then
@@ -358,12 +358,12 @@ Partial Public Class CLECGPRIN
           End If
         End If
 
-        dDatReg = strDatreg
-        If oCldPrin.ProtEDatregInProgressione(strDittaCorrente, strTregiva2, nRegiva2, nAnno, strAlfpro2, dDatReg) Then
+        strDatregUsato = strDatreg
+        If oCldPrin.ProtEDatregInProgressione(strDittaCorrente, strTregiva2, nRegiva2, nAnno, strAlfpro2, strDatregUsato) Then
           If (lModuliAbilitatiDitt And 33554432) = 0 Then
             ThrowRemoteEvent(New NTSEventArgs("", _
               oApp.Tr(Me, 128759031547320000, "Attenzione: si sta inserendo una registrazione con data precedente a quella utilizzata per registrare un documento con stesso numero di registro IVA e serie protocollo (|" & _
-                NTSCDate(dDatReg).ToShortDateString() & "|)")))
+                NTSCDate(strDatregUsato).ToShortDateString() & "|)")))
           End If
         End If
       End If
