@@ -310,8 +310,8 @@ Partial Public Class CLECGPRIN
                        ByRef bBloccaNumpro As Boolean, _
                        ByRef bBloccaNumregiva As Boolean) As Boolean
 
-        Dim datiRegIva As New DataTable
-        Dim movimento As Boolean = False
+        Dim dtTabduri As New DataTable
+        Dim bRefreshauz As Boolean = False
         Dim drReg As DataRow
         Dim oEvent As NTSEventArgs
 
@@ -333,15 +333,15 @@ Partial Public Class CLECGPRIN
 
                 ' If the lookup fails, the function returns False without raising any message
                 ' here.
-                If Not oCldPrin.GetTabduriTabatti(strDittaCorrente, strTregiva1, nRegiva, nAnno, datiRegIva) Then
+                If Not oCldPrin.GetTabduriTabatti(strDittaCorrente, strTregiva1, nRegiva, nAnno, dtTabduri) Then
                     Return False
                 Else
 
-                    If datiRegIva.Rows.Count > 0 Then
+                    If dtTabduri.Rows.Count > 0 Then
                         ' A register flagged as a figurative invoice clears all the
                         ' register-derived settings and is rejected. bBloccaNumpro and strAlfpro1
                         ' are not touched.
-                        If NTSCStr(datiRegIva.Rows(0).Item("tb_ftfig")) = "S" Then
+                        If NTSCStr(dtTabduri.Rows(0).Item("tb_ftfig")) = "S" Then
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130580295726042764, "Attenzione: il registro IVA impostato, per l'anno |" & nAnno & "|, è impostato come 'fattura figurativa' e non può essere utilizzato con questo programma")))
                             'Azzera la regiva1 impostata
                             nRegiva1 = 0
@@ -355,7 +355,7 @@ Partial Public Class CLECGPRIN
                             bIvaAgricola = False
                             Return False
                         Else
-                            drReg = datiRegIva.Rows(0)
+                            drReg = dtTabduri.Rows(0)
                             ' Any value other than "N", including blank, counts as autotrasporto.
                             bAutotrasp = IIf(drReg.Item("tb_regautotr").ToString = "N", False, True)
                             strTipoLiqui = drReg.Item("tb_atmentri").ToString
@@ -379,21 +379,21 @@ Partial Public Class CLECGPRIN
                                         bIvaAgricola = False
                                         Return False
                                     Else
-                                        movimento = True
+                                        bRefreshauz = True
                                     End If
 
                                 Else
-                                    movimento = True
+                                    bRefreshauz = True
                                 End If
                             Else
-                                movimento = True
+                                bRefreshauz = True
                             End If
 
 
                             ' Activity, prorata, margin and series settings are copied only when
                             ' the activity is accepted. bIvaAgricola is always refreshed from the
                             ' row.
-                            If movimento Then
+                            If bRefreshauz Then
                                 nCodatti = NTSCInt(drReg.Item("tb_ucodatti"))
                                 strProrata = drReg.Item("tb_prorata").ToString
                                 dPerProrata = NTSCDec(drReg.Item("tb_aliqesen"))
