@@ -26,7 +26,7 @@ Partial Public Class CLECGPRIN
 		Dim bBuildRowSintetica As Boolean
 		Dim lConto As Integer = 0
 
-		Dim strMsgDescr As String = ""
+		Dim strCksegno As String = ""
 		Dim strBuild As String
 
 		bBuildRowSintetica = False
@@ -255,13 +255,13 @@ Partial Public Class CLECGPRIN
                 End If
             End If
 
-            strMsgDescr = " "
+            strCksegno = " "
 
             If lConto > 0 Then
 
                 With oCldPrin
                     If .ValCodiceDb(lConto.ToString, strDittaCorrente, "ANAGRA", "N", "", dtTmp, "", "", "") Then
-                        strMsgDescr = dtTmp.Rows(0).Item("an_cksegno").ToString
+                        strCksegno = dtTmp.Rows(0).Item("an_cksegno").ToString
                         dtrRigaC.Item("xx_cksegno") = dtTmp.Rows(0).Item("an_cksegno").ToString
                     Else
                         'Se il conto imposto non esiste nelle anagrafiche lo annullo!
@@ -306,10 +306,10 @@ Partial Public Class CLECGPRIN
                 dtrRigaC.Item("pn_conto") = lConto
             End If
 
-            ' strMsgDescr stays " " when no account was read. "1" forces debit and "2" forces
+            ' strCksegno stays " " when no account was read. "1" forces debit and "2" forces
             ' credit. " " and "0" keep the template side, and any other value leaves pn_darave
             ' unchanged.
-            Select Case strMsgDescr
+            Select Case strCksegno
                 Case " "
                     dtrRigaC.Item("pn_darave") = rLastar.Item("cs_darave")
                 Case "0"
