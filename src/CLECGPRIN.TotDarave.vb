@@ -10,7 +10,6 @@ Partial Public Class CLECGPRIN
     'TOTALI DAL DATASET
 
     Public Overridable Function TraduciTipoConto(strTipo As String) As String
-        Dim TraduciTipoContoRet As String = ""
         Try
             Select Case strTipo
                 Case "C"
