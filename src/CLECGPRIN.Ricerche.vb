@@ -152,7 +152,6 @@ ControlloRegistro:
     End Function
 
     Public Overridable Function ControllaSerieProt(ByVal nRegiva As Integer) As Boolean
-        Dim strTestProt As String
         Try
             If Not bNew Then
                 Return True
@@ -193,10 +192,9 @@ ControlloRegistro:
                                 ' When the series is not among the allowed ones, the IVA document
                                 ' type picks the replacement: "1" gives the first series, "2" the
                                 ' second, "3" the third. Any other type falls back to the first.
-                                strTestProt = strTipoDocIva
-                                If strTestProt = "1" Then
+                                If strTipoDocIva = "1" Then
                                     strAlfpro1 = strSerieProt1
-                                ElseIf strTestProt = "2" Then
+                                ElseIf strTipoDocIva = "2" Then
                                     strAlfpro1 = strSerieProt2
                                 Else
                                     strAlfpro1 = strSerieProt1
@@ -207,12 +205,11 @@ ControlloRegistro:
                             If strAlfpro1 <> strSerieProt1 And strAlfpro1 <> strSerieProt2 _
                                                 And strAlfpro1 <> strSerieProt3 Then
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 127982267360000000, "La serie indicata è diversa da una di quelle ammesse!")))
-                                strTestProt = strTipoDocIva
-                                If strTestProt = "1" Then
+                                If strTipoDocIva = "1" Then
                                     strAlfpro1 = strSerieProt1
-                                ElseIf strTestProt = "2" Then
+                                ElseIf strTipoDocIva = "2" Then
                                     strAlfpro1 = strSerieProt2
-                                ElseIf strTestProt = "3" Then
+                                ElseIf strTipoDocIva = "3" Then
                                     strAlfpro1 = strSerieProt3
                                 Else
                                     strAlfpro1 = strSerieProt1
@@ -246,10 +243,9 @@ ControlloRegistro:
                         Case 2
                             If strAlfpro2 <> strSerieProt21 And strAlfpro2 <> strSerieProt22 Then
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759031277596000, "La serie indicata è diversa da una di quelle ammesse!")))
-                                strTestProt = strTipoDocIva
-                                If strTestProt = "1" Then
+                                If strTipoDocIva = "1" Then
                                     strAlfpro2 = strSerieProt21
-                                ElseIf strTestProt = "2" Then
+                                ElseIf strTipoDocIva = "2" Then
                                     strAlfpro2 = strSerieProt22
                                 Else
                                     strAlfpro2 = strSerieProt21
@@ -260,12 +256,11 @@ ControlloRegistro:
                             If strAlfpro2 <> strSerieProt21 And strAlfpro2 <> strSerieProt22 _
                                                 And strAlfpro2 <> strSerieProt23 Then
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759031291480000, "La serie indicata è diversa da una di quelle ammesse!")))
-                                strTestProt = strTipoDocIva
-                                If strTestProt = "1" Then
+                                If strTipoDocIva = "1" Then
                                     strAlfpro2 = strSerieProt21
-                                ElseIf strTestProt = "2" Then
+                                ElseIf strTipoDocIva = "2" Then
                                     strAlfpro2 = strSerieProt22
-                                ElseIf strTestProt = "3" Then
+                                ElseIf strTipoDocIva = "3" Then
                                     strAlfpro2 = strSerieProt23
                                 Else
                                     strAlfpro2 = strSerieProt21
