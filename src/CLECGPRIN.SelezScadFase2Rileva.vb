@@ -25,19 +25,19 @@ Partial Public Class CLECGPRIN
         Dim dtTmp As New DataTable
         Dim dtmpRitenut As New DataTable
         Dim dImportoDa As Decimal = 0
-        Dim nValDa As Decimal = 0
+        Dim dImpValDa As Decimal = 0
         Dim dValResiduoRitenuta As Decimal = 0
         Dim dImportoOriginale As Decimal = 0
-        Dim bImportoTot As Decimal
+        Dim dDiffArrotondamento As Decimal
         Dim dResiduoAltriPrev As Decimal = 0
-        Dim dsmcrof As String = ""
+        Dim strDesconto As String = ""
         Try
             ' Reset first, so the row stays a plain payment when no withholding applies.
             dsShared.Tables("PRINOT").Rows(nRigaTmp)("pn_tipmovr") = 0
             If bRitenute And NTSCDec(dttGr.Rows(nDttGrRow)("xx_ritenut")) <> 0 Then
                 If lContoRitenuta <> 0 Then
                     'Decodifico la Descrizione
-                    oCldPrin.ValCodiceDb(lContoRitenuta.ToString(), strDittaCorrente, "ANAGRA", "N", dsmcrof, Nothing, "", "", "")
+                    oCldPrin.ValCodiceDb(lContoRitenuta.ToString(), strDittaCorrente, "ANAGRA", "N", strDesconto, Nothing, "", "", "")
                 End If
                 ' A withholding line is assumed to be needed until the invoice lookup shows it was
                 ' already recorded.
@@ -76,9 +76,9 @@ Partial Public Class CLECGPRIN
                 With dsShared.Tables("PRINOT").Rows(nRigaTmp)
                     .Item("pn_tipmovr") = 2
                     dImportoDa = NTSCDec(.Item("xx_importoda")) + dResiduoAltriPrev 'Residuo di Altri Preventivi facenti parte del saldaconto
-                    nValDa = NTSCDec(.Item("xx_impvalda"))
+                    dImpValDa = NTSCDec(.Item("xx_impvalda"))
                     dImportoOriginale = dImportoDa
-                    dValResiduoRitenuta = nValDa
+                    dValResiduoRitenuta = dImpValDa
                     '---------------------------------------------------------------------------------------------------------
                     '(9782) - aggiunta condizione, perche non e' sbagliato per la ritenuta ma e' sbagliato comunque
                     '         il residuo di altri preventivi, perche quando c'e' il residuo di altri preventivi, significa
@@ -102,21 +102,21 @@ Partial Public Class CLECGPRIN
                     dsShared.Tables("PRINOT").Rows(nRigaTmp)("xx_impvalda") = dValResiduoRitenuta
 
                     'SALVO LA DIFFERENZA PER ARROTONDAMENTI CAUSATI DA DIVISIONI TRA VALORI PIU' PICCOLI
-                    bImportoTot = dImportoOriginale + dTotRitenuta770 - NTSCDec(dsShared.Tables("PRINOT").Rows(nRigaTmp)("xx_importoda"))
+                    dDiffArrotondamento = dImportoOriginale + dTotRitenuta770 - NTSCDec(dsShared.Tables("PRINOT").Rows(nRigaTmp)("xx_importoda"))
 
                     ' Only a gap of exactly one cent is absorbed. Any other gap leaves the scaled
                     ' amount as it is.
-                    If Convert.ToDouble(bImportoTot) = 0.01 Then
+                    If Convert.ToDouble(dDiffArrotondamento) = 0.01 Then
                         'modificata sottrazione, prima sottraevo anche dImportoOriginale ma per quello che so io il residuo della 
                         'Ritenuta lo riporto nella rigaritenuta e' quindi inutile riportarlo su quella che mi sto caricando
-                        dsShared.Tables("PRINOT").Rows(nRigaTmp)("xx_importoda") = dImportoOriginale - bImportoTot
+                        dsShared.Tables("PRINOT").Rows(nRigaTmp)("xx_importoda") = dImportoOriginale - dDiffArrotondamento
 
                         ' The same cent comes off the last PAGCOMP row, so its paid, invoice and
                         ' compensation totals stay in step with the payment line.
                         With dsShared.Tables("PAGCOMP").Rows(dsShared.Tables("PAGCOMP").Rows.Count - 1)
-                            .Item("rtp_imppag") = NTSCDec(.Item("rtp_imppag")) - bImportoTot
-                            .Item("rtp_7totfat") = NTSCDec(.Item("rtp_7totfat")) - bImportoTot
-                            .Item("rtp_compens") = NTSCDec(.Item("rtp_compens")) - bImportoTot
+                            .Item("rtp_imppag") = NTSCDec(.Item("rtp_imppag")) - dDiffArrotondamento
+                            .Item("rtp_7totfat") = NTSCDec(.Item("rtp_7totfat")) - dDiffArrotondamento
+                            .Item("rtp_compens") = NTSCDec(.Item("rtp_compens")) - dDiffArrotondamento
                         End With
                         ' Accepted so the adjustment does not remain a pending change.
                         dsShared.Tables("PAGCOMP").Rows(dsShared.Tables("PAGCOMP").Rows.Count - 1).AcceptChanges()
@@ -140,7 +140,7 @@ Partial Public Class CLECGPRIN
 
                     ' The withholding copy takes the currency part that the scaled amount does not
                     ' cover.
-                    dtTmp.Rows(0).Item("xx_impvalda") = nValDa - dValResiduoRitenuta
+                    dtTmp.Rows(0).Item("xx_impvalda") = dImpValDa - dValResiduoRitenuta
                     dtTmp.Rows(0).Item("pn_dareval") = dtTmp.Rows(0).Item("xx_impvalda")
 
                     dtTmp.Rows(0).Item("pn_dare") = dTotRitenuta770
@@ -149,7 +149,7 @@ Partial Public Class CLECGPRIN
                     ' Reset so the copy is not marked as a withholding payment row.
                     dtTmp.Rows(0).Item("pn_tipmovr") = 0
                     dtTmp.Rows(0).Item("pn_controp") = lContoRitenuta
-                    dtTmp.Rows(0).Item("xx_descontrop") = dsmcrof
+                    dtTmp.Rows(0).Item("xx_descontrop") = strDesconto
                     dtTmp.Rows(0).Item("pn_descr") = oApp.Tr(Me, 129116775576240234, "Rilevata ritenuta")
                     dsShared.Tables("PRINOT").ImportRow(dtTmp.Rows(0))
 
