@@ -23,7 +23,7 @@ Partial Public Class CLECGPRIN
 		Dim drRate As DataRow = Nothing
 		Dim drRateOrig As DataRow = Nothing
 		Dim bsaldoanno_prec As Boolean = False
-		Dim ImporoScadena_anno_prec As Decimal = 0
+		Dim dImpScadenzaAnnoPrec As Decimal = 0
 
 		Try
 			' Accepting first means every row starts Unchanged, so Delete below only marks rows as
@@ -84,7 +84,7 @@ Partial Public Class CLECGPRIN
 
 				For i = 0 To keytab.Length - 1
 					bsaldoanno_prec = True
-					ImporoScadena_anno_prec = ImporoScadena_anno_prec + (NTSCDec(keytab(i).Item("pn_dare")) - NTSCDec(keytab(i).Item("pn_avere")))
+					dImpScadenzaAnnoPrec = dImpScadenzaAnnoPrec + (NTSCDec(keytab(i).Item("pn_dare")) - NTSCDec(keytab(i).Item("pn_avere")))
 					dImpAggiornato += NTSCDec(keytab(i).Item("pn_dare")) - NTSCDec(keytab(i).Item("pn_avere"))
 				Next
 
@@ -102,7 +102,7 @@ Partial Public Class CLECGPRIN
 					Else
 						If NTSCDate(keytab(i).Item("sc_datreg")) = NTSCDate(keytab(i).Item("sc_dtsaldato")) And _
 						   NTSCInt(keytab(i).Item("sc_numreg")) = NTSCInt(keytab(i).Item("sc_rgsaldato")) Then
-							ImporoScadena_anno_prec = 0
+							dImpScadenzaAnnoPrec = 0
 						End If
 					End If
 				Next
@@ -264,7 +264,7 @@ Partial Public Class CLECGPRIN
 									' No candidate was found, so this falls through to the
 									' default-instalment or error path.
 									If keytab1.Length = 0 Then
-										GoTo ScadeneNonTrovate
+										GoTo ScadenzeNonTrovate
 									End If
 								ElseIf bAutoCollegaScadenze And _
 								  i = 0 And x = 0 And _
@@ -345,11 +345,11 @@ Partial Public Class CLECGPRIN
 										' checked.
 										dsShared.Tables("SCADEN").AcceptChanges()
 									Else
-										GoTo ScadeneNonTrovate
+										GoTo ScadenzeNonTrovate
 									End If
 								Else
 
-ScadeneNonTrovate:
+ScadenzeNonTrovate:
 									' A default instalment is created only for a partita without
 									' instalments, with a positive number and a default payment
 									' code.
