@@ -14,15 +14,15 @@ Partial Public Class CLECGPRIN
         Dim oSR As System.IO.StreamReader = Nothing
         Dim strCurrLine As String = ""
         Dim lTipoTracciato As Integer = 0
-        Dim strNumPar As String = ""
-        Dim lNumPar As Integer = 0
+        Dim strSeriePar As String = ""
+        Dim lConto As Integer = 0
         Dim iAnnoPar As Integer = 0
-        Dim nNumRat As Integer = 0
+        Dim lNumPar As Integer = 0
         Dim dImportoIncassato As Decimal = 0
         Dim dImportoDaIncassoPagamento As Decimal = 0
         Dim dImportoValutaIncassato As Decimal = 0
         Dim dImportoValutaDaIncassoPagamento As Decimal = 0
-        Dim nRigaDiSelezione As Integer = 0
+        Dim nNumRata As Integer = 0
         Dim bCambioAumentato As Boolean = False
         Dim strValutaAtt As String = ""
         Dim strWhere As String = ""
@@ -59,27 +59,27 @@ Partial Public Class CLECGPRIN
                         ' "00" in the file means no series and is matched against sc_alfpar as a
                         ' single space.
                         If strCurrLine.Substring(34, 2) = "00" Then
-                            strNumPar = " "
+                            strSeriePar = " "
                         Else
-                            strNumPar = strCurrLine.Substring(34, 2)
+                            strSeriePar = strCurrLine.Substring(34, 2)
                         End If
                     ElseIf lTipoTracciato = 2 Then
                         If strCurrLine.Substring(35, 2) = "00" Then
-                            strNumPar = " "
+                            strSeriePar = " "
                         Else
-                            strNumPar = strCurrLine.Substring(35, 2)
+                            strSeriePar = strCurrLine.Substring(35, 2)
                         End If
                     ElseIf lTipoTracciato = 4 Then
                         If strCurrLine.Substring(32, 2) = "00" Then
-                            strNumPar = " "
+                            strSeriePar = " "
                         Else
-                            strNumPar = strCurrLine.Substring(32, 2)
+                            strSeriePar = strCurrLine.Substring(32, 2)
                         End If
                     ElseIf lTipoTracciato = 3 And (strCurrLine.Substring(3, 3) = "002" Or strCurrLine.Substring(3, 3) = "112") Then
                         If strCurrLine.Substring(32, 2) = "00" Then
-                            strNumPar = " "
+                            strSeriePar = " "
                         Else
-                            strNumPar = strCurrLine.Substring(32, 2)
+                            strSeriePar = strCurrLine.Substring(32, 2)
                         End If
                     End If
                     ' And binds tighter than Or, so this means: layout 1 or 2 with "1" in the
@@ -91,30 +91,30 @@ Partial Public Class CLECGPRIN
                                 lTipoTracciato = 4 Or (lTipoTracciato = 3 And (strCurrLine.Substring(3, 3) = "002" Or strCurrLine.Substring(3, 3) = "112")) Then
                         Select Case lTipoTracciato
                             Case 1
-                                lNumPar = NTSCInt(strCurrLine.Substring(23, 9))
+                                lConto = NTSCInt(strCurrLine.Substring(23, 9))
                                 ' The year has two digits and is always taken as 2000 or later, so
                                 ' "24" gives 2024.
                                 iAnnoPar = NTSCInt(strCurrLine.Substring(32, 2)) + 2000
-                                nNumRat = NTSCInt(strCurrLine.Substring(36, 5))
-                                nRigaDiSelezione = NTSCInt(strCurrLine.Substring(41, 2))
+                                lNumPar = NTSCInt(strCurrLine.Substring(36, 5))
+                                nNumRata = NTSCInt(strCurrLine.Substring(41, 2))
                                 ' Amounts in the file are in hundredths, so "000000019500" gives
                                 ' 195.00.
                                 dImportoIncassato = NTSCDec(strCurrLine.Substring(47, 12)) / 100
                                 strValutaAtt = strCurrLine.Substring(44, 3)
                             Case 2
-                                lNumPar = NTSCInt(strCurrLine.Substring(24, 9))
+                                lConto = NTSCInt(strCurrLine.Substring(24, 9))
                                 iAnnoPar = NTSCInt(strCurrLine.Substring(33, 2)) + 2000
-                                nNumRat = NTSCInt(strCurrLine.Substring(37, 5))
-                                nRigaDiSelezione = NTSCInt(strCurrLine.Substring(42, 2))
+                                lNumPar = NTSCInt(strCurrLine.Substring(37, 5))
+                                nNumRata = NTSCInt(strCurrLine.Substring(42, 2))
                                 dImportoIncassato = NTSCDec(strCurrLine.Substring(48, 12)) / 100
                                 strValutaAtt = strCurrLine.Substring(45, 3)
                             Case 4
                                 '022216403202020 001999999 0000000195000000000000 00     2 012
                                 '13456789012345 678901234 56789012345678901234567 89 01234 5678
-                                lNumPar = NTSCInt(strCurrLine.Substring(21, 9))
+                                lConto = NTSCInt(strCurrLine.Substring(21, 9))
                                 iAnnoPar = NTSCInt(strCurrLine.Substring(30, 2)) + 2000
-                                nNumRat = NTSCInt(strCurrLine.Substring(34, 5))
-                                nRigaDiSelezione = NTSCInt(strCurrLine.Substring(39, 2))
+                                lNumPar = NTSCInt(strCurrLine.Substring(34, 5))
+                                nNumRata = NTSCInt(strCurrLine.Substring(39, 2))
                                 dImportoIncassato = NTSCDec(strCurrLine.Substring(42, 10)) / 100
                                 ' Layouts 3 and 4 carry no currency code, so the amount is taken
                                 ' as the company currency.
@@ -122,17 +122,17 @@ Partial Public Class CLECGPRIN
                             Case 3
                                 '022116403202020  9999999990000000195000000000999 9999999990000000195000000000012 002 112
                                 '1234567890123456789012345678901234567890123456789012345678901234567890123456789012345678
-                                lNumPar = NTSCInt(strCurrLine.Substring(21, 9))
+                                lConto = NTSCInt(strCurrLine.Substring(21, 9))
                                 iAnnoPar = NTSCInt(strCurrLine.Substring(30, 2)) + 2000
-                                nNumRat = NTSCInt(strCurrLine.Substring(34, 5))
-                                nRigaDiSelezione = NTSCInt(strCurrLine.Substring(39, 2))
+                                lNumPar = NTSCInt(strCurrLine.Substring(34, 5))
+                                nNumRata = NTSCInt(strCurrLine.Substring(39, 2))
                                 dImportoIncassato = NTSCDec(strCurrLine.Substring(45, 10)) / 100
                                 strValutaAtt = oApp.ValutaCorrente
                         End Select
                         ' The conditions are joined with "§" and passed to Apri_Carica_Scaden.
                         ' Single quotes in the series are doubled for the SQL literal. Only open
                         ' instalments (sc_flsaldato = 'N', sc_codincdiff = 0) can match.
-                        strWhere = "sc_conto = " + lNumPar.ToString + "§" + "sc_annpar = " + iAnnoPar.ToString + "§" + "sc_alfpar = '" + strNumPar.Replace("'", "''") + "'" + "§" + "sc_numpar = " + nNumRat.ToString + "§" + "sc_numrata = " + nRigaDiSelezione.ToString + "§" + "sc_codincdiff = 0§sc_flsaldato = 'N'"
+                        strWhere = "sc_conto = " + lConto.ToString + "§" + "sc_annpar = " + iAnnoPar.ToString + "§" + "sc_alfpar = '" + strSeriePar.Replace("'", "''") + "'" + "§" + "sc_numpar = " + lNumPar.ToString + "§" + "sc_numrata = " + nNumRata.ToString + "§" + "sc_codincdiff = 0§sc_flsaldato = 'N'"
                         myTable.Tables.Clear()
                         ' A load failure closes the file and ends the whole import with False. Rows
                         ' already added to ds for earlier records stay there.
@@ -145,11 +145,11 @@ Partial Public Class CLECGPRIN
                         If myTable.Tables(0).Rows.Count = 0 Then
                             ThrowRemoteEvent(New NTSEventArgs( _
                                 "", oApp.Tr(Me, 128097148150241575, "Nessuna scadenza aperta con le seguenti caratteristiche: " + vbCrLf + _
-                                "Conto = |" + lNumPar.ToString + "| - " + _
+                                "Conto = |" + lConto.ToString + "| - " + _
                                 "Anno = |" + iAnnoPar.ToString + "| - " + _
-                                "Serie = '|" + strNumPar + "|' - " + _
-                                "Numero partita = |" + nNumRat.ToString + "| - " + _
-                                "Numero rata = |" + nRigaDiSelezione.ToString + "" + vbCrLf + "|. Il record verrà scartato.")))
+                                "Serie = '|" + strSeriePar + "|' - " + _
+                                "Numero partita = |" + lNumPar.ToString + "| - " + _
+                                "Numero rata = |" + nNumRata.ToString + "" + vbCrLf + "|. Il record verrà scartato.")))
                         Else
                             ' Controllo di verifica importi scadenza e importi Riba
                             dImportoDaIncassoPagamento = NTSCDec(myTable.Tables(0).Rows(0)("sc_importoda"))
@@ -207,11 +207,11 @@ Partial Public Class CLECGPRIN
                             Else
                                 ThrowRemoteEvent(New NTSEventArgs( _
                                     "", oApp.Tr(Me, 128097150494224236, "La scadenza con le seguenti caratteristiche: " + vbCrLf + _
-                                    "Conto = |" + lNumPar.ToString + "| - " + _
+                                    "Conto = |" + lConto.ToString + "| - " + _
                                     "Anno = |" + iAnnoPar.ToString + "| " + _
-                                    "Serie = '|" + strNumPar + "|' - " + _
-                                    "Numero partita = |" + CStr(nNumRat) + "| - " + _
-                                    "Numero rata = |" + nRigaDiSelezione.ToString + vbCrLf + _
+                                    "Serie = '|" + strSeriePar + "|' - " + _
+                                    "Numero partita = |" + CStr(lNumPar) + "| - " + _
+                                    "Numero rata = |" + nNumRata.ToString + vbCrLf + _
                                     "| possiede un importo inferiore a quello incassato. " + vbCrLf + _
                                     "Il record verrà scartato.")))
                             End If
