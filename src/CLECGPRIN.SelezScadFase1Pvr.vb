@@ -26,7 +26,7 @@ Partial Public Class CLECGPRIN
         Dim bCambioAumentato As Boolean = False
         Dim strValutaAtt As String = ""
         Dim strWhere As String = ""
-        Dim myTable As New DataSet
+        Dim dsScaden As New DataSet
 
         Try
             oSR = New System.IO.StreamReader(strFile)
@@ -133,16 +133,16 @@ Partial Public Class CLECGPRIN
                         ' Single quotes in the series are doubled for the SQL literal. Only open
                         ' instalments (sc_flsaldato = 'N', sc_codincdiff = 0) can match.
                         strWhere = "sc_conto = " + lConto.ToString + "§" + "sc_annpar = " + iAnnoPar.ToString + "§" + "sc_alfpar = '" + strSeriePar.Replace("'", "''") + "'" + "§" + "sc_numpar = " + lNumPar.ToString + "§" + "sc_numrata = " + nNumRata.ToString + "§" + "sc_codincdiff = 0§sc_flsaldato = 'N'"
-                        myTable.Tables.Clear()
+                        dsScaden.Tables.Clear()
                         ' A load failure closes the file and ends the whole import with False. Rows
                         ' already added to ds for earlier records stay there.
-                        If Not oCldPrin.Apri_Carica_Scaden(myTable, strDittaCorrente, "", 0, True, 0, strPnint, strWhere) Then
+                        If Not oCldPrin.Apri_Carica_Scaden(dsScaden, strDittaCorrente, "", 0, True, 0, strPnint, strWhere) Then
                             oSR.Close()
                             SelezScadFase1_PVR = False
                             Exit Function
                         End If
                         ' When several instalments match, only the first row is used.
-                        If myTable.Tables(0).Rows.Count = 0 Then
+                        If dsScaden.Tables(0).Rows.Count = 0 Then
                             ThrowRemoteEvent(New NTSEventArgs( _
                                 "", oApp.Tr(Me, 128097148150241575, "Nessuna scadenza aperta con le seguenti caratteristiche: " + vbCrLf + _
                                 "Conto = |" + lConto.ToString + "| - " + _
@@ -152,8 +152,8 @@ Partial Public Class CLECGPRIN
                                 "Numero rata = |" + nNumRata.ToString + "" + vbCrLf + "|. Il record verrà scartato.")))
                         Else
                             ' Controllo di verifica importi scadenza e importi Riba
-                            dImportoDaIncassoPagamento = NTSCDec(myTable.Tables(0).Rows(0)("sc_importoda"))
-                            dImportoValutaDaIncassoPagamento = NTSCDec(myTable.Tables(0).Rows(0)("sc_impvalda"))
+                            dImportoDaIncassoPagamento = NTSCDec(dsScaden.Tables(0).Rows(0)("sc_importoda"))
+                            dImportoValutaDaIncassoPagamento = NTSCDec(dsScaden.Tables(0).Rows(0)("sc_impvalda"))
                             ' In the company currency no foreign amount is tracked, so the
                             ' foreign-amount test below compares 0 with sc_impvalda.
                             If strValutaAtt = oApp.ValutaCorrente Then
@@ -164,7 +164,7 @@ Partial Public Class CLECGPRIN
                                 ' rate and rounded to the decimals of TrovaNdec(0). For example,
                                 ' 100.00 at rate 1.1 gives 110.00.
                                 dImportoValutaIncassato = dImportoIncassato
-                                dImportoIncassato = ArrDbl(dImportoValutaIncassato * NTSCDec(myTable.Tables(0).Rows(0)("sc_cambio")), oCldPrin.TrovaNdec(0))
+                                dImportoIncassato = ArrDbl(dImportoValutaIncassato * NTSCDec(dsScaden.Tables(0).Rows(0)("sc_cambio")), oCldPrin.TrovaNdec(0))
                             End If
                             ' The collection may not exceed the open amount in either currency. A
                             ' larger collection is reported and the record is discarded.
@@ -173,9 +173,9 @@ Partial Public Class CLECGPRIN
                                 If ds.Tables.Count = 0 Then
                                     ' The result table is created on the first match with the
                                     ' schema of the query result, so ImportRow keeps every column.
-                                    ds.Tables.Add(myTable.Tables(0).Clone)
+                                    ds.Tables.Add(dsScaden.Tables(0).Clone)
                                 End If
-                                ds.Tables(0).ImportRow(myTable.Tables(0).Rows(0))
+                                ds.Tables(0).ImportRow(dsScaden.Tables(0).Rows(0))
                                 ' Rows.Count - 1 is the row just imported.
                                 ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_flsaldato") = "S"
                                 ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_dtsaldato") = NTSCDate(strDatreg)
@@ -191,7 +191,7 @@ Partial Public Class CLECGPRIN
                                 If dImportoIncassato <> dImportoDaIncassoPagamento Or dImportoValutaIncassato <> dImportoValutaDaIncassoPagamento Then
                                     dImportoIncassato = dImportoDaIncassoPagamento - dImportoIncassato
                                     dImportoValutaIncassato = dImportoValutaDaIncassoPagamento - dImportoValutaIncassato
-                                    ds.Tables(0).ImportRow(myTable.Tables(0).Rows(0))
+                                    ds.Tables(0).ImportRow(dsScaden.Tables(0).Rows(0))
                                     ' The remainder row takes the instalment number plus 10, so
                                     ' instalment 1 leaves a remainder numbered 11.
                                     ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_numrata") = NTSCInt(ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)("sc_numrata")) + 10
@@ -202,8 +202,8 @@ Partial Public Class CLECGPRIN
                                 End If
                                 ' The query table is emptied so the next record starts from a
                                 ' clean DataSet.
-                                myTable.Tables(0).Clear()
-                                myTable.Tables.Clear()
+                                dsScaden.Tables(0).Clear()
+                                dsScaden.Tables.Clear()
                             Else
                                 ThrowRemoteEvent(New NTSEventArgs( _
                                     "", oApp.Tr(Me, 128097150494224236, "La scadenza con le seguenti caratteristiche: " + vbCrLf + _
