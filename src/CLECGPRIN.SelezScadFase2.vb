@@ -33,7 +33,7 @@ Partial Public Class CLECGPRIN
     Dim dtbTmpRaggr As New DataTable(), dtbTmpScadSaldateAltreReg As New DataTable()
     Dim obyGroupBy As CLEGROUPBY = Nothing
     Dim nRigheGruppoRaggr As Integer
-    Dim lNumRegDestinazione As Integer
+    Dim lControp As Integer
 
     Dim dTotImportoVal As Decimal
     dTotAbbuonoFinale = 0
@@ -52,7 +52,7 @@ Partial Public Class CLECGPRIN
     Try
 
       ' per le implementazioni
-      Dim nReturn As Object = Nothing
+      Dim oRet As Object = Nothing
       Dim arlPar As New System.Collections.ArrayList(New Object() {dtrCurr, _
                                                                    bRiferimFattureInCG, _
                                                                    lAbbAtt, _
@@ -75,12 +75,12 @@ Partial Public Class CLECGPRIN
                                    Me, _
                                    System.Reflection.MethodInfo.GetCurrentMethod, _
                                    arlPar, _
-                                   nReturn) = True Then
+                                   oRet) = True Then
         dtrCurr = CType(arlPar(0), DataRow)
         dsTmp = CType(arlPar(5), DataSet)
         strTipoCF = NTSCStr(arlPar(6))
         strErr = NTSCStr(arlPar(7))
-        Return CBool(nReturn)
+        Return CBool(oRet)
       End If
 
       ' Committing both sets first makes every later RejectChanges undo only the changes made in
@@ -115,14 +115,14 @@ Partial Public Class CLECGPRIN
 
 
       ' calcolo della cassa "per competenza"
-      lNumRegDestinazione = lContoCassa
+      lControp = lContoCassa
       Dim drTmp As DataRow
       dTotImportoValCassaFinale = 0
       drsTmp = dsTmp.Tables("SCADEN").Select("sc_flsaldato = 'S'")
       For Each drTmp In drsTmp
         dTotImportoValCassaFinale += NTSCDec(drTmp("sc_importo"))
       Next
-      If dTotImportoValCassaFinale = 0 Then lNumRegDestinazione = 0
+      If dTotImportoValCassaFinale = 0 Then lControp = 0
       ' Reset because the same variable is reused further on as the final cash total.
       dTotImportoValCassaFinale = 0
 
@@ -230,7 +230,7 @@ Partial Public Class CLECGPRIN
             dtrCurr("pn_numpar") = NTSCInt(dtbTmpRaggr.Rows(i)("sc_numpar"))
             dtrCurr("pn_codvalu") = NTSCInt(dtbTmpRaggr.Rows(i)("sc_codvalu"))
             dtrCurr("pn_cambio") = NTSCDec(dtbTmpRaggr.Rows(i)("sc_cambio"))
-            dtrCurr("pn_controp") = lNumRegDestinazione
+            dtrCurr("pn_controp") = lControp
             If bRiferimFattureInCG = True Then
               dtrCurr("pn_descr") = NTSCStr(dtbTmpRaggr.Rows(i)("sc_descr"))
             End If
@@ -282,7 +282,7 @@ Partial Public Class CLECGPRIN
               .Item("pn_numpar") = NTSCInt(dtbTmpRaggr.Rows(i)("sc_numpar"))
               .Item("pn_codvalu") = NTSCInt(dtbTmpRaggr.Rows(i)("sc_codvalu"))
               .Item("pn_cambio") = NTSCDec(dtbTmpRaggr.Rows(i)("sc_cambio"))
-              .Item("pn_controp") = lNumRegDestinazione
+              .Item("pn_controp") = lControp
               If bRiferimFattureInCG = True Then
                 .Item("pn_descr") = NTSCStr(dtbTmpRaggr.Rows(i)("sc_descr"))
               End If
