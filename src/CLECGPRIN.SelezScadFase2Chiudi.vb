@@ -19,7 +19,7 @@ Partial Public Class CLECGPRIN
         ' False when the total exceeds the document, True once rows are written; nothing is
         ' changed before the check passes.
         Dim dAccValMax As Decimal = 0
-        Dim dacc As DataRow() = Nothing
+        Dim dtrScadAcc As DataRow() = Nothing
         Dim i As Integer = 0
         Dim j As Integer = 0
 
@@ -134,10 +134,10 @@ Partial Public Class CLECGPRIN
             ' Every instalment of each selected partita is removed, whatever its rata; a duplicate
             ' group row finds nothing the second time because Select skips deleted rows.
             For Each dtrRowTmp In dttGr.Rows
-                dacc = dsShared.Tables("SCADEN").Select("sc_conto = " & NTSCInt(dtrRowTmp("sc_conto")) & " AND sc_annpar = " & NTSCInt(dtrRowTmp("sc_annpar")) & " AND sc_alfpar = " & CStrSQL(dtrRowTmp("sc_alfpar")) & " AND sc_numpar = " & NTSCInt(dtrRowTmp("sc_numpar")))
+                dtrScadAcc = dsShared.Tables("SCADEN").Select("sc_conto = " & NTSCInt(dtrRowTmp("sc_conto")) & " AND sc_annpar = " & NTSCInt(dtrRowTmp("sc_annpar")) & " AND sc_alfpar = " & CStrSQL(dtrRowTmp("sc_alfpar")) & " AND sc_numpar = " & NTSCInt(dtrRowTmp("sc_numpar")))
 
-                For j = 0 To dacc.Length - 1
-                    dacc(j).Delete()
+                For j = 0 To dtrScadAcc.Length - 1
+                    dtrScadAcc(j).Delete()
                 Next
             Next
 
