@@ -22,9 +22,9 @@ Partial Public Class CLECGPRIN
         Dim drwTmp() As DataRow = Nothing
         Dim NTSEvent As NTSEventArgs
         Dim strWhereSca As String
-        Dim _args(12) As Object
-        Dim _argList As ArrayList
-        Dim _retval As Object
+        Dim aParams(12) As Object
+        Dim arlPar As ArrayList
+        Dim oRet As Object
 
         Try
             ' This default makes each later Exit Function, and the exception handler, return
@@ -34,32 +34,32 @@ Partial Public Class CLECGPRIN
             i = 0
             strWhereSca = ""
 
-            _retval = Nothing
-            _args(0) = dtrCurr
-            _args(1) = bDaDist
-            _args(2) = bDaPt
-            _args(3) = bDaMav
-            _args(4) = bDaPvr
-            _args(5) = lAbbAtt
-            _args(6) = lAbbPas
-            _args(7) = nRigaAbbuono
-            _args(8) = dsTmp
-            _args(9) = strTipoCF
-            _args(10) = strErr
-            _args(11) = bZoomAcconti
-            _args(12) = bDaDistRIBA
-            _argList = New ArrayList(_args)
+            oRet = Nothing
+            aParams(0) = dtrCurr
+            aParams(1) = bDaDist
+            aParams(2) = bDaPt
+            aParams(3) = bDaMav
+            aParams(4) = bDaPvr
+            aParams(5) = lAbbAtt
+            aParams(6) = lAbbPas
+            aParams(7) = nRigaAbbuono
+            aParams(8) = dsTmp
+            aParams(9) = strTipoCF
+            aParams(10) = strErr
+            aParams(11) = bZoomAcconti
+            aParams(12) = bDaDistRIBA
+            arlPar = New ArrayList(aParams)
             ' When a custom override handles the call, only the ByRef values are copied back from
             ' the list and its result is returned as is. None of the checks below run.
-            If CheckInvokeCustomFunction(CustomClass, Me, Reflection.MethodBase.GetCurrentMethod, _argList, _retval) Then
-                dtrCurr = CType(_argList(0), DataRow)
-                lAbbAtt = NTSCInt(_argList(5))
-                lAbbPas = NTSCInt(_argList(6))
-                nRigaAbbuono = NTSCInt(_argList(7))
-                dsTmp = CType(_argList(8), DataSet)
-                strTipoCF = NTSCStr(_argList(9))
-                strErr = NTSCStr(_argList(10))
-                Return CBool(_retval)
+            If CheckInvokeCustomFunction(CustomClass, Me, Reflection.MethodBase.GetCurrentMethod, arlPar, oRet) Then
+                dtrCurr = CType(arlPar(0), DataRow)
+                lAbbAtt = NTSCInt(arlPar(5))
+                lAbbPas = NTSCInt(arlPar(6))
+                nRigaAbbuono = NTSCInt(arlPar(7))
+                dsTmp = CType(arlPar(8), DataSet)
+                strTipoCF = NTSCStr(arlPar(9))
+                strErr = NTSCStr(arlPar(10))
+                Return CBool(oRet)
             End If
 
             strErr = ""
