@@ -96,7 +96,7 @@ Partial Public Class CLECGPRIN
 
                 strLog = oApp.Tr(Me, 130365883269741897, "La riga n° |" & intNumRiga.ToString & "| del file Bancoposta" & vbNewLine & _
                     "    data di pagamento bollettino: |" & strDataScad & "|" & vbNewLine & _
-                    "    importo.....................: |" & Format(CDec(DecValor), "#,##0.00") & "|" & vbNewLine & _
+                    "    importo.....................: |" & Format(DecValor, "#,##0.00") & "|" & vbNewLine & _
                     "    causale.....................: |" & Mid(strRiga, 34, 3) & "|" & vbNewLine & _
                     "    numero C/C..................: |" & NTSCDec(Mid(strRiga, 16, 12)) & "|" & vbNewLine & _
                     "    numero partita..............: |" & sNumPartita.ToString & "|" & vbNewLine & _

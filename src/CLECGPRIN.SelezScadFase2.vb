@@ -371,7 +371,7 @@ Partial Public Class CLECGPRIN
                                                        " AND sc_alfpar = '" & NTSCStr(dtbTmpRaggr.Rows(i)("sc_alfpar")) & _
                                                        "' AND sc_numpar = " & NTSCInt(dtbTmpRaggr.Rows(i)("sc_numpar")).ToString)
             If drsTmp.Length > 0 Then
-              strNoteCassa.Append(NTSCStr(drsTmp(0)("xx_conto")).ToString.PadLeft(7).Substring(0, 7).Trim() & " " & NTSCStr(drsTmp(0)("sc_numdoc")) & "-" & NTSCDate(drsTmp(0)("sc_datdoc")).ToString("dd/MM/yy") & ", ")
+              strNoteCassa.Append(NTSCStr(drsTmp(0)("xx_conto")).PadLeft(7).Substring(0, 7).Trim() & " " & NTSCStr(drsTmp(0)("sc_numdoc")) & "-" & NTSCDate(drsTmp(0)("sc_datdoc")).ToString("dd/MM/yy") & ", ")
             End If
           End If
 
