@@ -17,7 +17,7 @@ Partial Public Class CLECGPRIN
 	''' </summary>
 	Public Overridable Function TestPresalva(ByVal strState As String) As Boolean
 
-		Dim ArrayIndexOnRowStampa As Integer = 0
+		Dim nRigheValide As Integer = 0
 		Dim i As Integer = 0
 		Dim nTotDocGenerato As Decimal = 0
 		Dim strMess As String = ""
@@ -430,10 +430,10 @@ Partial Public Class CLECGPRIN
 			' A row counts as real only with pn_riga > 0, a nonzero account and a nonzero amount.
 			' The count is reused for the currency test and the rounding block.
 			rowsScadFilter = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND (xx_importoda <> 0 OR xx_impvalda <> 0) AND pn_conto <> 0")
-			ArrayIndexOnRowStampa = rowsScadFilter.Length
+			nRigheValide = rowsScadFilter.Length
 
 			' Modifica del 28/06/2000 per le causali IVA senza giroconto automatico
-			If ArrayIndexOnRowStampa = 0 Then
+			If nRigheValide = 0 Then
 				If bRegistrazIva And dsShared.Tables("MOVIVA").Rows.Count > 0 And bSeqObbl = False Then
 					' la casuale senza giroconto automatico non necessita di alcuna riga quando e solo quando
 					'    serve per incassare/pagare l'IVA ad esegibilità differita
@@ -447,7 +447,7 @@ Partial Public Class CLECGPRIN
 			bFlErrCoMovin = False
 			' Every pn_riga > 0 row is compared with the first row's currency. Mixed currencies
 			' set bFlErrCoMovin, which suppresses the currency-balance question below.
-			If ArrayIndexOnRowStampa > 1 Then
+			If nRigheValide > 1 Then
 				For i = 0 To dsShared.Tables("PRINOT").Select("pn_riga > 0").Length - 1
 					If NTSCInt(dsShared.Tables("PRINOT").Select("pn_riga > 0")(0).Item("pn_codvalu")) <> NTSCInt(dsShared.Tables("PRINOT").Select("pn_riga > 0")(i).Item("pn_codvalu")) Then
 						bFlErrCoMovin = True
@@ -549,11 +549,11 @@ Partial Public Class CLECGPRIN
 			' the partita yet, each maturity of the first row is copied onto it with the sign
 			' flipped and the section swapped. Example: 10 in D on the customer becomes -10 in A
 			' on the rounding account, with sc_controp set to the customer.
-			If bNew And bCalcolaScadSuABPD And strPnint = "S" And ArrayIndexOnRowStampa = 2 And dsShared.Tables("PRINOT").Select("pn_riga > 0").Length > 0 Then
+			If bNew And bCalcolaScadSuABPD And strPnint = "S" And nRigheValide = 2 And dsShared.Tables("PRINOT").Select("pn_riga > 0").Length > 0 Then
 				If dsShared.Tables("PRINOT").Select("pn_riga > 0")(0)("pn_scadenz").ToString = "S" Then
 					CType(oCldPrin, CLD__BASE).ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttDoc, "", "", "")
 
-					' ArrayIndexOnRowStampa = 2 counts only rows with pn_riga > 0, so at least two
+					' nRigheValide = 2 counts only rows with pn_riga > 0, so at least two
 					' such rows exist and index 1 is valid.
 					Dim row As DataRow = dsShared.Tables("PRINOT").Select("pn_riga > 0")(1)
 					'deve essere sull'abbuono passivo movimentato scaditore
