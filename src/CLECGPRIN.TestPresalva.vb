@@ -36,14 +36,14 @@ Partial Public Class CLECGPRIN
 		Dim strTipoAnagr As String = ""
 		Dim bErr As Boolean = False
 		Dim dsDoc As DataSet = Nothing
-		Dim nDecMaxDoc As Decimal = 0
+		Dim dImpMaxPlaf As Decimal = 0
 		Dim nTotDocCG As Decimal = 0
 		Dim nTotImpControlla As Decimal = 0
 		Dim nTotDocControlla As Decimal = 0
 		Dim nApplicaDiff As Decimal = 1
 		Dim nTotDocMG As Decimal = 0
-		Dim nImpAvereVal As Decimal = 0
-		Dim bImpDareVal As Boolean = False
+		Dim dImpPlaf As Decimal = 0
+		Dim bRegTrovata As Boolean = False
 		Dim nPercImportoUtilizzato As Decimal = 0
 		Dim MsgConfirmDic As NTSEventArgs = Nothing
 		Dim bTargetCodiva As Boolean = False
@@ -973,8 +973,8 @@ Partial Public Class CLECGPRIN
 					End If
 
 					If Not bErr Then
-						nDecMaxDoc = NTSCDec(dsDoc.Tables("DICHINT").Rows(0).Item("di_impmaxplaf"))
-						nTotDocCG = 0 : nTotImpControlla = 0 : nTotDocControlla = 0 : bImpDareVal = False
+						dImpMaxPlaf = NTSCDec(dsDoc.Tables("DICHINT").Rows(0).Item("di_impmaxplaf"))
+						nTotDocCG = 0 : nTotImpControlla = 0 : nTotDocControlla = 0 : bRegTrovata = False
 
 						' Importi di C.G.
 						If dsDoc.Tables.Contains("PRINOT") Then
@@ -983,17 +983,17 @@ Partial Public Class CLECGPRIN
 							' for customers ("C") and kept for other types.
 							For Each dRowPri As DataRow In dsDoc.Tables("PRINOT").Rows
 								If NTSCDate(dsShared.Tables("PRINOT").Rows(0).Item("pn_datreg")) = NTSCDate(dRowPri.Item("pn_datreg")) And NTSCInt(dsShared.Tables("PRINOT").Rows(0).Item("pn_numreg")) = NTSCInt(dRowPri.Item("pn_numreg")) Then
-									bImpDareVal = True
-									nImpAvereVal = 0
+									bRegTrovata = True
+									dImpPlaf = 0
 								Else
-									nImpAvereVal = NTSCDec(dRowPri.Item("pn_imponib"))
+									dImpPlaf = NTSCDec(dRowPri.Item("pn_imponib"))
 								End If
 								If strTipoAnagr = "C" Then
 									nApplicaDiff = -1
 								Else
 									nApplicaDiff = 1
 								End If
-								nTotDocCG = nTotDocCG + (nImpAvereVal * nApplicaDiff)
+								nTotDocCG = nTotDocCG + (dImpPlaf * nApplicaDiff)
 							Next dRowPri
 						End If
 
@@ -1001,13 +1001,13 @@ Partial Public Class CLECGPRIN
 						' found among the declaration's rows. Only rows whose VAT code has
 						' tb_tipiva 3 contribute. Customers: D rows count negative and A rows
 						' positive. Others: the reverse.
-						If bImpDareVal Then
+						If bRegTrovata Then
 							For Each dRowIva As DataRow In dsShared.Tables("MOVIVA").Rows
 								CType(oCldPrin, CLD__BASE).ValCodiceDb(dRowIva.Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 								If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
-									nImpAvereVal = NTSCDec(dRowIva.Item("mi_imponib"))
+									dImpPlaf = NTSCDec(dRowIva.Item("mi_imponib"))
 								Else
-									nImpAvereVal = 0
+									dImpPlaf = 0
 								End If
 								If strTipoAnagr = "C" Then
 									If NTSCStr(dRowIva.Item("mi_darave")) = "D" Then
@@ -1022,7 +1022,7 @@ Partial Public Class CLECGPRIN
 										nApplicaDiff = -1
 									End If
 								End If
-								nTotDocCG = nTotDocCG + (nImpAvereVal * nApplicaDiff)
+								nTotDocCG = nTotDocCG + (dImpPlaf * nApplicaDiff)
 							Next dRowIva
 						End If
 
@@ -1092,17 +1092,17 @@ Partial Public Class CLECGPRIN
 
 						' Test di sforamento
 						' A declaration with no ceiling (0) has no share of it to use.
-						If nDecMaxDoc <> 0 Then nPercImportoUtilizzato = ArrDbl(nTotDocControlla / nDecMaxDoc * 100, 2)
+						If dImpMaxPlaf <> 0 Then nPercImportoUtilizzato = ArrDbl(nTotDocControlla / dImpMaxPlaf * 100, 2)
 						If nPercImportoUtilizzato > dPercControlloImportoDich Then
 							If nPercImportoUtilizzato > 100 Then
-								MsgConfirmDic = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130433199329532511, "ATTENZIONE" & vbCrLf & "Il presente documento provoca uno SFORAMENTO nel plafond della dichiarazione di intento." & vbCrLf & "Plafond dichiarazione:  " & CStr(nDecMaxDoc) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(nDecMaxDoc - nTotDocControlla) & vbCrLf & "Confermare comunque l'inserimento del documento?"))
+								MsgConfirmDic = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130433199329532511, "ATTENZIONE" & vbCrLf & "Il presente documento provoca uno SFORAMENTO nel plafond della dichiarazione di intento." & vbCrLf & "Plafond dichiarazione:  " & CStr(dImpMaxPlaf) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(dImpMaxPlaf - nTotDocControlla) & vbCrLf & "Confermare comunque l'inserimento del documento?"))
 								ThrowRemoteEvent(MsgConfirmDic)
 								If MsgConfirmDic.RetValue = "NO" Then
 									TestPresalva = False
 									Exit Function
 								End If
 							Else
-								MsgConfirmDic = New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130433199329532523, "ATTENZIONE" & vbCrLf & "% Utilizzo plafond della dichiarazione di intento," & vbCrLf & "superiore alla soglia di monitoraggio impostata." & vbCrLf & "Plafond dichiarazione:  " & CStr(nDecMaxDoc) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(nDecMaxDoc - nTotDocControlla) & vbCrLf & "% Utilizzo plafond:     " & CStr(nPercImportoUtilizzato)))
+								MsgConfirmDic = New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130433199329532523, "ATTENZIONE" & vbCrLf & "% Utilizzo plafond della dichiarazione di intento," & vbCrLf & "superiore alla soglia di monitoraggio impostata." & vbCrLf & "Plafond dichiarazione:  " & CStr(dImpMaxPlaf) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(dImpMaxPlaf - nTotDocControlla) & vbCrLf & "% Utilizzo plafond:     " & CStr(nPercImportoUtilizzato)))
 								ThrowRemoteEvent(MsgConfirmDic)
 							End If
 						End If
