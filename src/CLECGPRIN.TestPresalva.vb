@@ -227,10 +227,10 @@ Partial Public Class CLECGPRIN
 						' When the BloccaTotdocDiversoCastIva setting is on, the yes/no question
 						' becomes a password prompt. The answer is compared case-insensitively
 						' with the PwdTotdocDiversoCastIva setting.
-						If CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
+						If CBool(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
 							MsgConfirm = New NTSEventArgs("INPUTPWD", oApp.Tr(Me, 129115003132705079, "Tot.documento (|" & nTotDocGenerato.ToString(oApp.FormatImporti) & "|) diverso dalla somma imponibile/imposta (|" & (dTotImp + dTotIva).ToString(oApp.FormatImporti) & "|). Inserire la password per proseguire"))
 							ThrowRemoteEvent(MsgConfirm)
-							If UCase(MsgConfirm.RetValue) <> UCase(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
+							If UCase(MsgConfirm.RetValue) <> UCase(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
 								TestPresalva = False
 								Exit Function
 							End If
@@ -248,10 +248,10 @@ Partial Public Class CLECGPRIN
 						If NTSCStr(dttTabcauc.Rows(0).Item("tb_tipmov")) = "E" And Not dsShared.Tables("MOVIVA").Select("xx_revcharge <> 'N'").Length = dsShared.Tables("MOVIVA").Rows.Count Then
 							'se è un acquisto con reverse charge non fare questo controllo
 						Else
-							If CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
+							If CBool(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
 								MsgConfirm = New NTSEventArgs("INPUTPWD", oApp.Tr(Me, 129115004080849610, "Tot.documento (|" & nTotDocGenerato.ToString(oApp.FormatImporti) & "|) diverso dalla somma imponibile (|" & dTotImp.ToString(oApp.FormatImporti) & "|). Inserire la password per proseguire"))
 								ThrowRemoteEvent(MsgConfirm)
-								If UCase(MsgConfirm.RetValue) <> UCase(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
+								If UCase(MsgConfirm.RetValue) <> UCase(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
 									TestPresalva = False
 									Exit Function
 								End If
@@ -351,7 +351,7 @@ Partial Public Class CLECGPRIN
 						' The DisabilitaTestNumparZero setting skips the question.
 						If .Item("pn_partite").ToString = "S" And .Item("xx_tipo").ToString <> "S" And NTSCInt(.Item("pn_numpar")) < 1 Then
 							' 28/11/2000 numpar errato dovrebbe essere >=1
-							If Not CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("BSCGPRIN", "OPZIONI", ".", "DisabilitaTestNumparZero", "0", " ", "0")) Then
+							If Not CBool(oCldPrin.GetSettingBus("BSCGPRIN", "OPZIONI", ".", "DisabilitaTestNumparZero", "0", " ", "0")) Then
 								MsgConfirm = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 129040466348080052, "Il numero partita dovrebbe essere maggiore di 0 sulla riga intestata al conto |" & .Item("pn_conto").ToString & "|: proseguo ugualmente?"))
 								ThrowRemoteEvent(MsgConfirm)
 								If MsgConfirm.RetValue = "NO" Then
@@ -551,7 +551,7 @@ Partial Public Class CLECGPRIN
 			' on the rounding account, with sc_controp set to the customer.
 			If bNew And bCalcolaScadSuABPD And strPnint = "S" And nRigheValide = 2 And dsShared.Tables("PRINOT").Select("pn_riga > 0").Length > 0 Then
 				If dsShared.Tables("PRINOT").Select("pn_riga > 0")(0)("pn_scadenz").ToString = "S" Then
-					CType(oCldPrin, CLD__BASE).ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttDoc, "", "", "")
+					oCldPrin.ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttDoc, "", "", "")
 
 					' nRigheValide = 2 counts only rows with pn_riga > 0, so at least two
 					' such rows exist and index 1 is valid.
@@ -672,7 +672,7 @@ Partial Public Class CLECGPRIN
 
 			If bNew And bRegistrazIva And strTipoContoCf = "F" And strTregiva1 = "A" And lContoCF <> 0 And Not bModDII Then
 				' Test data scadenza dichiarazione di intento solo se in acquisto e con registro iva primo
-				CType(oCldPrin, CLD__BASE).ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
+				oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
 				If NTSCStr(dttDoc.Rows(0).Item("an_scaddic")).Trim <> "" Then
 					If NTSCDate(dttDoc.Rows(0).Item("an_scaddic")).Year = NTSCDate(strDatreg).Year And NTSCDate(strDatreg) <= NTSCDate(dttDoc.Rows(0).Item("an_scaddic")) Then
 						' The expiry is kept in strMess because dttDoc is overwritten with
@@ -680,7 +680,7 @@ Partial Public Class CLECGPRIN
 						strMess = dttDoc.Rows(0).Item("an_scaddic").ToString
 
 						For i = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-							CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(i).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+							oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(i).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 							' The question is asked once, on the first VAT row whose code has
 							' tb_tipiva of 1 or less.
 							If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) <= 1 Then
@@ -710,7 +710,7 @@ Partial Public Class CLECGPRIN
 					End If
 					If nNumpro1 <> nNumProt Then
 						ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128048566157655395, "Attenzione: il numero di protocollo utilizzato nel primo registro IVA (|" & nNumpro1.ToString & "|) è già stato utilizzato in un'altra registrazione: verrà ricalcolato")))
-						nNumpro1 = NTSCInt(nNumProt)
+						nNumpro1 = nNumProt
 						ThrowRemoteEvent(New NTSEventArgs("NUMPRO1_N" & ":" & nNumProt.ToString, ""))
 						TestPresalva = False
 						Exit Function
@@ -727,7 +727,7 @@ Partial Public Class CLECGPRIN
 					End If
 					If nNumpro2 <> nNumProt Then
 						ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128048566672495850, "Attenzione: il numero di protocollo utilizzato nel secondo registro IVA (|" & nNumpro2.ToString & "|) è già stato utilizzato in un'altra registrazione: verrà ricalcolato")))
-						nNumpro2 = NTSCInt(nNumProt)
+						nNumpro2 = nNumProt
 						ThrowRemoteEvent(New NTSEventArgs("NUMPRO2_N" & ":" & nNumProt.ToString, ""))
 						TestPresalva = False
 						Exit Function
@@ -938,7 +938,7 @@ Partial Public Class CLECGPRIN
 
 				If nAnnDic <> 0 Or lNumDic <> 0 Then
 					' an_tipo of the customer/supplier sets the signs used in the plafond totals.
-					CType(oCldPrin, CLD__BASE).ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
+					oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
 					strTipoAnagr = NTSCStr(dttDoc.Rows(0).Item("an_tipo"))
 					dttDoc.Clear()
 					If Not oCldPrin.TestDichint(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic) Then
@@ -950,7 +950,7 @@ Partial Public Class CLECGPRIN
 					' Controllo per la classe IVA 3 (Acq. Art. 8 2° comma).
 					bTargetCodiva = False
 					For nRiga = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-						CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+						oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 						If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
 							bTargetCodiva = True
 							Exit For
@@ -967,7 +967,7 @@ Partial Public Class CLECGPRIN
 					End If
 
 					' Controllo plafond dichiarazione di intento.
-					If Not CType(oCldPrin, CLD__BASE).LeggiDatiPlafondDich(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic, CType(oCldPrin, CLD__BASE).CollegaMGDI(strDittaCorrente), bErr, dsDoc) Then
+					If Not oCldPrin.LeggiDatiPlafondDich(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic, oCldPrin.CollegaMGDI(strDittaCorrente), bErr, dsDoc) Then
 						TestPresalva = False
 						Exit Function
 					End If
@@ -1003,7 +1003,7 @@ Partial Public Class CLECGPRIN
 						' positive. Others: the reverse.
 						If bRegTrovata Then
 							For Each dRowIva As DataRow In dsShared.Tables("MOVIVA").Rows
-								CType(oCldPrin, CLD__BASE).ValCodiceDb(dRowIva.Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+								oCldPrin.ValCodiceDb(dRowIva.Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 								If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
 									dImpPlaf = NTSCDec(dRowIva.Item("mi_imponib"))
 								Else
@@ -1027,7 +1027,7 @@ Partial Public Class CLECGPRIN
 						End If
 
 						' Importi da MAGAZZINO
-						If CType(oCldPrin, CLD__BASE).CollegaMGDI(strDittaCorrente) Then
+						If oCldPrin.CollegaMGDI(strDittaCorrente) Then
 							If dsDoc.Tables.Contains("TESTMAG") Then
 								For Each dRowMtm As DataRow In dsDoc.Tables("TESTMAG").Rows
 									nTotDocMG = NTSCDec(dRowMtm.Item("tm_totdoc"))
@@ -1115,7 +1115,7 @@ Partial Public Class CLECGPRIN
 					If IsSoggettoconDichiarazioni(lContoCF) Then
 						bTargetCodiva = False
 						For nRiga = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-							CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+							oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 							If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
 								bTargetCodiva = True
 								Exit For
