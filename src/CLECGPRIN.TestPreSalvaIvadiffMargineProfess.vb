@@ -14,7 +14,7 @@ Partial Public Class CLECGPRIN
     Public Overridable Function TestPreSalvaIvadiff() As Boolean
         Dim dRow() As DataRow
         Dim nCont As Integer = 0
-        Dim dRow3 As DataRow
+        Dim dRowIncPag As DataRow
         Try
             If nIvaDiff > 0 Then
                 ' With mode 1 the invoice holder's account cannot also appear among the
@@ -44,10 +44,10 @@ Partial Public Class CLECGPRIN
                         Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128105700065356657, "IVA ad esegibilità differita: Impossibile salvare in quanto il conto |" & vbCrLf & dRow(nCont)("pn_conto").ToString & "| - |" & dRow(nCont)("xx_conto").ToString & vbCrLf & "| non ha saldato nessuna fattura mentre la causale lo prevede!" & vbCrLf & "Ridigitare l'importo sulla riga interessata e selezionare una fattura/nota di accredito" & vbCrLf & "o posizionarsi sulla colonna dare/avere dove è indicato l'importo e premere il comando 'PROF/RIT/CESP'")))
                         Return False
                     Next
-                    For Each dRow3 In dsShared.Tables("PRINOT").Select("pn_riga > 0 AND xx_tipo <> 'S' and pn_iednumregr > 0")
+                    For Each dRowIncPag In dsShared.Tables("PRINOT").Select("pn_riga > 0 AND xx_tipo <> 'S' and pn_iednumregr > 0")
                         ' A payment can't be registered before the invoice it settles.
-                        If NTSCDate(strDatreg) < NTSCDate(dRow3("pn_ieddatregr")) Then
-                            Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130468890594967091, "IVA ad esegibilità differita: la data di registrazione di Incasso/pagamento del cliente/fornitore |" & dRow3("pn_conto").ToString & "| non può essere minore della data di registrazione della fattura")))
+                        If NTSCDate(strDatreg) < NTSCDate(dRowIncPag("pn_ieddatregr")) Then
+                            Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 130468890594967091, "IVA ad esegibilità differita: la data di registrazione di Incasso/pagamento del cliente/fornitore |" & dRowIncPag("pn_conto").ToString & "| non può essere minore della data di registrazione della fattura")))
                             Return False
                         End If
                     Next
@@ -74,7 +74,7 @@ Partial Public Class CLECGPRIN
     Public Overridable Function TestPreSalvaMargine() As Boolean
         Dim dRigheMargineIva() As DataRow
         Dim nCont As Integer = 0
-        Dim nTot As Integer = 0
+        Dim nRigaUsato As Integer = 0
         Dim oCldGroupBy As CLEGROUPBY = Nothing
         Dim dtReturn As New DataTable
         Dim dImponibile As Decimal = 0
@@ -113,10 +113,10 @@ Partial Public Class CLECGPRIN
             ' the VAT code onto the linked used-goods rows.
             For nCont = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
                 dRigheMargineIva = dsShared.Tables("MOVUSAT").Select("mu_rigaregr = " & dsShared.Tables("MOVIVA").Rows(nCont).Item("mi_riga").ToString)
-                For nTot = 0 To dRigheMargineIva.Length - 1
-                    dRigheMargineIva(nTot)("mu_datdoc") = NTSCDate(strDatdoc)
-                    dRigheMargineIva(nTot)("mu_datreg") = NTSCDate(strDtcomiva)
-                    dRigheMargineIva(nTot)("mu_codiva") = dsShared.Tables("MOVIVA").Rows(nCont)("mi_codiva")
+                For nRigaUsato = 0 To dRigheMargineIva.Length - 1
+                    dRigheMargineIva(nRigaUsato)("mu_datdoc") = NTSCDate(strDatdoc)
+                    dRigheMargineIva(nRigaUsato)("mu_datreg") = NTSCDate(strDtcomiva)
+                    dRigheMargineIva(nRigaUsato)("mu_codiva") = dsShared.Tables("MOVIVA").Rows(nCont)("mi_codiva")
                 Next
             Next
 
@@ -143,7 +143,7 @@ Partial Public Class CLECGPRIN
     Public Overridable Function TestPreSalvaProfess(ByVal strState As String) As Boolean
         Dim nCont As Integer = 0
         Dim dImpProf As Decimal = 0
-        Dim ndImpCon As Decimal = 0
+        Dim dImpCon As Decimal = 0
         Dim dRowsP() As DataRow = Nothing
         Dim dRowsC() As DataRow = Nothing
         Dim strConti As String = ""
@@ -161,7 +161,7 @@ Partial Public Class CLECGPRIN
                     Return False
                 End If
                 dImpProf = 0
-                ndImpCon = 0
+                dImpCon = 0
                 If dsShared.Tables("PRINCPAG").Rows.Count = 0 Then
                     dImpProf = -999999999999999
                 Else
@@ -182,28 +182,28 @@ Partial Public Class CLECGPRIN
                     strConti = oCldPrin.ProfessGetAnagra_totcron16(strDittaCorrente)
                     If strConti.Length > 0 Then
 
-                        ' ndImpCon is debit minus credit over the cash/bank accounts returned for
+                        ' dImpCon is debit minus credit over the cash/bank accounts returned for
                         ' the company, leaving out movement type '6'.
                         dRowsC = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND pn_conto IN (" & strConti & ") AND pn_movcron <> '6'")
                         For nCont = 0 To dRowsC.Length - 1
-                            ndImpCon += NTSCDec(dRowsC(nCont)("pn_dare")) + NTSCDec(dRowsC(nCont)("pn_avere")) * -1
+                            dImpCon += NTSCDec(dRowsC(nCont)("pn_dare")) + NTSCDec(dRowsC(nCont)("pn_avere")) * -1
                         Next
                     End If
                 Else
-                    ndImpCon = dImpProf
+                    dImpCon = dImpProf
                 End If
 
-                If dImpProf <> 0 And ndImpCon = 0 Then
+                If dImpProf <> 0 And dImpCon = 0 Then
                     Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128133448392054182, "Gestione professionisti: In prima nota non sono stati trovati conti cassa/banca mentre nella gestione professionisti è stato indicato un valore, per gli stessi, diverso da 0!")))
                     Return False
                 End If
 
-                If Math.Abs(dImpProf) <> Math.Abs(ndImpCon) Then
+                If Math.Abs(dImpProf) <> Math.Abs(dImpCon) Then
                     Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128133449023791686, "Gestione professionisti: Il totale cassa/banca indicato in prima nota è diverso dallo stesso totale indicato nella gestione professionisti!")))
                     Return False
                 End If
 
-                If dImpProf <> ndImpCon Then
+                If dImpProf <> dImpCon Then
                     Me.ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128133449306386430, "Gestione professionisti: Il totale cassa/banca indicato in prima nota è stato attribuito ad una riga di gestione professionisti operante nella stessa colonna DARE/AVERE del conto cassa/banca! L'importo cassa/banca, se indicato in DARE, DEVE essere attribuito totalmente ad un conto con importo in AVERE, o viceversa.")))
                     Return False
                 End If
