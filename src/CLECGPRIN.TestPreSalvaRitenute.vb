@@ -13,9 +13,9 @@ Partial Public Class CLECGPRIN
         Dim dt As DataTable
         Dim i As Integer
         Dim lPercipiente As Integer = 0
-        Dim bErrore As Boolean = False
+        Dim bControlla As Boolean = False
         Dim nTipoOpe As Integer = 0
-        Dim dTotPagCompss As Decimal
+        Dim dTotPagComp As Decimal
         Dim dTotIvaAct As Decimal
 
         ' The result starts as False, so any exit before the final assignment, including a handled
@@ -25,7 +25,7 @@ Partial Public Class CLECGPRIN
         dt = New DataTable()
         i = 0
         lPercipiente = 0
-        dTotPagCompss = 0
+        dTotPagComp = 0
         dTotIvaAct = 0
 
         Try
@@ -56,15 +56,15 @@ Partial Public Class CLECGPRIN
                 End If
 
                 If bRegistrazIva = True Then
-                    bErrore = False
+                    bControlla = False
                     If NTSCInt(dsShared.Tables("CAUCSET").Rows(nCsrigaCF)("cs_tipmovr")) = 1 Or NTSCInt(dsShared.Tables("CAUCSET").Rows(nCsrigaCF)("cs_tipmovr")) = 3 Then
                         drArray = dsShared.Tables("RITENUT").Select("rt_rigareg = 1")
-                        bErrore = True
+                        bControlla = True
                     ElseIf NTSCInt(dsShared.Tables("CAUCSET").Rows(nCsrigaCF)("cs_tipmovr")) = 5 Then
                         drArray = dsShared.Tables("PAGCOMP").Select("rtp_rigareg = 1")
-                        bErrore = True
+                        bControlla = True
                     End If
-                    If bErrore = True Then
+                    If bControlla = True Then
                         If drArray.Length = 0 Then
                             ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128151480502441244, "Gestione ritenute/percipienti: durante la registrazione del documento IVA non è stata compilata la sezione relativa alla ritenuta. Entrare ed uscire dalla griglia IVA e completare l'apposita finestra")))
                             TestPreSalvaRitenute = False
@@ -156,12 +156,12 @@ Partial Public Class CLECGPRIN
 
                         If dsShared.Tables("PAGCOMP").Rows.Count <> 0 Then
                             For i = 0 To dsShared.Tables("PAGCOMP").Rows.Count - 1
-                                dTotPagCompss = dTotPagCompss + NTSCDec(dsShared.Tables("PAGCOMP").Rows(i)("rtp_imppag"))
+                                dTotPagComp = dTotPagComp + NTSCDec(dsShared.Tables("PAGCOMP").Rows(i)("rtp_imppag"))
                             Next i
                             ' Payments are summed with their signs, then both sides go through
                             ' ArrDbl with the decimal count from TrovaNdec(0). For example,
                             ' payments of 60.00 and 40.00 pass only if rt_totdoc is 100.00.
-                            If ArrDbl(dTotPagCompss, oCldPrin.TrovaNdec(0)) <> ArrDbl(NTSCDec(drArray(0)("rt_totdoc")), oCldPrin.TrovaNdec(0)) Then
+                            If ArrDbl(dTotPagComp, oCldPrin.TrovaNdec(0)) <> ArrDbl(NTSCDec(drArray(0)("rt_totdoc")), oCldPrin.TrovaNdec(0)) Then
                                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128151588983787357, "Gestione ritenute/percipienti: Il netto da pagare è stato cambiato dopo aver inserito la riga relativa al pagamento! correggere l'importo pagato impostandolo uguale al netto da pagare. ")))
                                 TestPreSalvaRitenute = False
                                 Exit Function
