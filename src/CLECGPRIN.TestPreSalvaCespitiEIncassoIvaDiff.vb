@@ -22,10 +22,10 @@ Partial Public Class CLECGPRIN
 
         Dim nIndex As Integer = 0
         Dim strTipmov As String = ""
-        Dim rowsMOVCESP() As DataRow = Nothing
+        Dim rowsPrinotCesp() As DataRow = Nothing
         Dim clsGROUPBY As CLEGROUPBY = Nothing
         Dim dttGroupBy As New DataTable
-        Dim dttTabcauc1 As New DataTable
+        Dim dttTabcamc As New DataTable
         Dim strCIVSEZ As String
         Dim strFISSEZ As String
 
@@ -64,9 +64,9 @@ Partial Public Class CLECGPRIN
 
                 ' Only contra rows flagged pn_tipmovc = 1 are checked. Each must have asset detail
                 ' keyed by this registration's date, number and row.
-                rowsMOVCESP = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND pn_tipmovc = 1")
+                rowsPrinotCesp = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND pn_tipmovc = 1")
 
-                For nIndex = 0 To rowsMOVCESP.Length - 1
+                For nIndex = 0 To rowsPrinotCesp.Length - 1
 
                     clsGROUPBY = New CLEGROUPBY
 
@@ -78,7 +78,7 @@ Partial Public Class CLECGPRIN
                                        " max(me_codcamc) as CAUSALE", _
                                        "me_datregpn = " & CDataSQL(strDatreg) & " AND" & _
                                        " me_numregpn = " & lNumeroReg & " AND" & _
-                                       " me_rigaregpn = " & rowsMOVCESP(nIndex)("pn_riga").ToString, _
+                                       " me_rigaregpn = " & rowsPrinotCesp(nIndex)("pn_riga").ToString, _
                                        "") = False Then
                         Return False
                     End If
@@ -92,7 +92,7 @@ Partial Public Class CLECGPRIN
                         Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                             128151633296886898, _
                                                             "Gestione cespiti integrata: Per ogni riga di castelletto contropartite a cui è stato associato un sottoconto di tipo 'bene ammortizzabile', occorre compilare la finestra per la gestione del cespite. Posizionarsi sulla colonna contenente l'importo nella riga del cespite e selezionare 'Prof/Rit/cesp' (Vedi riga |" & _
-                                                             rowsMOVCESP(nIndex)("pn_riga").ToString & " |)")))
+                                                             rowsPrinotCesp(nIndex)("pn_riga").ToString & " |)")))
                         ' dttGroupBy is reused for every row. It is cleared before each exit and
                         ' at the end of each pass so one row's totals never carry into the next.
                         dttGroupBy.Clear()
@@ -103,7 +103,7 @@ Partial Public Class CLECGPRIN
                         Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                         128793360406330000, _
                                                         "Gestione cespiti integrata: Per ogni riga di castelletto contropartite a cui è stato associato un sottoconto di tipo 'bene ammortizzabile', occorre compilare la finestra per la gestione del cespite. Posizionarsi sulla colonna contenente l'importo nella riga del cespite e selezionare 'Prof/Rit/cesp' (Vedi riga |" & _
-                                                         rowsMOVCESP(nIndex)("pn_riga").ToString & " |)")))
+                                                         rowsPrinotCesp(nIndex)("pn_riga").ToString & " |)")))
                         dttGroupBy.Clear()
                         Return False
 
@@ -115,17 +115,17 @@ Partial Public Class CLECGPRIN
                     ' only the highest code decides which comparison applies. Rows(0) is read, so
                     ' the code must exist in TABCAMC.
                     oCldPrin.ValCodiceDb(dttGroupBy.Rows(0)("CAUSALE").ToString, strDittaCorrente, "TABCAMC", "N", _
-                                         "", dttTabcauc1, "", "", "")
+                                         "", dttTabcamc, "", "", "")
 
                     ' For "A" and "I", the row amount is signed positive on Dare and negative on
                     ' Avere. It must equal the fiscal (strTipoamcont = "F") or civil sum once both
                     ' are rounded to TrovaNdec(0) decimals. Example: 1000 on Avere gives -1000,
                     ' which must match a VALORE sum of -1000.
-                    If dttTabcauc1.Rows(0)("tb_tipomov").ToString = "A" Or _
-                       dttTabcauc1.Rows(0)("tb_tipomov").ToString = "I" Then
+                    If dttTabcamc.Rows(0)("tb_tipomov").ToString = "A" Or _
+                       dttTabcamc.Rows(0)("tb_tipomov").ToString = "I" Then
 
-                        If ArrDbl(NTSCDec(rowsMOVCESP(nIndex)("xx_importoda")) * _
-                            NTSCInt(IIf(rowsMOVCESP(nIndex)("pn_darave").ToString = "D", 1, -1)), _
+                        If ArrDbl(NTSCDec(rowsPrinotCesp(nIndex)("xx_importoda")) * _
+                            NTSCInt(IIf(rowsPrinotCesp(nIndex)("pn_darave").ToString = "D", 1, -1)), _
                             oCldPrin.TrovaNdec(0)) <> ArrDbl(NTSCDec(IIf(strTipoamcont = "F", _
                                                             dttGroupBy.Rows(0)("VALORE"), _
                                                             dttGroupBy.Rows(0)("CIVVALORE"))), _
@@ -134,9 +134,9 @@ Partial Public Class CLECGPRIN
                             Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                             128151645488675646, _
                                                             "Gestione cespiti integrata: per il sottoconto |" & _
-                                                            rowsMOVCESP(nIndex)("pn_conto").ToString & _
+                                                            rowsPrinotCesp(nIndex)("pn_conto").ToString & _
                                                              "| l'importo indicato in prima nota nella colonna DARE (|" & _
-                                                             Format(rowsMOVCESP(nIndex)("pn_dare"), oApp.FormatImporti) & _
+                                                             Format(rowsPrinotCesp(nIndex)("pn_dare"), oApp.FormatImporti) & _
                                                              "|) differisce dalla somma degli importi indicati nella gestione cespiti con sezione |" & _
                                                              IIf(strTipoamcont = "F", strFISSEZ, strCIVSEZ).ToString & _
                                                              "| (|" & _
@@ -147,16 +147,16 @@ Partial Public Class CLECGPRIN
 
                         End If
 
-                    ElseIf dttTabcauc1.Rows(0)("tb_tipomov").ToString = "P" Or _
-                              dttTabcauc1.Rows(0)("tb_tipomov").ToString = "T" Or _
-                              dttTabcauc1.Rows(0)("tb_tipomov").ToString = "D" Then
+                    ElseIf dttTabcamc.Rows(0)("tb_tipomov").ToString = "P" Or _
+                              dttTabcamc.Rows(0)("tb_tipomov").ToString = "T" Or _
+                              dttTabcamc.Rows(0)("tb_tipomov").ToString = "D" Then
 
                         ' For "P", "T" and "D" with strRilevplus = "F", the sign is reversed
                         ' (Avere positive) and the amount is compared with the sale-value sums.
                         If strRilevplus = "F" Then
 
-                            If ArrDbl(NTSCDec(rowsMOVCESP(nIndex)("xx_importoda")) * _
-                        NTSCInt(IIf(rowsMOVCESP(nIndex)("pn_darave").ToString = "A", 1, -1)), _
+                            If ArrDbl(NTSCDec(rowsPrinotCesp(nIndex)("xx_importoda")) * _
+                        NTSCInt(IIf(rowsPrinotCesp(nIndex)("pn_darave").ToString = "A", 1, -1)), _
                         oCldPrin.TrovaNdec(0)) <> ArrDbl(NTSCDec(IIf(strTipoamcont = "F", _
                                                         dttGroupBy.Rows(0)("VALVEND"), _
                                                         dttGroupBy.Rows(0)("CIVVALVEND"))), _
@@ -165,9 +165,9 @@ Partial Public Class CLECGPRIN
                                 Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                                 128151673624703020, _
                                                                 "Gestione cespiti integrata: per il sottoconto |" & _
-                                                                rowsMOVCESP(nIndex)("pn_conto").ToString & _
+                                                                rowsPrinotCesp(nIndex)("pn_conto").ToString & _
                                                                  "| l'importo indicato in prima nota nella colonna AVERE (|" & _
-                                                                 Format(rowsMOVCESP(nIndex)("pn_avere"), oApp.FormatImporti) & _
+                                                                 Format(rowsPrinotCesp(nIndex)("pn_avere"), oApp.FormatImporti) & _
                                                                  "|) differisce dalla somma degli importi indicati nella gestione cespiti con sezione |" & _
                                                                  IIf(strTipoamcont = "F", strFISSEZ, strCIVSEZ).ToString & _
                                                                  "| (|" & _
@@ -183,7 +183,7 @@ Partial Public Class CLECGPRIN
 
                             ' Otherwise pn_avere is compared with the negated value sum. Example:
                             ' pn_avere 500 requires a VALORE sum of -500.
-                            If ArrDbl(NTSCDec(rowsMOVCESP(nIndex)("pn_avere")), oCldPrin.TrovaNdec(0)) <> _
+                            If ArrDbl(NTSCDec(rowsPrinotCesp(nIndex)("pn_avere")), oCldPrin.TrovaNdec(0)) <> _
                                ArrDbl(NTSCDec(IIf(strTipoamcont = "F", _
                                              NTSCDec(dttGroupBy.Rows(0)("VALORE")) * -1, _
                                              NTSCDec(dttGroupBy.Rows(0)("CIVVALORE")) * -1)), _
@@ -192,9 +192,9 @@ Partial Public Class CLECGPRIN
                                 Call ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, _
                                                                 128151675026830630, _
                                                                 "Gestione cespiti integrata: per il sottoconto |" & _
-                                                                rowsMOVCESP(nIndex)("pn_conto").ToString & _
+                                                                rowsPrinotCesp(nIndex)("pn_conto").ToString & _
                                                                 "| l'importo indicato in prima nota nella colonna AVERE (|" & _
-                                                                Format(rowsMOVCESP(nIndex)("pn_avere"), oApp.FormatImporti) & _
+                                                                Format(rowsPrinotCesp(nIndex)("pn_avere"), oApp.FormatImporti) & _
                                                                 "|) differisce dalla somma degli importi indicati nella gestione cespiti con sezione |" & _
                                                                 IIf(strTipoamcont = "F", strFISSEZ, strCIVSEZ).ToString & _
                                                                 "| (|" & _
@@ -277,7 +277,7 @@ Partial Public Class CLECGPRIN
         Dim strCiava1 As String = ""
         Dim strTipAna As String = ""
         Dim bTrovato As Boolean = False
-        Dim strKeysetIVADIFF As String = ""
+        Dim strMess As String = ""
         Dim strDatricdifr As String = ""
         Dim nNumricdifr As Integer = 0
         Dim nRigriciva As Integer = 0
@@ -469,7 +469,7 @@ Partial Public Class CLECGPRIN
 
                         If Not bTrovato Then
 
-                            strKeysetIVADIFF = oApp.Tr(Me, _
+                            strMess = oApp.Tr(Me, _
                                         129115888929789944, _
                                         "IVA ad esegibilità differita: " & _
                                         "ATTENZIONE: nel castelletto sono presenti codici IVA diversi da quelli " & _
@@ -481,19 +481,19 @@ Partial Public Class CLECGPRIN
 
                                 If Not (nCodIvaOk(m) = 0) Then
 
-                                    strKeysetIVADIFF = strKeysetIVADIFF & "|" & nCodIvaOk(m) & "| "
+                                    strMess = strMess & "|" & nCodIvaOk(m) & "| "
 
                                 End If
 
                             Next
 
-                            strKeysetIVADIFF = strKeysetIVADIFF & _
+                            strMess = strMess & _
                                                 ")" & vbNewLine & _
                                                 oApp.Tr(Me, _
                                                         129115889066541944, _
                                                         "rimuovere i codici IVA non corretti e riselezionare la fattura!")
 
-                            Call ThrowRemoteEvent(New NTSEventArgs("", strKeysetIVADIFF))
+                            Call ThrowRemoteEvent(New NTSEventArgs("", strMess))
 
                             ' The link is cleared so a later save cannot use the rejected invoice.
                             strIvadifDatregr = ""
