@@ -15,7 +15,6 @@ Partial Public Class CLECGPRIN
         Dim nImponibile, nIva, nNonsogg As Decimal
         Dim aRighe() As System.Data.DataRow
         Dim dttRTAC As DataTable
-        Dim nTotaleF As Decimal = 0
         Dim RetEvent As NTSEventArgs = Nothing
         Dim strTipoR As String = ""
         Dim l As Integer = 0
@@ -188,16 +187,15 @@ Partial Public Class CLECGPRIN
                             If NTSCDate((.Item("rxp_datregr"))) = NTSCDate(strDatreg) And _
                                 NTSCInt(.Item("rxp_numregr")) = lNumeroReg And _
                                 NTSCInt(.Item("rxp_rigaregr")) = 1 Then
-                                nTotaleF = dTotDoc
                                 ' Each matching payment gets the invoice figures scaled by dTotDoc
                                 ' / rx_netto. For example, with rx_netto 1020 and dTotDoc 510,
                                 ' every amount is halved. A zero rx_netto raises
                                 ' DivideByZeroException, which the Catch below handles.
-                                .Item("rxp_impdoc") = ArrDbl(NTSCDec(aRighe(0).Item("rx_totdoc")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
-                                .Item("rxp_compens") = ArrDbl(NTSCDec(aRighe(0).Item("rx_compens")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
-                                .Item("rxp_nonsogg") = ArrDbl(NTSCDec(aRighe(0).Item("rx_nonsogg")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
-                                .Item("rxp_iva") = ArrDbl(NTSCDec(aRighe(0).Item("rx_iva")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
-                                .Item("rxp_ritenut") = ArrDbl(NTSCDec(aRighe(0).Item("rx_ritenut")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_impdoc") = ArrDbl(NTSCDec(aRighe(0).Item("rx_totdoc")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_compens") = ArrDbl(NTSCDec(aRighe(0).Item("rx_compens")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_nonsogg") = ArrDbl(NTSCDec(aRighe(0).Item("rx_nonsogg")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_iva") = ArrDbl(NTSCDec(aRighe(0).Item("rx_iva")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_ritenut") = ArrDbl(NTSCDec(aRighe(0).Item("rx_ritenut")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
                                 .Item("rxp_perrite") = NTSCDec(aRighe(0).Item("rx_perrite"))
                                 .Item("rxp_percomp") = NTSCDec(aRighe(0).Item("rx_percomp"))
                                 .Item("rxp_7annoc") = NTSCInt(aRighe(0).Item("rx_7annoc"))
@@ -211,7 +209,7 @@ Partial Public Class CLECGPRIN
                                 .Item("xx_ritenut") = NTSCDec(aRighe(0).Item("rx_ritenut"))
                                 ' This takes the same proportional share as the non-subject
                                 ' amount.
-                                .Item("rxp_impcterzi") = ArrDbl(NTSCDec(aRighe(0).Item("rx_nonsogg")) * nTotaleF / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
+                                .Item("rxp_impcterzi") = ArrDbl(NTSCDec(aRighe(0).Item("rx_nonsogg")) * dTotDoc / NTSCDec(aRighe(0).Item("rx_netto")), oCldPrin.TrovaNdec(0))
                             End If
                         End With
                     Next
