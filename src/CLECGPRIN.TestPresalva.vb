@@ -17,7 +17,7 @@ Partial Public Class CLECGPRIN
 	''' </summary>
 	Public Overridable Function TestPresalva(ByVal strState As String) As Boolean
 
-		Dim ArrayIndexOnRowStampa As Integer = 0
+		Dim nRigheValide As Integer = 0
 		Dim i As Integer = 0
 		Dim nTotDocGenerato As Decimal = 0
 		Dim strMess As String = ""
@@ -36,14 +36,14 @@ Partial Public Class CLECGPRIN
 		Dim strTipoAnagr As String = ""
 		Dim bErr As Boolean = False
 		Dim dsDoc As DataSet = Nothing
-		Dim nDecMaxDoc As Decimal = 0
+		Dim dImpMaxPlaf As Decimal = 0
 		Dim nTotDocCG As Decimal = 0
 		Dim nTotImpControlla As Decimal = 0
 		Dim nTotDocControlla As Decimal = 0
 		Dim nApplicaDiff As Decimal = 1
 		Dim nTotDocMG As Decimal = 0
-		Dim nImpAvereVal As Decimal = 0
-		Dim bImpDareVal As Boolean = False
+		Dim dImpPlaf As Decimal = 0
+		Dim bRegTrovata As Boolean = False
 		Dim nPercImportoUtilizzato As Decimal = 0
 		Dim MsgConfirmDic As NTSEventArgs = Nothing
 		Dim bTargetCodiva As Boolean = False
@@ -227,10 +227,10 @@ Partial Public Class CLECGPRIN
 						' When the BloccaTotdocDiversoCastIva setting is on, the yes/no question
 						' becomes a password prompt. The answer is compared case-insensitively
 						' with the PwdTotdocDiversoCastIva setting.
-						If CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
+						If CBool(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
 							MsgConfirm = New NTSEventArgs("INPUTPWD", oApp.Tr(Me, 129115003132705079, "Tot.documento (|" & nTotDocGenerato.ToString(oApp.FormatImporti) & "|) diverso dalla somma imponibile/imposta (|" & (dTotImp + dTotIva).ToString(oApp.FormatImporti) & "|). Inserire la password per proseguire"))
 							ThrowRemoteEvent(MsgConfirm)
-							If UCase(MsgConfirm.RetValue) <> UCase(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
+							If UCase(MsgConfirm.RetValue) <> UCase(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
 								TestPresalva = False
 								Exit Function
 							End If
@@ -248,10 +248,10 @@ Partial Public Class CLECGPRIN
 						If NTSCStr(dttTabcauc.Rows(0).Item("tb_tipmov")) = "E" And Not dsShared.Tables("MOVIVA").Select("xx_revcharge <> 'N'").Length = dsShared.Tables("MOVIVA").Rows.Count Then
 							'se è un acquisto con reverse charge non fare questo controllo
 						Else
-							If CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
+							If CBool(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "BloccaTotdocDiversoCastIva", "0", " ", "0")) Then
 								MsgConfirm = New NTSEventArgs("INPUTPWD", oApp.Tr(Me, 129115004080849610, "Tot.documento (|" & nTotDocGenerato.ToString(oApp.FormatImporti) & "|) diverso dalla somma imponibile (|" & dTotImp.ToString(oApp.FormatImporti) & "|). Inserire la password per proseguire"))
 								ThrowRemoteEvent(MsgConfirm)
-								If UCase(MsgConfirm.RetValue) <> UCase(CType(oCldPrin, CLD__BASE).GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
+								If UCase(MsgConfirm.RetValue) <> UCase(oCldPrin.GetSettingBus("Bscgprin", "Opzioni", ".", "PwdTotdocDiversoCastIva", "nts", " ", "nts")) Then
 									TestPresalva = False
 									Exit Function
 								End If
@@ -351,7 +351,7 @@ Partial Public Class CLECGPRIN
 						' The DisabilitaTestNumparZero setting skips the question.
 						If .Item("pn_partite").ToString = "S" And .Item("xx_tipo").ToString <> "S" And NTSCInt(.Item("pn_numpar")) < 1 Then
 							' 28/11/2000 numpar errato dovrebbe essere >=1
-							If Not CBool(CType(oCldPrin, CLD__BASE).GetSettingBus("BSCGPRIN", "OPZIONI", ".", "DisabilitaTestNumparZero", "0", " ", "0")) Then
+							If Not CBool(oCldPrin.GetSettingBus("BSCGPRIN", "OPZIONI", ".", "DisabilitaTestNumparZero", "0", " ", "0")) Then
 								MsgConfirm = New NTSEventArgs("MSG_YESNO", oApp.Tr(Me, 129040466348080052, "Il numero partita dovrebbe essere maggiore di 0 sulla riga intestata al conto |" & .Item("pn_conto").ToString & "|: proseguo ugualmente?"))
 								ThrowRemoteEvent(MsgConfirm)
 								If MsgConfirm.RetValue = "NO" Then
@@ -430,10 +430,10 @@ Partial Public Class CLECGPRIN
 			' A row counts as real only with pn_riga > 0, a nonzero account and a nonzero amount.
 			' The count is reused for the currency test and the rounding block.
 			rowsScadFilter = dsShared.Tables("PRINOT").Select("pn_riga > 0 AND (xx_importoda <> 0 OR xx_impvalda <> 0) AND pn_conto <> 0")
-			ArrayIndexOnRowStampa = rowsScadFilter.Length
+			nRigheValide = rowsScadFilter.Length
 
 			' Modifica del 28/06/2000 per le causali IVA senza giroconto automatico
-			If ArrayIndexOnRowStampa = 0 Then
+			If nRigheValide = 0 Then
 				If bRegistrazIva And dsShared.Tables("MOVIVA").Rows.Count > 0 And bSeqObbl = False Then
 					' la casuale senza giroconto automatico non necessita di alcuna riga quando e solo quando
 					'    serve per incassare/pagare l'IVA ad esegibilità differita
@@ -447,7 +447,7 @@ Partial Public Class CLECGPRIN
 			bFlErrCoMovin = False
 			' Every pn_riga > 0 row is compared with the first row's currency. Mixed currencies
 			' set bFlErrCoMovin, which suppresses the currency-balance question below.
-			If ArrayIndexOnRowStampa > 1 Then
+			If nRigheValide > 1 Then
 				For i = 0 To dsShared.Tables("PRINOT").Select("pn_riga > 0").Length - 1
 					If NTSCInt(dsShared.Tables("PRINOT").Select("pn_riga > 0")(0).Item("pn_codvalu")) <> NTSCInt(dsShared.Tables("PRINOT").Select("pn_riga > 0")(i).Item("pn_codvalu")) Then
 						bFlErrCoMovin = True
@@ -549,11 +549,11 @@ Partial Public Class CLECGPRIN
 			' the partita yet, each maturity of the first row is copied onto it with the sign
 			' flipped and the section swapped. Example: 10 in D on the customer becomes -10 in A
 			' on the rounding account, with sc_controp set to the customer.
-			If bNew And bCalcolaScadSuABPD And strPnint = "S" And ArrayIndexOnRowStampa = 2 And dsShared.Tables("PRINOT").Select("pn_riga > 0").Length > 0 Then
+			If bNew And bCalcolaScadSuABPD And strPnint = "S" And nRigheValide = 2 And dsShared.Tables("PRINOT").Select("pn_riga > 0").Length > 0 Then
 				If dsShared.Tables("PRINOT").Select("pn_riga > 0")(0)("pn_scadenz").ToString = "S" Then
-					CType(oCldPrin, CLD__BASE).ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttDoc, "", "", "")
+					oCldPrin.ValCodiceDb("1", strDittaCorrente, "TABPECG", "N", "", dttDoc, "", "", "")
 
-					' ArrayIndexOnRowStampa = 2 counts only rows with pn_riga > 0, so at least two
+					' nRigheValide = 2 counts only rows with pn_riga > 0, so at least two
 					' such rows exist and index 1 is valid.
 					Dim row As DataRow = dsShared.Tables("PRINOT").Select("pn_riga > 0")(1)
 					'deve essere sull'abbuono passivo movimentato scaditore
@@ -672,7 +672,7 @@ Partial Public Class CLECGPRIN
 
 			If bNew And bRegistrazIva And strTipoContoCf = "F" And strTregiva1 = "A" And lContoCF <> 0 And Not bModDII Then
 				' Test data scadenza dichiarazione di intento solo se in acquisto e con registro iva primo
-				CType(oCldPrin, CLD__BASE).ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
+				oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
 				If NTSCStr(dttDoc.Rows(0).Item("an_scaddic")).Trim <> "" Then
 					If NTSCDate(dttDoc.Rows(0).Item("an_scaddic")).Year = NTSCDate(strDatreg).Year And NTSCDate(strDatreg) <= NTSCDate(dttDoc.Rows(0).Item("an_scaddic")) Then
 						' The expiry is kept in strMess because dttDoc is overwritten with
@@ -680,7 +680,7 @@ Partial Public Class CLECGPRIN
 						strMess = dttDoc.Rows(0).Item("an_scaddic").ToString
 
 						For i = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-							CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(i).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+							oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(i).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 							' The question is asked once, on the first VAT row whose code has
 							' tb_tipiva of 1 or less.
 							If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) <= 1 Then
@@ -710,7 +710,7 @@ Partial Public Class CLECGPRIN
 					End If
 					If nNumpro1 <> nNumProt Then
 						ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128048566157655395, "Attenzione: il numero di protocollo utilizzato nel primo registro IVA (|" & nNumpro1.ToString & "|) è già stato utilizzato in un'altra registrazione: verrà ricalcolato")))
-						nNumpro1 = NTSCInt(nNumProt)
+						nNumpro1 = nNumProt
 						ThrowRemoteEvent(New NTSEventArgs("NUMPRO1_N" & ":" & nNumProt.ToString, ""))
 						TestPresalva = False
 						Exit Function
@@ -727,7 +727,7 @@ Partial Public Class CLECGPRIN
 					End If
 					If nNumpro2 <> nNumProt Then
 						ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128048566672495850, "Attenzione: il numero di protocollo utilizzato nel secondo registro IVA (|" & nNumpro2.ToString & "|) è già stato utilizzato in un'altra registrazione: verrà ricalcolato")))
-						nNumpro2 = NTSCInt(nNumProt)
+						nNumpro2 = nNumProt
 						ThrowRemoteEvent(New NTSEventArgs("NUMPRO2_N" & ":" & nNumProt.ToString, ""))
 						TestPresalva = False
 						Exit Function
@@ -938,7 +938,7 @@ Partial Public Class CLECGPRIN
 
 				If nAnnDic <> 0 Or lNumDic <> 0 Then
 					' an_tipo of the customer/supplier sets the signs used in the plafond totals.
-					CType(oCldPrin, CLD__BASE).ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
+					oCldPrin.ValCodiceDb(lContoCF.ToString, strDittaCorrente, "ANAGRA", "N", "", dttDoc, "", "", "")
 					strTipoAnagr = NTSCStr(dttDoc.Rows(0).Item("an_tipo"))
 					dttDoc.Clear()
 					If Not oCldPrin.TestDichint(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic) Then
@@ -950,7 +950,7 @@ Partial Public Class CLECGPRIN
 					' Controllo per la classe IVA 3 (Acq. Art. 8 2° comma).
 					bTargetCodiva = False
 					For nRiga = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-						CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+						oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 						If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
 							bTargetCodiva = True
 							Exit For
@@ -967,14 +967,14 @@ Partial Public Class CLECGPRIN
 					End If
 
 					' Controllo plafond dichiarazione di intento.
-					If Not CType(oCldPrin, CLD__BASE).LeggiDatiPlafondDich(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic, CType(oCldPrin, CLD__BASE).CollegaMGDI(strDittaCorrente), bErr, dsDoc) Then
+					If Not oCldPrin.LeggiDatiPlafondDich(strDittaCorrente, strTipoAnagr, nAnnDic, lNumDic, oCldPrin.CollegaMGDI(strDittaCorrente), bErr, dsDoc) Then
 						TestPresalva = False
 						Exit Function
 					End If
 
 					If Not bErr Then
-						nDecMaxDoc = NTSCDec(dsDoc.Tables("DICHINT").Rows(0).Item("di_impmaxplaf"))
-						nTotDocCG = 0 : nTotImpControlla = 0 : nTotDocControlla = 0 : bImpDareVal = False
+						dImpMaxPlaf = NTSCDec(dsDoc.Tables("DICHINT").Rows(0).Item("di_impmaxplaf"))
+						nTotDocCG = 0 : nTotImpControlla = 0 : nTotDocControlla = 0 : bRegTrovata = False
 
 						' Importi di C.G.
 						If dsDoc.Tables.Contains("PRINOT") Then
@@ -983,17 +983,17 @@ Partial Public Class CLECGPRIN
 							' for customers ("C") and kept for other types.
 							For Each dRowPri As DataRow In dsDoc.Tables("PRINOT").Rows
 								If NTSCDate(dsShared.Tables("PRINOT").Rows(0).Item("pn_datreg")) = NTSCDate(dRowPri.Item("pn_datreg")) And NTSCInt(dsShared.Tables("PRINOT").Rows(0).Item("pn_numreg")) = NTSCInt(dRowPri.Item("pn_numreg")) Then
-									bImpDareVal = True
-									nImpAvereVal = 0
+									bRegTrovata = True
+									dImpPlaf = 0
 								Else
-									nImpAvereVal = NTSCDec(dRowPri.Item("pn_imponib"))
+									dImpPlaf = NTSCDec(dRowPri.Item("pn_imponib"))
 								End If
 								If strTipoAnagr = "C" Then
 									nApplicaDiff = -1
 								Else
 									nApplicaDiff = 1
 								End If
-								nTotDocCG = nTotDocCG + (nImpAvereVal * nApplicaDiff)
+								nTotDocCG = nTotDocCG + (dImpPlaf * nApplicaDiff)
 							Next dRowPri
 						End If
 
@@ -1001,13 +1001,13 @@ Partial Public Class CLECGPRIN
 						' found among the declaration's rows. Only rows whose VAT code has
 						' tb_tipiva 3 contribute. Customers: D rows count negative and A rows
 						' positive. Others: the reverse.
-						If bImpDareVal Then
+						If bRegTrovata Then
 							For Each dRowIva As DataRow In dsShared.Tables("MOVIVA").Rows
-								CType(oCldPrin, CLD__BASE).ValCodiceDb(dRowIva.Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+								oCldPrin.ValCodiceDb(dRowIva.Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 								If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
-									nImpAvereVal = NTSCDec(dRowIva.Item("mi_imponib"))
+									dImpPlaf = NTSCDec(dRowIva.Item("mi_imponib"))
 								Else
-									nImpAvereVal = 0
+									dImpPlaf = 0
 								End If
 								If strTipoAnagr = "C" Then
 									If NTSCStr(dRowIva.Item("mi_darave")) = "D" Then
@@ -1022,12 +1022,12 @@ Partial Public Class CLECGPRIN
 										nApplicaDiff = -1
 									End If
 								End If
-								nTotDocCG = nTotDocCG + (nImpAvereVal * nApplicaDiff)
+								nTotDocCG = nTotDocCG + (dImpPlaf * nApplicaDiff)
 							Next dRowIva
 						End If
 
 						' Importi da MAGAZZINO
-						If CType(oCldPrin, CLD__BASE).CollegaMGDI(strDittaCorrente) Then
+						If oCldPrin.CollegaMGDI(strDittaCorrente) Then
 							If dsDoc.Tables.Contains("TESTMAG") Then
 								For Each dRowMtm As DataRow In dsDoc.Tables("TESTMAG").Rows
 									nTotDocMG = NTSCDec(dRowMtm.Item("tm_totdoc"))
@@ -1092,17 +1092,17 @@ Partial Public Class CLECGPRIN
 
 						' Test di sforamento
 						' A declaration with no ceiling (0) has no share of it to use.
-						If nDecMaxDoc <> 0 Then nPercImportoUtilizzato = ArrDbl(nTotDocControlla / nDecMaxDoc * 100, 2)
+						If dImpMaxPlaf <> 0 Then nPercImportoUtilizzato = ArrDbl(nTotDocControlla / dImpMaxPlaf * 100, 2)
 						If nPercImportoUtilizzato > dPercControlloImportoDich Then
 							If nPercImportoUtilizzato > 100 Then
-								MsgConfirmDic = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130433199329532511, "ATTENZIONE" & vbCrLf & "Il presente documento provoca uno SFORAMENTO nel plafond della dichiarazione di intento." & vbCrLf & "Plafond dichiarazione:  " & CStr(nDecMaxDoc) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(nDecMaxDoc - nTotDocControlla) & vbCrLf & "Confermare comunque l'inserimento del documento?"))
+								MsgConfirmDic = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 130433199329532511, "ATTENZIONE" & vbCrLf & "Il presente documento provoca uno SFORAMENTO nel plafond della dichiarazione di intento." & vbCrLf & "Plafond dichiarazione:  " & CStr(dImpMaxPlaf) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(dImpMaxPlaf - nTotDocControlla) & vbCrLf & "Confermare comunque l'inserimento del documento?"))
 								ThrowRemoteEvent(MsgConfirmDic)
 								If MsgConfirmDic.RetValue = "NO" Then
 									TestPresalva = False
 									Exit Function
 								End If
 							Else
-								MsgConfirmDic = New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130433199329532523, "ATTENZIONE" & vbCrLf & "% Utilizzo plafond della dichiarazione di intento," & vbCrLf & "superiore alla soglia di monitoraggio impostata." & vbCrLf & "Plafond dichiarazione:  " & CStr(nDecMaxDoc) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(nDecMaxDoc - nTotDocControlla) & vbCrLf & "% Utilizzo plafond:     " & CStr(nPercImportoUtilizzato)))
+								MsgConfirmDic = New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130433199329532523, "ATTENZIONE" & vbCrLf & "% Utilizzo plafond della dichiarazione di intento," & vbCrLf & "superiore alla soglia di monitoraggio impostata." & vbCrLf & "Plafond dichiarazione:  " & CStr(dImpMaxPlaf) & vbCrLf & "Plafond utilizzato:     " & CStr(nTotDocControlla) & vbCrLf & "da CG:                  " & CStr(nTotDocCG) & vbCrLf & "da MG:                  " & CStr(nTotImpControlla) & vbCrLf & "Plafond residuo:        " & CStr(dImpMaxPlaf - nTotDocControlla) & vbCrLf & "% Utilizzo plafond:     " & CStr(nPercImportoUtilizzato)))
 								ThrowRemoteEvent(MsgConfirmDic)
 							End If
 						End If
@@ -1115,7 +1115,7 @@ Partial Public Class CLECGPRIN
 					If IsSoggettoconDichiarazioni(lContoCF) Then
 						bTargetCodiva = False
 						For nRiga = 0 To dsShared.Tables("MOVIVA").Rows.Count - 1
-							CType(oCldPrin, CLD__BASE).ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
+							oCldPrin.ValCodiceDb(dsShared.Tables("MOVIVA").Rows(nRiga).Item("mi_codiva").ToString, strDittaCorrente, "TABCIVA", "N", "", dttDoc, "", "", "")
 							If NTSCInt(dttDoc.Rows(0).Item("tb_tipiva")) = 3 Then
 								bTargetCodiva = True
 								Exit For
