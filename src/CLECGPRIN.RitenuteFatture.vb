@@ -61,7 +61,7 @@ Partial Public Class CLECGPRIN
     Dim lProgrRitenuta As Integer
     Dim e As NTSEventArgs
     Dim bNotaModificata As Boolean, bInsertNotaProgr As Boolean, lProgrNotaAss As Integer
-    Dim AdoAssStats As New System.Data.DataTable
+    Dim dttNotaAss As New System.Data.DataTable
 
     Try
       '--se il flag relativo alla presenza di ritenute collegate a certe righe è disattivato
@@ -181,14 +181,14 @@ Partial Public Class CLECGPRIN
           End If
 
           If lProgrNotaAss <> 0 Then
-            If Not RitenuteLegRitenutaRkAll(lProgrNotaAss, AdoAssStats) Then
+            If Not RitenuteLegRitenutaRkAll(lProgrNotaAss, dttNotaAss) Then
               Exit Sub
             End If
 
-            If AdoAssStats.Rows.Count > 0 Then
+            If dttNotaAss.Rows.Count > 0 Then
               ' The stored note is rebound to this registration and appended as the last row,
               ' which is the row the later block updates.
-              With AdoAssStats.Rows(0)
+              With dttNotaAss.Rows(0)
                 .Item("rt_datdoc") = NTSCDate(IIf(strDatdoc = "", strDatreg, strDatdoc))
                 .Item("rt_flcont") = "S"
                 .Item("rt_datreg") = NTSCDate(strDatreg)
@@ -198,8 +198,8 @@ Partial Public Class CLECGPRIN
                 .Item("rt_ricfatt") = "S"
                 .Item("rt_rigareg") = 1
               End With
-              dsShared.Tables("RITENUT").ImportRow(AdoAssStats.Rows(0))
-              AdoAssStats.Clear()
+              dsShared.Tables("RITENUT").ImportRow(dttNotaAss.Rows(0))
+              dttNotaAss.Clear()
             Else
               ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128152302395241269, "Gestione ritenute: non è stato possibile reperire dati dalla notula registrata al progressivo '|" & lProgrNotaAss.ToString & "|'")))
               Exit Sub
@@ -267,26 +267,26 @@ Partial Public Class CLECGPRIN
               ' supplies the tax code that is checked next.
               If NTSCInt(.Item("rt_codtpco")) <> 0 Then
                 '-- VERIFICA INTEGRITA' COD. CAUSALE COMPENSO
-                If oCldPrin.ValCodiceDb(.Item("rt_codtpco").ToString, strDittaCorrente, "TABCAUS", "N", "", AdoAssStats, .Item("rt_7annoc").ToString, "", "") = False Then
+                If oCldPrin.ValCodiceDb(.Item("rt_codtpco").ToString, strDittaCorrente, "TABCAUS", "N", "", dttNotaAss, .Item("rt_7annoc").ToString, "", "") = False Then
                   ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032670688000, "Causale compenso |" & .Item("rt_codtpco").ToString & "| inesistente per l'anno indicato (|" & .Item("rt_7annoc").ToString & "|).")))
                   .Item("rt_codtpco") = 0
                   .Item("xx_codtpco") = ""
-                  AdoAssStats.Clear()
+                  dttNotaAss.Clear()
                 Else
-                  .Item("xx_codtpco") = AdoAssStats.Rows(0).Item("tb_descaus").ToString
-                  .Item("rt_7cdtri") = AdoAssStats.Rows(0).Item("tb_codtri").ToString
-                  AdoAssStats.Clear()
+                  .Item("xx_codtpco") = dttNotaAss.Rows(0).Item("tb_descaus").ToString
+                  .Item("rt_7cdtri") = dttNotaAss.Rows(0).Item("tb_codtri").ToString
+                  dttNotaAss.Clear()
                 End If
               End If
               If .Item("rt_7cdtri").ToString <> "" Then
                 '-- VERIFICA INTEGRITA' COD. TRIBUTO
-                If oCldPrin.ValCodiceDb(.Item("rt_7cdtri").ToString, strDittaCorrente, "TABTRIB", "S", "", AdoAssStats, "", "", "") = False Then
+                If oCldPrin.ValCodiceDb(.Item("rt_7cdtri").ToString, strDittaCorrente, "TABTRIB", "S", "", dttNotaAss, "", "", "") = False Then
                   ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032685976000, "Codice tributo |" & .Item("rt_7cdtri").ToString & "| inesistente")))
                   .Item("rt_7cdtri") = ""
-                  AdoAssStats.Clear()
+                  dttNotaAss.Clear()
                 Else
-                  .Item("xx_7cdtri") = AdoAssStats.Rows(0).Item("tb_destrib").ToString
-                  AdoAssStats.Clear()
+                  .Item("xx_7cdtri") = dttNotaAss.Rows(0).Item("tb_destrib").ToString
+                  dttNotaAss.Clear()
                 End If
               End If
               RitenuteCalcolaTotali(dsShared.Tables("RITENUT").Rows(dsShared.Tables("RITENUT").Rows.Count - 1), 0)
