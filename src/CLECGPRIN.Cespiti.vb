@@ -306,8 +306,6 @@ Partial Public Class CLECGPRIN
     ''' non visibile su maschera 27/12/2004
     ''' </summary>
     Public Overridable Sub BeforeColUpdate_CESPITI_me_datreg(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim dttTabcauc As New DataTable
-
         Try
             'Controllo se la data è congrua con le varie DTULC di ditta
             If NTSCDate(e.ProposedValue) < NTSCDate(dttDitta.Rows(0)("tb_dtulcalamm")) Or NTSCDate(e.ProposedValue) <= NTSCDate(dttDitta.Rows(0)("tb_dtulcontce")) _

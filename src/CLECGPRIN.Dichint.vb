@@ -16,9 +16,6 @@ Partial Public Class CLECGPRIN
 
     Public Overridable Function GetDichint(ByRef dsHldi As DataSet, ByVal lConto As Integer, ByVal strDatval As String) As Boolean
 
-        Dim dtrMast As DataTable
-        dtrMast = New DataTable
-
         Try
 
             GetDichint = oCldPrin.GetDichint(strDittaCorrente, lConto, "T", False, False, True, strDatval, dsHldi)

@@ -256,7 +256,6 @@ Partial Public Class CLECGPRIN
             ' nRtProgr is an Integer, so the filter needs no quoting.
             drArr = dsShared.Tables("ritenut").Select("rt_progr = " & nRtProgr.ToString)
             If drArr.Length > 0 Then
-                dttOut = New DataTable
                 ' Clone copies the schema only; ImportRow then copies the row with its values and
                 ' row state.
                 dttOut = dsShared.Tables("ritenut").Clone
