@@ -229,7 +229,7 @@ Partial Public Class CLECGPRIN
         Dim dttAnacesp As New DataTable
         Dim dr() As DataRow = Nothing
         Dim i As Integer = 0
-        Dim nMaxRigaScadenze As Integer = 0
+        Dim nMaxRigaMovcesp As Integer = 0
         Try
 
             If NTSCInt(e.ProposedValue) = 0 Then
@@ -260,7 +260,7 @@ Partial Public Class CLECGPRIN
             ' 1.
             dr = dsCemo.Tables("MOVCESP").Select("me_codcesp = " & NTSCInt(e.ProposedValue).ToString, "me_riga DESC")
             If dr.Length > 0 Then
-                nMaxRigaScadenze = NTSCInt(dr(0).Item("me_riga"))
+                nMaxRigaMovcesp = NTSCInt(dr(0).Item("me_riga"))
             End If
 
             dr = dsShared.Tables("MOVCESP").Select("me_codcesp = " & NTSCInt(e.ProposedValue).ToString, "me_riga DESC")
@@ -268,12 +268,12 @@ Partial Public Class CLECGPRIN
                 i = NTSCInt(dr(0).Item("me_riga"))
             End If
 
-            If i > nMaxRigaScadenze Then nMaxRigaScadenze = i
+            If i > nMaxRigaMovcesp Then nMaxRigaMovcesp = i
 
             'CLD008
             i = oCldPrin.GetMaxRigaMovcesp(strDittaCorrente, NTSCInt(e.ProposedValue))
-            If i > nMaxRigaScadenze Then nMaxRigaScadenze = i
-            e.Row.Item("me_riga") = nMaxRigaScadenze + 1
+            If i > nMaxRigaMovcesp Then nMaxRigaMovcesp = i
+            e.Row.Item("me_riga") = nMaxRigaMovcesp + 1
 
 
             'ESISTE IL CESPITE PRINCIPALE??????????????
