@@ -205,14 +205,14 @@ Partial Public Class CLECGPRIN
     ''' the user confirm each difference.
     ''' </summary>
     Overridable Function frmCemoTestPreUnload() As Boolean
-        Dim txtCemoFovalore As Decimal
-        Dim txtCemoFovaloreeuro As Decimal
-        Dim txtCemoFovalvend As Decimal
-        Dim txtCemoFovalvendeuro As Decimal
-        Dim txtCemoFopiuval As Decimal
-        Dim txtCemoFopiuvaleuro As Decimal
-        Dim txtCemoFominuval As Decimal
-        Dim txtCemoFominuvaleuro As Decimal
+        Dim dTotValore As Decimal
+        Dim dTotCivvalore As Decimal
+        Dim dTotValvend As Decimal
+        Dim dTotCivvalvend As Decimal
+        Dim dTotPlusval As Decimal
+        Dim dTotCivplusval As Decimal
+        Dim dTotMinusval As Decimal
+        Dim dTotCivminusval As Decimal
         Dim evnt As NTSEventArgs
         Try
 
@@ -227,42 +227,40 @@ Partial Public Class CLECGPRIN
                 ' Unlike the pre-save check, this loops over every row in the table, whatever its
                 ' row state.
                 For nInd As Integer = 0 To dsCemo.Tables("MOVCESP").Rows.Count - 1
-                    txtCemoFovalore = txtCemoFovalore + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_valore"))
-                    ' The *euro variables accumulate the statutory me_civ* columns, and the others
-                    ' the tax columns.
-                    txtCemoFovaloreeuro = txtCemoFovaloreeuro + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civvalore"))
-                    txtCemoFovalvend = txtCemoFovalvend + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_valvend"))
-                    txtCemoFovalvendeuro = txtCemoFovalvendeuro + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civvalvend"))
-                    txtCemoFopiuval = txtCemoFopiuval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_plusval"))
-                    txtCemoFopiuvaleuro = txtCemoFopiuvaleuro + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civplusval"))
-                    txtCemoFominuval = txtCemoFominuval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_minusval"))
-                    txtCemoFominuvaleuro = txtCemoFominuvaleuro + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civminusval"))
+                    dTotValore = dTotValore + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_valore"))
+                    dTotCivvalore = dTotCivvalore + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civvalore"))
+                    dTotValvend = dTotValvend + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_valvend"))
+                    dTotCivvalvend = dTotCivvalvend + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civvalvend"))
+                    dTotPlusval = dTotPlusval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_plusval"))
+                    dTotCivplusval = dTotCivplusval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civplusval"))
+                    dTotMinusval = dTotMinusval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_minusval"))
+                    dTotCivminusval = dTotCivminusval + NTSCDec(dsCemo.Tables("MOVCESP").Rows(nInd).Item("me_civminusval"))
                 Next nInd
                 ' Both totals pass through ArrDbl with the same TrovaNdec(0) argument before
                 ' comparing. Each mismatch is a separate Yes/No question, so up to four prompts
                 ' can appear.
-                If ArrDbl(txtCemoFovalore, oCldPrin.TrovaNdec(0)) <> ArrDbl(txtCemoFovaloreeuro, oCldPrin.TrovaNdec(0)) Then
+                If ArrDbl(dTotValore, oCldPrin.TrovaNdec(0)) <> ArrDbl(dTotCivvalore, oCldPrin.TrovaNdec(0)) Then
                     evnt = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 128455793405902000, "Il valore FISCALE è diverso da quello CIVILISTICO: proseguo?"))
                     ThrowRemoteEvent(evnt)
                     If evnt.RetValue = "NO" Then
                         Return False
                     End If
                 End If
-                If ArrDbl(txtCemoFovalvend, oCldPrin.TrovaNdec(0)) <> ArrDbl(txtCemoFovalvendeuro, oCldPrin.TrovaNdec(0)) Then
+                If ArrDbl(dTotValvend, oCldPrin.TrovaNdec(0)) <> ArrDbl(dTotCivvalvend, oCldPrin.TrovaNdec(0)) Then
                     evnt = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 128455793708698000, "Il valore FISCALE di vendita è diverso da quello CIVILISTICO: proseguo?"))
                     ThrowRemoteEvent(evnt)
                     If evnt.RetValue = "NO" Then
                         Return False
                     End If
                 End If
-                If ArrDbl(txtCemoFopiuval, oCldPrin.TrovaNdec(0)) <> ArrDbl(txtCemoFopiuvaleuro, oCldPrin.TrovaNdec(0)) Then
+                If ArrDbl(dTotPlusval, oCldPrin.TrovaNdec(0)) <> ArrDbl(dTotCivplusval, oCldPrin.TrovaNdec(0)) Then
                     evnt = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 128455793901202000, "Il valore FISCALE della plusvalenza è diverso da quello CIVILISTICO: proseguo?"))
                     ThrowRemoteEvent(evnt)
                     If evnt.RetValue = "NO" Then
                         Return False
                     End If
                 End If
-                If ArrDbl(txtCemoFominuval, oCldPrin.TrovaNdec(0)) <> ArrDbl(txtCemoFominuvaleuro, oCldPrin.TrovaNdec(0)) Then
+                If ArrDbl(dTotMinusval, oCldPrin.TrovaNdec(0)) <> ArrDbl(dTotCivminusval, oCldPrin.TrovaNdec(0)) Then
                     evnt = New NTSEventArgs("MSG_NOYES", oApp.Tr(Me, 128455794067186000, "Il valore FISCALE della minusvalenza è diverso da quello CIVILISTICO: proseguo?"))
                     ThrowRemoteEvent(evnt)
                     If evnt.RetValue = "NO" Then
