@@ -28,7 +28,7 @@ Partial Public Class CLECGPRIN
         Dim bRet As Boolean = True
         Dim bRitAcconto As Boolean
         Dim strTipork As String = ""
-        Dim nRespTipana As Integer
+        Dim i As Integer
 
         Dim nConcasban As Integer = 0
         Dim strDesconcb As String = ""
@@ -36,7 +36,7 @@ Partial Public Class CLECGPRIN
 
         Dim nNumeroIncoPa As Integer = 0
         Dim dImportoRitenut As Decimal
-        Dim dftDesrtac As New DataTable
+        Dim dttTabrtac As New DataTable
         Dim dtrCprin As DataRow
         Dim strTipoAnagr As String = ""
         Try
@@ -89,9 +89,9 @@ Partial Public Class CLECGPRIN
                 ' Accounts of type "S" skip invoice selection and always get a receipt-only row.
                 If strTipoAnagr <> "S" Then
                     'sequenza operazioni saldi crediti debiti
-                    For nRespTipana = 0 To dsShared.Tables.Count - 1
-                        If dsShared.Tables(nRespTipana).TableName = "SALDI" Then
-                            dsShared.Tables(nRespTipana).Clear()
+                    For i = 0 To dsShared.Tables.Count - 1
+                        If dsShared.Tables(i).TableName = "SALDI" Then
+                            dsShared.Tables(i).Clear()
                             dsShared.Tables.Remove("SALDI")
                             Exit For
                         End If
@@ -136,8 +136,8 @@ Partial Public Class CLECGPRIN
                     strDesconcb = ""
                     If strMovcron = "1" Or strMovcron = "2" Or strMovcron = "3" Or strMovcron = "4" Or strMovcron = "6" Then
                         'attribuzione banca
-                        For nRespTipana = 0 To dsShared.Tables("PRINOT").Rows.Count - 1
-                            dtrCprin = dsShared.Tables("PRINOT").Rows(nRespTipana)
+                        For i = 0 To dsShared.Tables("PRINOT").Rows.Count - 1
+                            dtrCprin = dsShared.Tables("PRINOT").Rows(i)
                             If NTSCInt(dtrCprin("pn_riga")) >= NTSCInt(dtrContr("pn_riga")) Then
                                 Exit For
                             Else
@@ -156,8 +156,8 @@ Partial Public Class CLECGPRIN
                         ' Each match overwrites the previous one and the scan runs backwards. The
                         ' kept row is therefore the earliest one in table order that precedes the
                         ' contra line.
-                        For nRespTipana = dsShared.Tables("PRINOT").Rows.Count - 1 To 0 Step -1
-                            dtrCprin = dsShared.Tables("PRINOT").Rows(nRespTipana)
+                        For i = dsShared.Tables("PRINOT").Rows.Count - 1 To 0 Step -1
+                            dtrCprin = dsShared.Tables("PRINOT").Rows(i)
                             If NTSCInt(dtrCprin("pn_riga")) < NTSCInt(dtrContr("pn_riga")) Then
                                 nConcasban = NTSCInt(dtrCprin("pn_conto"))
                                 strDesconcb = dtrCprin("xx_conto").ToString.Trim
@@ -232,9 +232,9 @@ Partial Public Class CLECGPRIN
                         .Item("rxp_7annoc") = NTSCInt(dtrr(0)("rx_7annoc"))
                         .Item("xxx_codrtac") = NTSCInt(dtrr(0)("rx_codrtac"))
                         If NTSCInt(dtrr(0)("rx_codrtac")) <> 0 Then
-                            Call oCldPrin.ValCodiceDb(NTSCStr(dtrr(0)("rx_codrtac")), strDittaCorrente, "TABRTAC", "N", "", dftDesrtac)
-                            .Item("xx_codrtac") = NTSCStr(dftDesrtac.Rows(0)("tb_desrtac"))
-                            dftDesrtac.Clear()
+                            Call oCldPrin.ValCodiceDb(NTSCStr(dtrr(0)("rx_codrtac")), strDittaCorrente, "TABRTAC", "N", "", dttTabrtac)
+                            .Item("xx_codrtac") = NTSCStr(dttTabrtac.Rows(0)("tb_desrtac"))
+                            dttTabrtac.Clear()
                         End If
                         .Item("xx_netto") = NTSCDec(dtrr(0)("rx_netto"))
                         .Item("xx_totdoc") = NTSCDec(dtrr(0)("rx_totdoc"))
