@@ -229,7 +229,7 @@ Partial Public Class CLECGPRIN
     End Sub
 
     Public Overridable Sub BeforeColUpdate_PROFESS(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim strMessagge As String = ""
+        Dim strMessaggio As String = ""
 
         Try
             If bNonValidare Then Exit Sub
@@ -241,8 +241,8 @@ Partial Public Class CLECGPRIN
             End If
             ' The exception raised here is caught by this method's own handler, so whether it
             ' reaches the caller depends on GestErrorCallThrow.
-            If Not CheckCellaShort(e, strMessagge) Then
-                Throw New NTSException(strMessagge)
+            If Not CheckCellaShort(e, strMessaggio) Then
+                Throw New NTSException(strMessaggio)
             End If
 
             Dim mi As System.Reflection.MethodInfo
@@ -315,7 +315,7 @@ Partial Public Class CLECGPRIN
 
     Public Overridable Sub BeforeColUpdate_PROFESS_rx_codrtac(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
 
-        Dim dttRitTrac As New DataTable
+        Dim dttTabrtac As New DataTable
         Try
             ' Code "0" means no withholding type: description and both percentages are cleared,
             ' and the amounts are worked out again.
@@ -326,21 +326,21 @@ Partial Public Class CLECGPRIN
                 frmPrftCalcolaImporti(e.Row)
                 Exit Sub
             Else
-                oCldPrin.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABRTAC", "N", String.Empty, dttRitTrac, "", "", "")
+                oCldPrin.ValCodiceDb(e.ProposedValue.ToString, strDittaCorrente, "TABRTAC", "N", String.Empty, dttTabrtac, "", "", "")
                 ' An unknown code is turned back to 0 and treated like "0", after a message.
-                If dttRitTrac.Rows.Count = 0 Then
+                If dttTabrtac.Rows.Count = 0 Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128759032748446000, "Tipo assogettamento '|" + e.ProposedValue.ToString + "|' inesistente.")))
                     e.ProposedValue = 0
                     e.Row("xx_codrtac") = ""
                     e.Row("rx_percomp") = 0
                     e.Row("rx_perrite") = 0
                 Else
-                    e.Row("xx_codrtac") = NTSCStr(dttRitTrac.Rows(0)("tb_desrtac"))
-                    e.Row("rx_percomp") = NTSCDec(dttRitTrac.Rows(0)("tb_percomp"))
-                    e.Row("rx_perrite") = NTSCDec(dttRitTrac.Rows(0)("tb_perrite"))
+                    e.Row("xx_codrtac") = NTSCStr(dttTabrtac.Rows(0)("tb_desrtac"))
+                    e.Row("rx_percomp") = NTSCDec(dttTabrtac.Rows(0)("tb_percomp"))
+                    e.Row("rx_perrite") = NTSCDec(dttTabrtac.Rows(0)("tb_perrite"))
                 End If
             End If
-            dttRitTrac.Clear()
+            dttTabrtac.Clear()
             frmPrftCalcolaImporti(e.Row)
 
         Catch ex As Exception
