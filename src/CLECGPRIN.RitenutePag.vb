@@ -33,7 +33,7 @@ Partial Public Class CLECGPRIN
         Dim w_TmpRk() As DataRow = Nothing
         Dim strMod770 As String = ""
         Dim dtmp As New DataTable()
-        Dim w_CodPrp As String = ""
+        Dim w_TipoConto As String = ""
         Dim lnumrata As Integer = 0
         Dim strDatS As String = ""
         Dim strLegDatreg As String = ""
@@ -122,9 +122,9 @@ Partial Public Class CLECGPRIN
                     ' Rows(0) assumes the account exists in ANAGRA, and an empty result throws and
                     ' is reported by the Catch block. dtmp is cleared because it is reused for the
                     ' withholding lookup below.
-                    w_CodPrp = dtmp.Rows(0)!an_tipo.ToString
+                    w_TipoConto = dtmp.Rows(0)!an_tipo.ToString
                     dtmp.Clear()
-                    If w_CodPrp <> "S" Then
+                    If w_TipoConto <> "S" Then
                         'Devo gestire lo sbilanciamento calcolando i saldi
                         'Dal 6.16.24 Le rk prof in regime di cassa si padroneggiano come le rk 770
                         'Vado alla ricerca dei saldi e manipolo il residuo parziale opportunamente
@@ -138,7 +138,7 @@ Partial Public Class CLECGPRIN
                         ' The second-last flag is True when bRegistrazIva is set or the first
                         ' causale row is a Fattura movement. The one before it is True only for
                         ' account type "C".
-                        oCldPrin.GetSaldiFattureRitenute(strDittaCorrente, w_codperc, strSegno, dsShared, dImporto, strDatreg, lNumeroReg, nRiga, IIf(w_CodPrp = "C", True, False), IIf(bRegistrazIva Or NTSCInt(dsShared.Tables("CAUCSET").Rows(0)!cs_tipmovr) = TipoMovr.Fattura, True, False), w_RitReg)
+                        oCldPrin.GetSaldiFattureRitenute(strDittaCorrente, w_codperc, strSegno, dsShared, dImporto, strDatreg, lNumeroReg, nRiga, IIf(w_TipoConto = "C", True, False), IIf(bRegistrazIva Or NTSCInt(dsShared.Tables("CAUCSET").Rows(0)!cs_tipmovr) = TipoMovr.Fattura, True, False), w_RitReg)
                         ' From here on w_Errore True means a link was found automatically, so the
                         ' selection screen is skipped and the totals are later read back from the
                         ' row written here.
@@ -214,7 +214,7 @@ Partial Public Class CLECGPRIN
                             End If
                         End If
                     End If
-                    If w_CodPrp <> "S" And w_Salvato Then
+                    If w_TipoConto <> "S" And w_Salvato Then
                         'Trova la sua progressiva per poterci caricare direttamente il record.
                         'Se invece la progr non esiste è necessario caricare la nuova riga 
                         drWRK = dsShared.Tables("PAGCOMP").Select("rtp_progr = " & lLegProgr.ToString, "rtp_numrata DESC")
