@@ -326,7 +326,7 @@ Partial Public Class CLECGPRIN
     End Sub
 
     Public Overridable Sub BeforeColUpdate_MOVUSAT_mu_codusat(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs)
-        Dim sFiltro() As DataRow
+        Dim dtrFiltro() As DataRow
         Dim dttTemp As New DataTable
         Dim dttMovUsat As New DataTable
 
@@ -372,8 +372,8 @@ Partial Public Class CLECGPRIN
             ' sono in vendita e non è la riga corrente
             If dttTemp.Rows(0).Item("tb_tipo").ToString = "A" Then
 
-                sFiltro = e.Row.Table.Select("mu_codusat = " & e.ProposedValue.ToString & " AND mu_tipmov = 'V' AND mu_progr <> " & e.Row("mu_progr").ToString)
-                If sFiltro.Length > 0 Then
+                dtrFiltro = e.Row.Table.Select("mu_codusat = " & e.ProposedValue.ToString & " AND mu_tipmov = 'V' AND mu_progr <> " & e.Row("mu_progr").ToString)
+                If dtrFiltro.Length > 0 Then
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128110897647536705, "Il bene selezionato è già stato venduto all'interno di questa registrazione!")))
                     e.ProposedValue = 0
                     Exit Sub
@@ -390,10 +390,10 @@ Partial Public Class CLECGPRIN
                     End If
 
                     If dttMovUsat.Select("mu_tipmov = 'A'").Length = 0 Then
-                        sFiltro = dttMovUsat.Select("mu_tipmov = 'V'")
-                        If sFiltro.Length > 0 Then
-                            If NTSCDate(strDatreg) > NTSCDate(sFiltro(0).Item("mu_datregr")) Then
-                                ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130921363822691162, "ATTENZIONE: Il bene usato |" & NTSCStr(e.ProposedValue) & "| è stato venduto in data |" & NTSCDate(sFiltro(0).Item("mu_datregr")) & "|; se la registrazione del suo acquisto non è antecedente a questa data o non è contenuta nella liquidazione IVA della vendita, la liquidazione della vendita non sarà corretta!")))
+                        dtrFiltro = dttMovUsat.Select("mu_tipmov = 'V'")
+                        If dtrFiltro.Length > 0 Then
+                            If NTSCDate(strDatreg) > NTSCDate(dtrFiltro(0).Item("mu_datregr")) Then
+                                ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 130921363822691162, "ATTENZIONE: Il bene usato |" & NTSCStr(e.ProposedValue) & "| è stato venduto in data |" & NTSCDate(dtrFiltro(0).Item("mu_datregr")) & "|; se la registrazione del suo acquisto non è antecedente a questa data o non è contenuta nella liquidazione IVA della vendita, la liquidazione della vendita non sarà corretta!")))
                             End If
                         End If
                     Else
