@@ -474,7 +474,7 @@ Public Class IvaTests
       Dim strDesatti As String = ""
       Assert.True(h.oPrin.edRegiva2_Validated(h.oPrin.nRegiva2, 2026, strDesatti, False, False), h.Messaggi())
       Assert.True(h.oPrin.edNumpro2_Validated(40, 0))
-      Assert.Contains("40/RC| (registro tipo |'V'|) è già stato utilizzato".Replace("|", ""), h.Messaggi())
+      Assert.Contains("40/RC (registro tipo 'V') è già stato utilizzato", h.Messaggi())
       ' A second register of another activity than the first's is questioned; NO refuses it.
       h.strRisposta = "NO"
       Assert.False(h.oPrin.edRegiva2_Validated(2, 2026, strDesatti, False, False))
